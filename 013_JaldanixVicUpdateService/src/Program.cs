@@ -1,0 +1,19 @@
+using System.ServiceProcess;
+
+namespace Jaldanix.Vic.UpdateService
+{
+    internal static class Program
+    {
+        /// <summary>
+        /// The main entry point for the application.
+        /// </summary>
+        static void Main()
+        {
+            var UpdateService = new UpdateService();
+            ServiceBase[] ServicesToRun = new ServiceBase[] { UpdateService };
+            // Blocks until the service stops; it only works when launched by the service control
+            // manager.
+            ServiceBase.Run(ServicesToRun);
+        }
+    }
+}
