@@ -26,4 +26,16 @@ Public Module CommonStructures
 
     End Structure
 
+    ' Log levels as LogItMsg takes them (a negative level is logged at every debug level).
+    Public Enum ErrorStatus
+        SERIOUS = 1
+        FORCED_DEBUG = -3
+    End Enum
+
+    ' Indexes into the image list that ConnectionImage shows.
+    Public Enum ConnectionStatus
+        PRESTART = 0
+        RUNNING = 1
+    End Enum
+
 End Module

@@ -252,8 +252,8 @@ Partial Public Class MainClass
                         RegistryKey5.SetAccessControl(ss)
                         RegistryKey5.SetValue("ImagePath", My.Application.Info.DirectoryPath & "\" & "WelneMex.exe")
                     End If
-                    If System.Deployment.Application.ApplicationDeployment.IsNetworkDeployed() Then
-                        RegistryKey5.SetValue("UpdateURI", Deployment.Application.ApplicationDeployment.CurrentDeployment.UpdateLocation.AbsoluteUri.Split("?")(0))
+                    If My.Application.IsNetworkDeployed Then
+                        SetUpdateURI(RegistryKey5)
                     End If
                     Dim ServiceRunning As Boolean = False
                     Dim processlist() As Process = System.Diagnostics.Process.GetProcesses
@@ -334,6 +334,11 @@ Partial Public Class MainClass
         Catch ex As Exception
             LogItMsg(1, "0-0001", ex)
         End Try
+    End Sub
+
+    ' Kept apart so that New1 runs where ClickOnce (System.Deployment) is missing.
+    Private Sub SetUpdateURI(RegistryKey5 As RegistryKey)
+        RegistryKey5.SetValue("UpdateURI", Deployment.Application.ApplicationDeployment.CurrentDeployment.UpdateLocation.AbsoluteUri.Split("?")(0))
     End Sub
 
     'This fucntion calls the XML file thats created upon exit so a new CALNEFEN can read it to load all session variables from Apps to VIC.
@@ -992,6 +997,95 @@ Partial Public Class MainClass
             Routine = ""
         End If
     End Sub
+
+    ''' <summary>
+    ''' One key of a request or a startup parameter (the grammar is in the README). A command key
+    ''' (cmd1, cmd2, ...) returns "Cmds", or "SetData" when its value names a routine (it starts
+    ''' with one vertical bar); a setting returns Nothing.
+    ''' </summary>
+    Public Function URLtoCMDorSetting(CmdStr As String, Val As String) As String
+        Dim Parts() As String = Val.Split("|"c)
+        Dim Rows() As DataRow
+        Select Case CmdStr.ToLower
+            Case "callback"
+                AjaxCallBack = Val
+            Case "session"
+                SessionID = Val
+            Case "subsession"
+                SubSessionID = Val
+            Case "tenant"
+                TenantID = Val
+            Case "appserver"
+                AppServerConnection.ConnectStr = Val
+            Case "repeat" 'interval|maximum age, both in milliseconds
+                RepeatRequest = Parts(0) & vbTab & Parts(1) & vbTab & Now.ToString
+            Case "debug"
+                DebugOnOff(Val)
+            Case "hideexe"
+                MainFrm.BeginInvoke(New HideExeDel(AddressOf MainFrm.HideExe), Val)
+            Case "hidelog"
+                MainFrm.BeginInvoke(New HideLogDel(AddressOf MainFrm.HideLog), Val)
+            Case "raiseeventonserver"
+                RaiseEventOnServerON()
+            Case "raiseeventonbrowser"
+                RaiseEventOnBrowserON()
+            Case "printers"
+                LastCmdIdent = CreateCmd("Main", True, "FinalResponse", "JSON")
+                CreateParam(LastCmdIdent, "<ajaxcallback>({" & QuoteIt("printers") & ":" & QuoteIt(GetPrinterList()) & "});", 0, 0)
+                Return "Cmds"
+            Case "thread"
+                If Val.ToUpper = "PING" Then
+                    UIThread.HttpListener.PingingThreadHash = GetHashCode()
+                    PingLastTime = Now
+                End If
+            Case "dataarrivedroutine" 'device|routine
+                SyncLock UIThread.HttpListener.GetDataArrivedRoutinesTable
+                    Dim Routines As DataTable = UIThread.HttpListener.GetDataArrivedRoutinesTable
+                    For Each Row As DataRow In Routines.Select("Device = '" & Parts(0).Replace("'", "''") & "'")
+                        Row.Delete()
+                    Next
+                    Routines.Rows.Add(Parts(0), Parts(1))
+                    Routines.AcceptChanges()
+                End SyncLock
+            Case "subscribe", "unsubscribe" 'event|device|timeout in milliseconds; the request stays open until then
+                If ThreadName = "" Then SetKeepThreadAlive(True, GetHashCode.ToString)
+                SyncLock EventSubscriptions
+                    Rows = EventSubscriptions.Select().Where(Function(r) r("ThreadObj") Is Me).ToArray
+                    For Each Row As DataRow In Rows
+                        Row.Delete()
+                    Next
+                    If CmdStr.ToLower = "subscribe" Then
+                        EventSubscriptions.Rows.Add(Parts(0), If(Parts.Length > 1, Parts(1), ""), SessionID, SubSessionID, Me)
+                        RepeatRequest = Nothing
+                        If Parts.Length > 2 Then LongPollingTimer.Change(CInt(Parts(2)), -1)
+                    Else
+                        DefaultJSONResponse = UnSubScribeResponse
+                    End If
+                    EventSubscriptions.AcceptChanges()
+                End SyncLock
+            Case Else
+                If CmdStr.ToLower Like "cmd#*" Then
+                    If Val.StartsWith("|") Then 'A routine: |name|parameter|parameter
+                        Routine = String.Join(vbBack, (Val.Substring(1) & "||").Split("|"c), 0, 3)
+                        Return "SetData"
+                    End If
+                    'Target|Cmd|Param1|Param2..., in group Main or in the group before a colon: Group:Target|Cmd|...
+                    Dim Group As String = "Main"
+                    If Parts(0).Contains(":") Then
+                        Group = Parts(0).Split(":"c)(0)
+                        Parts(0) = Parts(0).Split(":"c)(1)
+                    End If
+                    LastCmdIdent = CreateCmd(Group, True, Parts(0), Parts(1))
+                    For i As Integer = 2 To Parts.Length - 1
+                        CreateParam(LastCmdIdent, Parts(i), 0, 0)
+                    Next
+                    Return "Cmds"
+                ElseIf CmdStr.ToLower Like "jump#*" Then 'Operator|Condition|JumpToCmdGroup, for the command before it
+                    CreateCmdJump(LastCmdIdent, Parts(0), Parts(1), Parts(2))
+                End If
+        End Select
+        Return Nothing
+    End Function
 
     Public Function URLtoCMDorSetting(CmdStr As String, Val As String, iUnSubScribeResponse As String) As String
         UnSubScribeResponse = iUnSubScribeResponse

@@ -3,7 +3,7 @@ Imports System.Runtime.InteropServices
 
 Imports Progress.Open4GL.Proxy
 
-Module MainModule
+Public Module MainModule
   Public DebugOn As Boolean
   Public DebugLogParamsOn As Boolean
   Public StackTrace As Boolean

@@ -84,6 +84,14 @@ Public Class _VicMainFrm
             FormClosingB = True
         End If
     End Sub
+    ' Mono raises Load again each time the handle is made anew (hiding the window in Load changes
+    ' ShowInTaskbar, which does that); the window loads once, as on Windows.
+    Private Loaded As Boolean
+    Protected Overrides Sub OnLoad(e As EventArgs)
+        If Loaded Then Return
+        Loaded = True
+        MyBase.OnLoad(e)
+    End Sub
     Private Sub Form1_Load(sender As Object, e As EventArgs) Handles MyBase.Load
         Try
             My.User.InitializeWithWindowsUser()
@@ -102,26 +110,7 @@ Public Class _VicMainFrm
             SetFrm(Me) 'Enable logging from main to UI Control
             LogItMsg.Invoke(-3, "VIC Exe Starting..:" + FileVersionInfo.GetVersionInfo(Application.ExecutablePath).ProductVersion)
             If My.Application.IsNetworkDeployed Then
-                If Not IsNothing(My.Application.Deployment.ActivationUri) Then
-                    If My.Application.Deployment.ActivationUri.Query.Contains("?") And
-                        My.Application.Deployment.ActivationUri.Query.Contains("&") Then
-
-                        ' Uri.Query keeps its leading "?". So "?a=1&b=2" becomes {"a=1", "b=2"}
-                        ' and cOc = 2.
-                        ClickOnceParameters = My.Application.Deployment.ActivationUri.Query.Split("?"c).Last.Split("&"c)
-                        cOc = ClickOnceParameters.Count
-                    ElseIf My.Application.Deployment.ActivationUri.Query.Contains("?") Then
-                        ' The empty text before "?" is kept as the first element. So "?a=1" gives
-                        ' {"", "a=1"} and cOc = 2.
-                        ClickOnceParameters = My.Application.Deployment.ActivationUri.Query.Split("?"c)
-                        cOc = ClickOnceParameters.Count
-                    Else
-                        ' The same defaults are also left in place when the app is not network
-                        ' deployed or has no activation URI.
-                        ClickOnceParameters = Nothing
-                        cOc = 1 'Number of Click Once Parameters
-                    End If
-                End If
+                ReadClickOnceParameters()
             End If
 
             HTTPListener = New HTTP(Me)
@@ -135,6 +124,29 @@ Public Class _VicMainFrm
             LogItMsg.Invoke(-3, "VIC Exe Startup Error:" + ex.Message + vbCrLf + ex.Source + vbCrLf + ex.StackTrace)
         End Try
 
+    End Sub
+    ' Kept apart so that the load runs where ClickOnce (System.Deployment) is missing.
+    Private Sub ReadClickOnceParameters()
+        If Not IsNothing(My.Application.Deployment.ActivationUri) Then
+            If My.Application.Deployment.ActivationUri.Query.Contains("?") And
+                My.Application.Deployment.ActivationUri.Query.Contains("&") Then
+
+                ' Uri.Query keeps its leading "?". So "?a=1&b=2" becomes {"a=1", "b=2"}
+                ' and cOc = 2.
+                ClickOnceParameters = My.Application.Deployment.ActivationUri.Query.Split("?"c).Last.Split("&"c)
+                cOc = ClickOnceParameters.Count
+            ElseIf My.Application.Deployment.ActivationUri.Query.Contains("?") Then
+                ' The empty text before "?" is kept as the first element. So "?a=1" gives
+                ' {"", "a=1"} and cOc = 2.
+                ClickOnceParameters = My.Application.Deployment.ActivationUri.Query.Split("?"c)
+                cOc = ClickOnceParameters.Count
+            Else
+                ' The same defaults are also left in place when the app is not network
+                ' deployed or has no activation URI.
+                ClickOnceParameters = Nothing
+                cOc = 1 'Number of Click Once Parameters
+            End If
+        End If
     End Sub
     Private Sub Button2_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
         'Clear the log screen

@@ -1,0 +1,34 @@
+''' <summary>
+''' The tray icon and its menu: show or hide the window, and keep it on top. The form itself is
+''' never seen.
+''' </summary>
+Public Class SystemTray
+    Inherits Form
+    Friend WithEvents NotifyIcon1 As New NotifyIcon
+    Friend WithEvents MenuShowVic As New ToolStripMenuItem("&Display VIC")
+    Friend WithEvents MenuTopMost As New ToolStripMenuItem("Always On &Top")
+
+    Public Sub New()
+        Me.ShowInTaskbar = False
+        Me.Opacity = 0
+        Me.FormBorderStyle = FormBorderStyle.None
+        Me.Text = "JALDANIX VIC"
+        NotifyIcon1.ContextMenuStrip = New ContextMenuStrip
+        NotifyIcon1.ContextMenuStrip.Items.AddRange({MenuShowVic, MenuTopMost})
+        NotifyIcon1.Text = Me.Text
+        NotifyIcon1.Icon = New Icon(My.Application.Info.DirectoryPath & "\misc\faviconVICBLUE.ico")
+        NotifyIcon1.Visible = True
+    End Sub
+
+    Private Sub MenuShowVic_Click(sender As Object, e As EventArgs) Handles MenuShowVic.Click
+        If MenuShowVic.Text = "&Display VIC" Then
+            _VicMainFrm.HideExe("No")
+        Else
+            _VicMainFrm.HideExe("Yes")
+        End If
+    End Sub
+
+    Private Sub MenuTopMost_Click(sender As Object, e As EventArgs) Handles MenuTopMost.Click
+        _VicMainFrm.MakeTopOnly(Not MenuTopMost.Checked)
+    End Sub
+End Class
