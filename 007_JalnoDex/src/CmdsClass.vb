@@ -90,10 +90,22 @@ Public Class CmdsClass : Implements IDisposable
 
     End Sub
 
+    ''' <summary>
+    ''' Started on an STA thread for the form plug-ins (M2SYS, TOPAZ): the form's constructor sets
+    ''' DLLObject and runs the form's loop.
+    ''' </summary>
     Public Sub DLLThread()
-
-
+        Activator.CreateInstance(System.Reflection.Assembly.LoadFrom(My.Application.Info.DirectoryPath & "\" & DLLFile).GetType(DLLMethod), MainClassObj, Me)
     End Sub
+
+    ''' <summary>
+    ''' Loads an assembly a plug-in asks for (args.Name) from the program folder.
+    ''' </summary>
+    Public Function CurrentDomain_AssemblyResolve(sender As Object, args As ResolveEventArgs) As System.Reflection.Assembly
+        Dim AssemblyFile As String = My.Application.Info.DirectoryPath & "\" & args.Name.Split(","c)(0) & ".dll"
+        If IO.File.Exists(AssemblyFile) Then Return System.Reflection.Assembly.LoadFrom(AssemblyFile)
+        Return Nothing
+    End Function
 
     ''' <summary>
     ''' Works on copies of the three tables: 0 commands, 1 parameters, 2 jumps. It returns a
@@ -518,9 +530,9 @@ Public Class CmdsClass : Implements IDisposable
 
                                 If CmdResultsParm("Identifier") = CmdRowView("Identifier") Then
                                     MainClassObj.LogItMsg(1, CmdResultsParm("VARChar"))
+                                    CmdResults = Replace(CmdResultsParm("VARChar"), vbNewLine, "<br /><br />")
                                 End If
 
-                                CmdResults = Replace(CmdResultsParm("VARChar"), vbNewLine, "<br /><br />")
                             Next
 
                     End Select
@@ -532,7 +544,33 @@ Public Class CmdsClass : Implements IDisposable
 
                     llRowFound = True
 
-                    CmdResults = DLLObject.ProcessCmd(CmdRowView("Cmd"), CmdRowView("Identifier"), LocalCopyOfCmdTable)
+                    CmdResults = DLLObject.ProcessCmd(CmdRowView("Cmd"), CmdRowView("Identifier"), LocalCopyOfParamsTable)
+
+                Case "FINALRESPONSE"    ' The answer's JSON, from the command's parameter.
+
+                    llRowFound = True
+                    CmdResults = ParamsRow(0)("VarChar")
+
+                Case "FILES"
+
+                    llRowFound = True
+                    If CmdRowView("Cmd").ToUpper = "EXPORT" Or CmdRowView("Cmd").ToUpper = "IMPORT" Then
+                        CmdResults = DLLObject.ProcessCmd(CmdRowView("Cmd"), CmdRowView("Identifier"), LocalCopyOfParamsTable)
+                    Else
+                        CmdResults = DLLObject.ProcessCmd(CmdRowView("Cmd"), ParamsRow)
+                    End If
+
+                Case "SAPROFILE"
+
+                    llRowFound = True
+                    CmdResults = DLLObject.ProcessCmds(CmdGroup, CmdRowView("Identifier"), PackageDataset(LocalCopyOfCmdTable, LocalCopyOfParamsTable, LocalCopyOfCmdJumpTable, ivbvicCmdsDataSet))
+
+                Case "IMAGING", "BRANENOR", "CC_MAGTEKIPAD", "M2SYS", "CERTIFICATES", "TOPAZ"
+
+                    llRowFound = True
+                    If Not CmdRowView("Cmd").ToUpper = "STARTTHREAD" Then
+                        CmdResults = DLLObject.ProcessCmd(CmdRowView("Cmd"), ParamsRow)
+                    End If
 
                 ' This branch does not set llRowFound, so neither bundle nor plain Phidget results
                 ' are recorded or used for jumps.
@@ -559,11 +597,14 @@ Public Class CmdsClass : Implements IDisposable
                     llDLLType = Nothing
                     llAssembly = Nothing
                     llRowFound = True
-                    ' Only CMDBUNDLE is run, and it goes to MainClassObj rather than the loaded
-                    ' driver. Other commands stay "Not Run" and count as errors.
+                    ' CMDBUNDLE goes to MainClassObj rather than the loaded driver.
                     If CmdRowView("Cmd").ToUpper = "CMDBUNDLE" Then
 
                         CmdResults = MainClassObj.ProcessCmd(CmdRowView("Cmd"), ParamsRow)
+
+                    Else
+
+                        CmdResults = DLLObject.ProcessCmd(CmdRowView("Cmd"), ParamsRow)
 
                     End If
 

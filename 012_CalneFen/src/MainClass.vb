@@ -375,6 +375,21 @@ Partial Public Class MainClass
         End Try
     End Function
 
+    ''' <summary>
+    ''' CMDBUNDLE, as JalnoDex.Bundler runs it: the group named by the first parameter runs through
+    ''' a new CmdsClass under the thread name in the second.
+    ''' </summary>
+    Public Function ProcessCmd(Cmd As String, Params() As DataRow) As String
+        Try
+            Dim BundleCmds As New CmdsClass(Me)
+            BundleCmds.ProcessCmds(Params(1)("VarChar"), Params(0)("VarChar"), True, vbvicCmdsDataSet)
+            Return "OK"
+        Catch ex As Exception
+            LogItMsg(1, "0-0115", ex)
+            Return ex.Message
+        End Try
+    End Function
+
     Public Sub SetKeepThreadAlive(KeepMeAlive As Boolean, ThreadName As String)
         Try
             Dim ThisParent As Object = Nothing

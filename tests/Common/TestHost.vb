@@ -1,0 +1,55 @@
+Imports System.Net
+Imports CalneFen
+
+''' <summary>
+''' Starts the program's listener the way the window does, once per test process, and sends it
+''' requests.
+''' </summary>
+Public Module TestHost
+    Public Frm As _VicMainFrm
+
+    Public Function Port() As Integer
+        SyncLock GetType(TestHost)
+            If IsNothing(Frm) Then
+                Frm = New _VicMainFrm
+                MainModule.SetFrm(Frm)
+                Frm.UIThread = Frm
+                Frm.HTTPListener = New CalneFen.HTTP(Frm)
+                Frm.HTTPListener.StartHTTPListener("http://*:" & ListenPort & "/", False)
+            End If
+            Return ListenPort
+        End SyncLock
+    End Function
+
+    ' Each test assembly runs in its own process; its port comes from its name.
+    Private ReadOnly ListenPort As Integer = 49000 + (Math.Abs(Reflection.Assembly.GetExecutingAssembly.GetName.Name.GetHashCode) Mod 900)
+
+    ''' <summary>
+    ''' Sends the query (already URL-encoded where needed) and returns the answer.
+    ''' </summary>
+    Public Function Ask(Query As String) As String
+        Using Client As New WebClient
+            Return Client.DownloadString("http://localhost:" & Port() & "/app/?callback=cb&" & Query)
+        End Using
+    End Function
+
+    ''' <summary>
+    ''' The text of the window's log.
+    ''' </summary>
+    Public Function LogText() As String
+        Return Frm.LogMsg.Text
+    End Function
+
+    ''' <summary>
+    ''' A folder for the device files of the stand-ins (VIC_DEVICE_DIR), made when missing.
+    ''' </summary>
+    Public Function DeviceDir() As String
+        Dim Dir As String = Environment.GetEnvironmentVariable("VIC_DEVICE_DIR")
+        If String.IsNullOrEmpty(Dir) Then
+            Dir = IO.Path.Combine(IO.Path.GetTempPath, "vic-devices")
+            Environment.SetEnvironmentVariable("VIC_DEVICE_DIR", Dir)
+        End If
+        IO.Directory.CreateDirectory(Dir)
+        Return Dir
+    End Function
+End Module
