@@ -442,7 +442,7 @@ Public Class Documents
 
                         Dim log As System.Diagnostics.EventLog = New System.Diagnostics.EventLog()
 
-                        log.Source = s
+                        log.Source = "JALDANIX" & s
 
                         Using sw As StreamWriter = New StreamWriter(ReplaceEnviromentVars("%TEMP%\" & sourceActivityLog & "." & s & ".log"))
                             For Each en In log.Entries()
