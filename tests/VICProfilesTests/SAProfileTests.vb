@@ -67,9 +67,17 @@ Public Class SAProfileTests
         Assert.DoesNotContain("\bob", Result)
     End Sub
 
+    ' Domain Users are all enabled users under the users' location; carol's account is disabled.
+    <Fact>
+    Public Sub GetUsersOfDomainUsersLeavesOutDisabledAccounts()
+        Dim Result As String = Run("GETUSERSOFGROUP", "DistinguishedADLocationforGroups", Groups, "DistinguishedADLocationforUsers", Users, "GroupName", "Domain Users", "Filter", "")
+        Assert.Contains("\bob" & vbTab, Result)
+        Assert.DoesNotContain("\carol", Result)
+    End Sub
+
     <Fact>
     Public Sub LoggedOnUserInAllowedGroup()
-        Dim Result As String = Run("LOGGEDONUSER", "DistinguishedADLocationforGroups", Users, "UsersAllowed", "", "GroupsAllowed", "Clerks")
+        Dim Result As String = Run("LOGGEDONUSER", "DistinguishedADLocationforGroups", Users.Replace("ou=Users,", ""), "UsersAllowed", "", "GroupsAllowed", "Clerks")
         Assert.Equal("ADBypassUser" & Chr(7) & Environment.MachineName & "\" & Environment.UserName & vbTab & "S-1-5-21-1004336348-1177238915-682003330-1106", Result)
     End Sub
 
