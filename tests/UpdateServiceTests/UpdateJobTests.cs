@@ -3,6 +3,7 @@ using System.Collections.Concurrent;
 using System.Collections.Generic;
 using System.Diagnostics;
 using System.IO;
+using System.Linq;
 using System.Net;
 using System.Net.Sockets;
 using System.Text;
@@ -14,7 +15,7 @@ using Xunit;
 
 namespace UpdateServiceTests
 {
-    // The job runs through QuartzSchedulerService (every second, see App.config) against an HTTP
+    // The job runs through QuartzSchedulerService (every 3 s, see App.config) against an HTTP
     // server on 127.0.0.1; the vicupdater.exe stand-in records its runs in VIC_DEVICE_DIR.
     public class UpdateJobTests : IDisposable
     {
@@ -70,8 +71,9 @@ namespace UpdateServiceTests
                     var ctx = server.GetContext();
                     string path = ctx.Request.Url.AbsolutePath, page;
                     requested.Enqueue(path);
-                    ctx.Response.StatusCode = pages.TryGetValue(path, out page) ? 200 : 404;
-                    var bytes = Encoding.UTF8.GetBytes(page ?? "not found");
+                    // Any other path gets a web page (a 404 would hold one of the two connections
+                    // that HttpWebRequest keeps per host, as the job does not close its response).
+                    var bytes = Encoding.UTF8.GetBytes(pages.TryGetValue(path, out page) ? page : "<html>a web page</html>");
                     ctx.Response.OutputStream.Write(bytes, 0, bytes.Length);
                     ctx.Response.Close();
                 }
@@ -94,14 +96,19 @@ namespace UpdateServiceTests
             service.Start().GetAwaiter().GetResult();
             try { Assert.True(log.Ended.Wait(TimeSpan.FromSeconds(20)), "the job did not run"); }
             finally { service.Stop().GetAwaiter().GetResult(); }
+            // Stop does not wait for a run that the trigger began meanwhile: let it end first.
+            for (int i = 0; i < 200 && log.Running > 0; i++)
+                Thread.Sleep(100);
             lock (log.Messages) return new List<string>(log.Messages);
         }
 
-        static string WaitForRun(string args)
+        // The stand-in's record once it holds `count` runs with these arguments.
+        static string WaitForRun(string args, int count = 1)
         {
-            for (int i = 0; i < 100 && args != "none" && !(File.Exists(Runs) && File.ReadAllText(Runs).Contains(args)); i++)
+            Func<string> runs = () => File.Exists(Runs) ? File.ReadAllText(Runs) : "";
+            for (int i = 0; i < 100 && runs().Split('\n').Count(l => l.Contains(args)) < count; i++)
                 Thread.Sleep(100);
-            return File.Exists(Runs) ? File.ReadAllText(Runs) : "";
+            return runs();
         }
 
         [Fact]
@@ -109,14 +116,13 @@ namespace UpdateServiceTests
         {
             Versions("1.2.9", "1.2.10");
             KnownHost(host + "/vic/app/");
-            pages["/vicupdates.txt"] = "<html>a web page</html>";
             pages["/vic/vicupdates.txt"] = "[VICUpdater]\nfiles";
 
-            RunJob();
+            var log = RunJob();
 
             Assert.Contains($"URL1 = {host}/vic/vicupdates.txt", File.ReadAllText(Ini));
             Assert.False(File.Exists(Path.Combine(Downloads, "updater.log")));
-            Assert.Contains("/silentall -nofreqcheck -nogui", WaitForRun("/silentall"));
+            Assert.Contains("/silentall -nofreqcheck -nogui", WaitForRun("/silentall", log.Count(m => m.StartsWith("Executing file"))));
         }
 
         [Fact]
@@ -127,7 +133,7 @@ namespace UpdateServiceTests
             pages["/vic/vicupdates.txt"] = "[VICUpdater]";
 
             Assert.Contains("Update check complete. No newer version found.", RunJob());
-            Assert.Equal("", WaitForRun("none"));
+            Assert.Equal("", WaitForRun("/", 0));
             Assert.Contains(OldUrl, File.ReadAllText(Ini));
         }
 
@@ -142,7 +148,7 @@ namespace UpdateServiceTests
                 try { Assert.Contains("Update check aborted. An update it is already running.", RunJob()); }
                 finally { running.Kill(); }
             }
-            Assert.Equal("", WaitForRun("none"));
+            Assert.Equal("", WaitForRun("/", 0));
         }
 
         [Fact]
@@ -150,14 +156,12 @@ namespace UpdateServiceTests
         {
             Versions("1.2.9", "1.2.10");
             KnownHost(host + "/other/");
-            pages["/vicupdates.txt"] = "<html>a web page</html>";
-            pages["/other/vicupdates.txt"] = "<html>another page</html>";
 
-            RunJob();
+            var log = RunJob();
 
             Assert.Contains("/other/vicupdates.txt", requested);
             Assert.Contains(OldUrl, File.ReadAllText(Ini));
-            Assert.Contains("/silentall -nofreqcheck -nogui", WaitForRun("/silentall"));
+            Assert.Contains("/silentall -nofreqcheck -nogui", WaitForRun("/silentall", log.Count(m => m.StartsWith("Executing file"))));
         }
 
         [Fact]
@@ -170,7 +174,15 @@ namespace UpdateServiceTests
             // OnStart turns on the updater's logging before it starts the scheduler.
             Assert.Contains("/set loglevel Error|Debug|Trace", WaitForRun("/set loglevel"));
             string pid = File.ReadAllText(lockFile).Trim();
-            Process.Start("kill", pid).WaitForExit();
+            // mono-service catches SIGTERM (bit 14 of SigCgt) only once OnStart has returned.
+            Func<bool> started = () => (Convert.ToUInt64(File.ReadAllLines($"/proc/{pid}/status")
+                .First(l => l.StartsWith("SigCgt:")).Substring(7).Trim(), 16) & (1UL << 14)) != 0;
+            try
+            {
+                for (int i = 0; i < 150 && !started(); i++)
+                    Thread.Sleep(100);
+            }
+            finally { Process.Start("kill", pid).WaitForExit(); }
             for (int i = 0; i < 150 && Directory.Exists("/proc/" + pid); i++)
                 Thread.Sleep(100);
             Assert.False(Directory.Exists("/proc/" + pid), "the service did not stop");
@@ -181,12 +193,18 @@ namespace UpdateServiceTests
         {
             public readonly List<string> Messages = new List<string>();
             public readonly ManualResetEventSlim Ended = new ManualResetEventSlim();
+            public int Running;
 
             public void LogEvent(string message, EventLogEntryType eventLogEntryType)
             {
                 lock (Messages) Messages.Add(message);
+                if (message.StartsWith("Update check started"))
+                    Interlocked.Increment(ref Running);
                 if (message.StartsWith("Update check complete") || message.StartsWith("Update check aborted") || message.StartsWith("Encountered error"))
+                {
+                    Interlocked.Decrement(ref Running);
                     Ended.Set();
+                }
             }
         }
     }
