@@ -3,17 +3,23 @@ Imports System.Net
 
 ' The PIN pad plug-in (BRANENOR) through requests; the pad is the IPADLib stand-in.
 Public Class PadTests
-    ' Opens the pad and runs the command in one request (each request has its own plug-in unless a
-    ' thread is named); returns the command's result as the log records it.
+    ' Opens the pad and runs the command in one request, on a thread of its own so that no plug-in
+    ' another request has not yet let go of is shared; returns the command's result once logged.
     Private Function Run(Cmd As String, Optional More As String = "") As String
-        Ask("cmd1=" & WebUtility.UrlEncode(Cmd.Split("|"c)(0) & "|OPEN") & "&cmd2=" & WebUtility.UrlEncode(Cmd) & More)
+        Dim Name As String = "; Command:" & Cmd.Split("|"c)(1) & "; "
+        Port()
+        Dim Before As Integer = Split(LogText(), Name).Length
+        Ask("cmd1=" & WebUtility.UrlEncode(Cmd.Split("|"c)(0) & "|OPEN") & "&cmd2=" & WebUtility.UrlEncode(Cmd) & More & "&thread=" & Guid.NewGuid.ToString("N"))
+        For i As Integer = 1 To 50
+            If Split(LogText(), Name).Length > Before Then Exit For
+            Threading.Thread.Sleep(100)
+        Next
         Return Last(Cmd.Split("|"c)(1))
     End Function
 
     Private Function Last(Cmd As String) As String
-        Dim Name As String = "; Command:" & Cmd & "; "
         Dim Log As String = LogText()
-        Log = Log.Substring(Log.LastIndexOf(Name))
+        Log = Log.Substring(Log.LastIndexOf("; Command:" & Cmd & "; "))
         Log = Log.Substring(Log.IndexOf("Result:") + 7)
         Return Log.Split({vbCr, vbLf}, StringSplitOptions.None)(0)
     End Function
