@@ -33,13 +33,13 @@ Public Class M2Sys
 
             ' Any exception in the constructor is reported with this one fixed message, including
             ' one thrown from InitializeComponent or ShowDialog.
-            MainClassObj.LogItMsg(1, 1, "(5-0001) Error creating Object for M2Sys.  The VIC exe must be run for M2sys Biometrics.")
+            MainClassObj.LogItMsg(1, "(5-0001) Error creating Object for M2Sys.  The VIC exe must be run for M2sys Biometrics.")
         End Try
     End Sub
 
     Public Sub LDataArrivedEvent(Sender As Object, e As EventArgs)
         Try
-            MainClassObj.ProcessDataArrived(DataArrivedStr)
+            MainClassObj.ProcessDataArrived(DataArrivedStr, Nothing)
         Catch ex As Exception
             MainClassObj.LogItMsg(1, "5-0002", ex)
         End Try
