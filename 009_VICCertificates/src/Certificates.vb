@@ -92,16 +92,15 @@ Public Class Certificates : Implements IDisposable
                     Catch ex As Exception
                         MainClassObj.LogItMsg(1, "1-0008", ex)
                     End Try
-                    pOut = "OK"
                 Case "IMPORTPFX"
                     Try
                         Dim certs = New X509Certificate2Collection()
                         Dim CertBlob() As Byte = Nothing
                         Dim Ports() As String = Nothing
-                        ' Ports is a comma list. When it is DBNull, the two ports come from app
-                        ' settings. Integer.Parse throws if a setting is missing or not numeric,
+                        ' Ports is a comma list. When it is DBNull or not given, the two ports come
+                        ' from app settings. Integer.Parse throws if a setting is missing or not numeric,
                         ' and the catch then returns "Error - " plus the message.
-                        If IsDBNull(Params(1)("VarChar")) = False Then
+                        If Params.Count > 1 AndAlso IsDBNull(Params(1)("VarChar")) = False Then
                             Ports = Params(1)("VarChar").Split(",")
                         Else
                             Ports = New String(1) {}
@@ -142,6 +141,7 @@ Public Class Certificates : Implements IDisposable
                         ' holds the binding.
                         For Each cert As X509Certificate2 In certs
                             pStore.Add(cert)
+                            CertificateCreator.KeepPrivateKey(cert.Thumbprint, cert.PrivateKey) 'Mono ignores PersistKeySet.
                             For i As Integer = 0 To Ports.Length - 1
                                 ' netsh will not add a binding for an ipport that already has one,
                                 ' so the old one is removed first. The delete fails harmlessly
