@@ -83,7 +83,7 @@ Public Class Imaging
 
                     Suspended = True
                     DisableEventTimer()
-                    Dim SuspendPic As Image = Image.FromFile("misc\suspend.bmp")
+                    Dim SuspendPic As Image = Image.FromFile("misc/suspend.bmp")
                     MainClassObj.DisplayCameraImage("CameraImage", SuspendPic)
                     CmdResultMsg = "OK"
                 Catch ex As Exception
@@ -158,7 +158,7 @@ Public Class Imaging
                 Try
                     If Params(0).Item("VarChar") = "" Then
                         'Pick a random file for the picture to be stored in
-                        ImageFileName = ReplaceEnviromentVars("%temp%\" & Guid.NewGuid().ToString & ".jpg")
+                        ImageFileName = ReplaceEnviromentVars("%temp%/" & Guid.NewGuid().ToString & ".jpg")
                         MainClassObj.LogitMsg(1, "ImageFilename passed is Blank or Unknown, Using Filename:" & ImageFileName)
                     Else
                         ImageFileName = (ReplaceEnviromentVars(Params(0).Item("VarChar")))
@@ -335,9 +335,9 @@ Public Class Imaging
                             Dim jpegImg As Byte() = Nothing
                             imgFrame.ToBitmap.Save(MS, System.Drawing.Imaging.ImageFormat.Jpeg)
                             jpegImg = MS.ToArray()
-                            imageBuff = Text.Encoding.UTF8.GetBytes("--myboundary" + vbCrLf + "Content-Type: image/jpeg" + vbCrLf + "Content-Length: " & jpegImg.Length & vbCrLf & vbCrLf)
-                            boundaryBuff = Text.Encoding.UTF8.GetBytes(vbCrLf)
-                            Dim block As Byte() = New Byte(imageBuff.Length + jpegImg.Length + boundaryBuff.Length) {}
+                            imageBuff = Encoding.UTF8.GetBytes("--myboundary" + vbCrLf + "Content-Type: image/jpeg" + vbCrLf + "Content-Length: " & jpegImg.Length & vbCrLf & vbCrLf)
+                            boundaryBuff = Encoding.UTF8.GetBytes(vbCrLf)
+                            Dim block As Byte() = New Byte(imageBuff.Length + jpegImg.Length + boundaryBuff.Length - 1) {}
                             Buffer.BlockCopy(imageBuff, 0, block, 0, imageBuff.Length)
                             Buffer.BlockCopy(jpegImg, 0, block, imageBuff.Length, jpegImg.Length)
                             Buffer.BlockCopy(boundaryBuff, 0, block, imageBuff.Length + jpegImg.Length, boundaryBuff.Length)
