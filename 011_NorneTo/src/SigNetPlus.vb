@@ -51,7 +51,7 @@ Public Class SigNetPlus
 			MainClassObj.LogitMsg(3, "New SigPlusNet Class Created")
 			ShowDialog()
 		Catch ex As Exception
-			MainClassObj.LogItMsg(1, 1, "(6-0037) Error creating Object for Topaz.  The VIC exe must be run for the Topaz Signature Capture.")
+			MainClassObj.LogItMsg(1, "(6-0037) Error creating Object for Topaz.  The VIC exe must be run for the Topaz Signature Capture.")
 		End Try
 	End Sub
 	Public Sub BuildTxtTable()
@@ -189,7 +189,7 @@ Public Class SigNetPlus
 		End While
 		If Not IsNothing(SigPlus) Then
 			If SigPlus.TabletConnectQuery() Then
-				SubSessionRAS = MainClassObj.LastRoutineRun.replace("Finalize", "")
+				SubSessionRAS = (MainClassObj.LastRoutineRun & "").replace("Finalize", "")
 				Select Case Cmd.ToUpper
 					' Params(0) is the document file and Params(1) the signature base name (".sig"
 					' is appended). The unencrypted .sig is imported, keyed with the document's
@@ -606,9 +606,9 @@ Public Class SigNetPlus
 	Private Shared Function TempFilePath(ByVal FileName As String) As String
 		Dim TempBase As String = System.IO.Path.GetFullPath(Environment.GetEnvironmentVariable("temp") & "\")
 		Dim FullPath As String = System.IO.Path.GetFullPath(Environment.GetEnvironmentVariable("temp") & "\" & FileName)
-		' The prefix test needs the trailing backslash. Without it, a temp folder "C:\T" would
+		' The prefix test needs the trailing separator. Without it, a temp folder "C:\T" would
 		' also accept "C:\T2\x.sig".
-		If Not TempBase.EndsWith("\") Then TempBase &= "\"
+		If Not TempBase.EndsWith(System.IO.Path.DirectorySeparatorChar) Then TempBase &= System.IO.Path.DirectorySeparatorChar
 		If Not FullPath.StartsWith(TempBase, StringComparison.OrdinalIgnoreCase) Then
 			Throw New System.UnauthorizedAccessException("File name must refer to a file in the temp folder.")
 		End If
