@@ -94,9 +94,11 @@ Public Class CertificateCreator
 
     ''' <summary>
     ''' Keeps a private key in Mono's machine key store under the thumbprint of its certificate, as
-    ''' X509KeyStorageFlags.MachineKeySet Or PersistKeySet do on Windows (Mono ignores them).
+    ''' X509KeyStorageFlags.MachineKeySet Or PersistKeySet do on Windows (Mono ignores them). A
+    ''' certificate without a key (a CA certificate in a PFX) has nothing to keep.
     ''' </summary>
     Friend Shared Sub KeepPrivateKey(ByVal Thumbprint As String, ByVal Key As RSA)
+        If IsNothing(Key) Then Return
         Dim Params As New CspParameters
         Params.KeyContainerName = Thumbprint
         Params.Flags = CspProviderFlags.UseMachineKeyStore

@@ -169,6 +169,7 @@ Public Class CertificatesTests
             Assert.Equal(Thumbprint, BoundTo(PortB))
         Finally
             Forget(Thumbprint, PortB)
+            IO.Directory.Delete(Folder, True)
         End Try
     End Sub
 
