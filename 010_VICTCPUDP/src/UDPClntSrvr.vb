@@ -201,7 +201,7 @@ Public Class UDPClntSrvr
                         Else
                             ' The result is the tag in Params(3), then a Bell, then the reply text
                             ' cut at the first NUL.
-                            myStr = Params(3)("VarChar") & ControlChars.Bell & (Encoding.UTF8.GetString(tempbuf).Split(Chr(0))(0))
+                            myStr = Params(3)("VarChar") & Chr(7) & (Encoding.UTF8.GetString(tempbuf).Split(Chr(0))(0))
                         End If
                     Else
                         myStr = System.Text.Encoding.ASCII.GetString(tempbuf, 0, tempbuf.Length)
@@ -215,7 +215,10 @@ Public Class UDPClntSrvr
                         ' Only one receiver is kept. A later STARTUDP, even with another port,
                         ' only logs.
                         Me.UDPReceiver = New UdpClient(CInt(Params(0)("VarChar")))
-                        Me.UDPReceiver.AllowNatTraversal(True)
+                        Try
+                            Me.UDPReceiver.AllowNatTraversal(True)
+                        Catch ex As SocketException 'The protection level is Windows' own; elsewhere the receiver runs without it.
+                        End Try
                         Me.UDPReceiver.BeginReceive(New AsyncCallback(AddressOf UDPDataArrived), Me)
                         Me.MainClassObj.LogitMsg(3, "Startup of UDP for Localhost on PORT " & Params(0)("VarChar"))
                     Else

@@ -1,0 +1,79 @@
+Imports System.Net
+Imports System.Net.Sockets
+Imports System.Text
+
+' The TCPUDP plug-in through a request (HTTP, MainClass, CmdsClass).
+Public Class TCPUDPTests
+    Private Shared Function Cmd(N As Integer, Text As String) As String
+        Return "&cmd" & N & "=" & WebUtility.UrlEncode(Text)
+    End Function
+
+    <Fact>
+    Public Sub DatagramOnAStartedPortAnswersTheLongPoll()
+        Ask(Cmd(1, "TCPUDP|STARTUDP|49731"))
+        Dim Poll = Threading.Tasks.Task.Run(Function() Ask("thread=LP1&subscribe=" & WebUtility.UrlEncode("DataArrived||10000")))
+        Threading.Thread.Sleep(1000)
+        Using Sender As New UdpClient
+            Sender.Send(Encoding.ASCII.GetBytes("hello"), 5, "127.0.0.1", 49731)
+        End Using
+        Dim Answer As String = Poll.Result
+        Assert.Contains("""location"":""" & Environment.MachineName & ":127.0.0.1"",""dataarrivedtype"":""udpdata"",""dataarrived"":""hello""", Answer)
+        Assert.Contains("ProcessingData, Data Arrived", LogText())
+    End Sub
+
+    <Fact>
+    Public Sub LongPollWithNoDataEndsInTimeout()
+        Assert.Equal("cb({""action"":""timeout""});", Ask("thread=LP2&subscribe=" & WebUtility.UrlEncode("DataArrived|nosuchdevice|500")))
+    End Sub
+
+    <Fact>
+    Public Sub SendUDPDataSendsEachParameterAsADatagram()
+        Using Receiver As New UdpClient(49732)
+            Ask(Cmd(1, "TCPUDP|SENDUDPDATA|127.0.0.1|49732|first|second"))
+            Dim From As New IPEndPoint(IPAddress.Any, 0)
+            Assert.Equal("first", Encoding.ASCII.GetString(Receiver.Receive(From)))
+            Assert.Equal("second", Encoding.ASCII.GetString(Receiver.Receive(From)))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub SendTCPAsyncReplacesBytesAndTagsTheReply()
+        Dim Server As New TcpListener(IPAddress.Loopback, 49733)
+        Server.Start()
+        Dim Serve = Threading.Tasks.Task.Run(Function()
+                                                 Using Client = Server.AcceptTcpClient()
+                                                     Dim Buf(99) As Byte
+                                                     Dim Got As Integer = Client.GetStream.Read(Buf, 0, 100)
+                                                     Client.GetStream.Write(Encoding.ASCII.GetBytes("ACK"), 0, 3)
+                                                     Return Buf.Take(Got).ToArray
+                                                 End Using
+                                             End Function)
+        Ask("thread=TCP1" & Cmd(1, "TCPUDP|SENDTCPASYNC|127.0.0.1|49733|AXB|tag|2000|2000|64|unused|X=1,2"))
+        Server.Stop()
+        Assert.Equal(New Byte() {65, 1, 2, 66, 0}, Serve.Result)
+        Assert.Matches("Command:SENDTCPASYNC;[^\r\n]*Result:tag" & Chr(7) & "ACK", LogText())
+    End Sub
+
+    <Fact>
+    Public Sub StartTCPThenSendTCPAndClose()
+        Dim Server As New TcpListener(IPAddress.Loopback, 49734)
+        Server.Start()
+        Dim Serve = Threading.Tasks.Task.Run(Function()
+                                                 Using Client = Server.AcceptTcpClient()
+                                                     Dim Buf(99) As Byte
+                                                     Return Encoding.ASCII.GetString(Buf, 0, Client.GetStream.Read(Buf, 0, 100))
+                                                 End Using
+                                             End Function)
+        Assert.Equal("cb({""success"":true});", Ask("thread=TCP2" & Cmd(1, "TCPUDP|STARTTCP|127.0.0.1|49734|64") & Cmd(2, "TCPUDP|SENDTCP|127.0.0.1|49734|ping") &
+                                                      Cmd(3, "TCPUDP|PAUSE|10") & Cmd(4, "TCPUDP|TCPCLOSE")))
+        Server.Stop()
+        Assert.Equal("ping", Serve.Result)
+        Assert.Matches("Command:TCPCLOSE;[^\r\n]*Result:OK", LogText())
+    End Sub
+
+    <Fact>
+    Public Sub BadPortGivesTheErrorText()
+        Ask(Cmd(1, "TCPUDP|STARTUDP|notaport"))
+        Assert.Matches("Command:STARTUDP;[^\r\n]*Result:\(2-0005\)", LogText())
+    End Sub
+End Class
