@@ -29,13 +29,15 @@ Public Class _WelneMex
     Public VICSubSessionID As String
     ''' <summary>
     ''' Built once per instance from the exe's product version; version 2.0.1 gives "update=2.0.1".
+    ''' Under mono-service the base directory has no closing separator, hence Path.Combine.
     ''' </summary>
     Public ClickOnceParameters As String() = New String() _
         {
             "update=" +
-            (FileVersionInfo.GetVersionInfo(AppDomain.CurrentDomain.BaseDirectory +
-                                            My.Application.Info.AssemblyName.ToString + ".exe").ProductVersion)
+            (FileVersionInfo.GetVersionInfo(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory,
+                                            My.Application.Info.AssemblyName.ToString + ".exe")).ProductVersion)
         }
+    Public cOc As Short = 1 'Number of Click Once Parameters: the startup MainClass takes ClickOnceParameters like the program's
     Public ServiceMode As Int16 = 1
     Public PrinterList As String = ""
     Public FormClosingB As Boolean
