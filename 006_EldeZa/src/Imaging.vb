@@ -55,6 +55,7 @@ Public Class Imaging
                 IncomingPic = Image.FromFile(Params(0).Item("VarChar"))
                 ProcessFrame(IncomingPic, Nothing)
                 MainClassObj.DisplayCameraImage("CapturedImage", IncomingPic)
+                CmdResultMsg = "OK"
             Case "STREAM"
                 Try
                     StreamCodec = Params(0).Item("VarChar")
@@ -65,7 +66,7 @@ Public Class Imaging
                     response.StatusDescription = "OK"
                     response.ContentType = "multipart/x-mixed-replace;boundary=--myboundary"
 
-                    LoadCapture(False)
+                    If LoadCapture(False) = "OK" Then MainClassObj.HTMLReturned = True
 
                     CmdResultMsg = "OK"
                 Catch ex As Exception
@@ -323,7 +324,7 @@ Public Class Imaging
 
 
                 Case "PREVIEW"
-                    MainClassObj.DisplayCameraImage("CameraImage", proc.ToBitmap)
+                    If Not Suspended Then MainClassObj.DisplayCameraImage("CameraImage", proc.ToBitmap)
 
                 Case "STREAM"
                     Select Case StreamCodec.ToUpper
