@@ -324,7 +324,7 @@ Public Class Imaging
 
 
                 Case "PREVIEW"
-                    If Not Suspended Then MainClassObj.DisplayCameraImage("CameraImage", proc.ToBitmap)
+                    MainClassObj.DisplayCameraImage("CameraImage", proc.ToBitmap)
 
                 Case "STREAM"
                     Select Case StreamCodec.ToUpper
