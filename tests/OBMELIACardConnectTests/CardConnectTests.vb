@@ -7,6 +7,8 @@ Public Class CardConnectTests
         File.WriteAllText(IniFile, "[pad]" & vbLf & "; the idle screen" & vbLf & "DefaultPrompt = Welcome to the shop" & vbLf)
     End Sub
 
+    Private Shared Runs As Integer
+
     ' Runs the commands after LOADINIFILE and CONNECT in one request, the pad file holding Pad.
     Private Sub Run(Pad As String, ParamArray Commands() As String)
         File.WriteAllText(Path.Combine(DeviceDir(), "ccpanpad.txt"), Pad)
@@ -14,7 +16,21 @@ Public Class CardConnectTests
         For i = 0 To Commands.Length - 1
             Query &= "&cmd" & (i + 3) & "=" & WebUtility.UrlEncode(Commands(i))
         Next
-        Ask(Query)
+        AskAndWait(Query, Commands.Length + 2)
+    End Sub
+
+    ' Each request runs under a thread of its own: a plug-in object of an earlier request that is
+    ' not yet disposed is then not found (its disposal would disconnect the pad). The log is
+    ' written on the window's thread, so this waits for the request's lines.
+    Private Sub AskAndWait(Query As String, Count As Integer)
+        Port() 'The window, and its log, are made with the listener.
+        Runs += 1
+        Count += Regex.Matches(LogText(), "Target:CARDCONNECT; Command:").Count
+        Ask("thread=CardConnect" & Runs & "&" & Query)
+        Dim Watch As Stopwatch = Stopwatch.StartNew
+        Do While Regex.Matches(LogText(), "Target:CARDCONNECT; Command:").Count < Count And Watch.ElapsedMilliseconds < 5000
+            Threading.Thread.Sleep(50)
+        Loop
     End Sub
 
     ' The result the log shows for the last run of this command.
@@ -37,8 +53,7 @@ Public Class CardConnectTests
 
     <Fact>
     Public Sub ConnectWithoutLoadIniFileIsAnError()
-        ' A thread of its own, so that no pad object of an earlier request is found.
-        Ask("thread=NoSettings&cmd1=" & WebUtility.UrlEncode("CARDCONNECT|CONNECT"))
+        AskAndWait("cmd1=" & WebUtility.UrlEncode("CARDCONNECT|CONNECT"), 1)
         Assert.Equal("Error", Result("CONNECT"))
     End Sub
 
