@@ -54,6 +54,7 @@ Namespace Global.Progress.Open4GL.Proxy
             Values(Index) = Value
         End Sub
         Public Function GetOutputParameter(Index As Integer) As Object
+            If IsNothing(Outputs(Index)) Then Throw New Open4GLException("Output parameter " & Index & " is not available: the procedure did not run.")
             Return Outputs(Index)
         End Function
     End Class
@@ -93,6 +94,7 @@ Namespace Global.Progress.Open4GL.Proxy
 
         Public Sub New(Connection As Connection, AppServiceName As String)
             Conn = Connection
+            If Not isSessionAvailable Then Throw New Open4GLException("Communications failure: the AppServer at " & Conn.Folder & " cannot be reached. (7175)")
         End Sub
 
         ' Parameters 0 and 1 (session, sub-session) come back kept, or new when empty; the session

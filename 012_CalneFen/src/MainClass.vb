@@ -1070,7 +1070,7 @@ Partial Public Class MainClass
                         Row.Delete()
                     Next
                     If CmdStr.ToLower = "subscribe" Then
-                        EventSubscriptions.Rows.Add(Parts(0), If(Parts.Length > 1, Parts(1), ""), SessionID, SubSessionID, Me)
+                        EventSubscriptions.Rows.Add(Parts(0), If(Parts.Length > 1, Parts(1), ""), SessionID & "", SubSessionID & "", Me)
                         RepeatRequest = Nothing
                         If Parts.Length > 2 Then LongPollingTimer.Change(CInt(Parts(2)), -1)
                     Else
@@ -1371,8 +1371,8 @@ Partial Public Class MainClass
         Else
             objCameraImage = UIThread.CapturedImage
         End If
-        If objCameraImage.InvokeRequired Then
-            objCameraImage.invoke(New FitImageToPicBoxDel(AddressOf FitImageToPicBox), New Object() {objCameraImage, FaceDisplay})
+        If UIThread.InvokeRequired Then
+            UIThread.invoke(New FitImageToPicBoxDel(AddressOf FitImageToPicBox), New Object() {objCameraImage, FaceDisplay})
         Else
             FitImageToPicBox(objCameraImage, FaceDisplay)
         End If
@@ -1405,14 +1405,14 @@ Partial Public Class MainClass
             If wRatio > 1 Or hRatio > 1 Then
                 If wRatio > hRatio Then ratio = wRatio Else ratio = hRatio
                 BMP2 = New System.Drawing.Bitmap(CInt(bmp.Width / ratio), CInt(bmp.Height / ratio))
-                BMP2.SetResolution(bmp.HorizontalResolution, bmp.VerticalResolution)
+                If bmp.HorizontalResolution > 0 Then BMP2.SetResolution(bmp.HorizontalResolution, bmp.VerticalResolution)
                 g = Drawing.Graphics.FromImage(BMP2)
                 g.InterpolationMode = Drawing2D.InterpolationMode.HighQualityBicubic
                 g.DrawImage(bmp, New Rectangle(0, 0, bmp.Width / ratio, bmp.Height / ratio), 0, 0, bmp.Width, bmp.Height, GraphicsUnit.Pixel)
                 g.Dispose()
             Else
                 BMP2 = New System.Drawing.Bitmap(bmp.Width, bmp.Height)
-                BMP2.SetResolution(bmp.HorizontalResolution, bmp.VerticalResolution)
+                If bmp.HorizontalResolution > 0 Then BMP2.SetResolution(bmp.HorizontalResolution, bmp.VerticalResolution)
                 g = Drawing.Graphics.FromImage(BMP2)
                 g.InterpolationMode = Drawing2D.InterpolationMode.HighQualityBicubic
                 g.DrawImage(bmp, New Rectangle(0, 0, bmp.Width, bmp.Height), 0, 0, bmp.Width, bmp.Height, GraphicsUnit.Pixel)

@@ -43,7 +43,7 @@ Public Module MainModule
 
 
   Public Sub SetFrm(ByVal iMainFrm As Object)
-    MainFrm = CType(iMainFrm, _VicMainFrm)
+    MainFrm = TryCast(iMainFrm, _VicMainFrm) 'The service (WelneMex) has no window: MainFrm stays Nothing.
   End Sub
 
   ''' <summary>
@@ -103,7 +103,7 @@ Public Module MainModule
 
     ' Off the UI thread the whole call is queued again on it, so masking and the stamp are worked
     ' out again there.
-    If MainFrm.LogMsg.InvokeRequired Then
+    If Not IsNothing(MainFrm) AndAlso MainFrm.LogMsg.InvokeRequired Then
       MainFrm.LogMsg.BeginInvoke(New LogItMsgDel(AddressOf LogItMsgCallBack), i, t)
 
     Else

@@ -28,6 +28,7 @@ Public Class _VicMainFrm
     ''' End stops the whole process, including the listener, as soon as the form has closed.
     ''' </summary>
     Private Sub _VicMainFrm_FormClosed(sender As Object, e As FormClosedEventArgs) Handles Me.FormClosed
+        HTTPListener.Dispose() 'Saves the sessions for the next start.
         End
     End Sub
     Private Sub SystemEvents_SessionSwitch(sender As Object, e As SessionSwitchEventArgs)

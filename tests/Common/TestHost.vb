@@ -11,11 +11,26 @@ Public Module TestHost
     Public Function Port() As Integer
         SyncLock GetType(TestHost)
             If IsNothing(Frm) Then
-                Frm = New _VicMainFrm
-                MainModule.SetFrm(Frm)
-                Frm.UIThread = Frm
-                Frm.HTTPListener = New CalneFen.HTTP(Frm)
-                Frm.HTTPListener.StartHTTPListener("http://*:" & ListenPort & "/", False)
+                ' The window lives on its own thread with its message loop, as in the program.
+                Dim Ready As New Threading.ManualResetEvent(False)
+                Dim UI As New Threading.Thread(Sub()
+                                                   Frm = New _VicMainFrm
+                                                   MainModule.SetFrm(Frm)
+                                                   Frm.UIThread = Frm
+                                                   Frm.HTTPListener = New CalneFen.HTTP(Frm)
+                                                   Frm.HTTPListener.StartHTTPListener("http://*:" & ListenPort & "/", False)
+                                                   Frm.Show()
+                                                   Ready.Set()
+                                                   Windows.Forms.Application.Run()
+                                               End Sub)
+                UI.IsBackground = True
+                UI.SetApartmentState(Threading.ApartmentState.STA)
+                UI.Start()
+                Ready.WaitOne(20000)
+                ' Shown, as with hideexe=No: showing or hiding the window makes its handle anew
+                ' under Mono, and what is sent to it meanwhile is lost.
+                Ask("hideexe=No")
+                Threading.Thread.Sleep(500)
             End If
             Return ListenPort
         End SyncLock
@@ -34,10 +49,10 @@ Public Module TestHost
     End Function
 
     ''' <summary>
-    ''' The text of the window's log.
+    ''' The text of the window's log, once the lines already sent to it are in.
     ''' </summary>
     Public Function LogText() As String
-        Return Frm.LogMsg.Text
+        Return Frm.Invoke(New Func(Of String)(Function() Frm.LogMsg.Text))
     End Function
 
     ''' <summary>

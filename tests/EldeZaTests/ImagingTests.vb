@@ -4,31 +4,9 @@ Imports System.Net
 Imports System.Threading
 
 ' The camera (IMAGING) through requests, each test with its own thread name (its own Imaging).
-' The window runs on its own thread, as in the program, so that frames reach it by Invoke.
 ' The camera is camera.jpg in VIC_DEVICE_DIR; a test takes it away at its end, which stops the
 ' frames of every running capture.
 Public Class ImagingTests
-    Private Shared ReadOnly WindowShown As Boolean = ShowWindow()
-
-    Private Shared Function ShowWindow() As Boolean
-        Dim Ready As New ManualResetEvent(False)
-        Dim UI As New Thread(Sub()
-                                 Port()
-                                 Frm.Show()
-                                 Ready.Set()
-                                 Windows.Forms.Application.Run()
-                             End Sub)
-        UI.IsBackground = True
-        UI.SetApartmentState(ApartmentState.STA)
-        UI.Start()
-        Ready.WaitOne(20000)
-        ' Shown, as with hideexe=No: showing or hiding the window again makes its handle anew
-        ' under Mono, and a frame sent to it meanwhile is lost.
-        Ask("hideexe=No")
-        Thread.Sleep(500)
-        Return True
-    End Function
-
     Private Function CameraFile() As String
         Return Path.Combine(DeviceDir, "camera.jpg")
     End Function

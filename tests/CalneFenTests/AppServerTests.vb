@@ -1,0 +1,64 @@
+Imports System.IO
+Imports System.Net
+
+' Routine requests through the AppServer (stand-in: a folder of routine files).
+Public Class AppServerTests
+    Private Shared Function RoutineFolder(Name As String) As String
+        Dim Folder As String = Path.Combine(Path.GetTempPath, Name)
+        Directory.CreateDirectory(Folder)
+        File.WriteAllText(Path.Combine(Folder, "Greet.xml"),
+            "<Cmds>" &
+            "<vicCmd><Identifier>1</Identifier><SessionID>R</SessionID><SubSessionID /><cOrder>1</cOrder><CmdGroup>Main</CmdGroup><CmdProcessed>false</CmdProcessed><Target>ERRORMESSAGE</Target><Cmd>LOGONLY</Cmd><CmdResultMsg>OK</CmdResultMsg></vicCmd>" &
+            "<vicCmd><Identifier>2</Identifier><SessionID>R</SessionID><SubSessionID /><cOrder>2</cOrder><CmdGroup>Main</CmdGroup><CmdProcessed>false</CmdProcessed><Target>ERRORMESSAGE</Target><Cmd>LOGONLY</Cmd></vicCmd>" &
+            "<vicCmd><Identifier>3</Identifier><SessionID>R</SessionID><SubSessionID /><cOrder>3</cOrder><CmdGroup>Main</CmdGroup><CmdProcessed>true</CmdProcessed><Target>FinalResponse</Target><Cmd>JSON</Cmd><CmdResultMsg>&lt;ajaxcallback&gt;({""greeted"":true});</CmdResultMsg></vicCmd>" &
+            "<Params><Identifier>1</Identifier><SessionID>R</SessionID><SubSessionID /><pOrder>1</pOrder><VarChar>first from " & Name & "</VarChar></Params>" &
+            "<Params><Identifier>2</Identifier><SessionID>R</SessionID><SubSessionID /><pOrder>1</pOrder><VarChar>second from " & Name & "</VarChar></Params>" &
+            "</Cmds>")
+        Return Folder
+    End Function
+
+    ' The first request of a page names an empty session; later ones go on in the one the server gave.
+    Private Shared Function RunGreet(Folder As String, Optional Session As String = "session=&") As String
+        Return Ask(Session & "appserver=" & WebUtility.UrlEncode(Folder) & "&cmd1=" & WebUtility.UrlEncode("|Greet"))
+    End Function
+
+    <Fact>
+    Public Sub RoutineCommandsRunAndItsAnswerAndSessionAreKept()
+        Assert.Equal("cb({""greeted"":true});", RunGreet(RoutineFolder("routines-ok")))
+        Assert.Contains("first from routines-ok", LogText())
+        Assert.Contains("second from routines-ok", LogText())
+        Dim Session As String = Frm.VICSessionID
+        Assert.False(String.IsNullOrEmpty(Session))
+        RunGreet(RoutineFolder("routines-ok"))
+        Assert.Equal(Session, Frm.VICSessionID)
+    End Sub
+
+    <Fact>
+    Public Sub ServerThatCannotBeReachedAnswersFalse()
+        Assert.Equal("cb({""success"":false});", RunGreet("/nonexistent/routines"))
+        Assert.Contains("Communications failure", LogText())
+    End Sub
+
+    <Fact>
+    Public Sub ServerThatGoesAwayIsGivenUp()
+        Dim Folder As String = RoutineFolder("routines-gone")
+        RunGreet(Folder, "session=gone&")
+        Directory.Delete(Folder, True)
+        RunGreet(Folder, "session=gone&")
+        Assert.Contains("Attempting reconnection to the appserver", LogText())
+        Assert.Contains("*NOT* Connected to App Server...", LogText())
+    End Sub
+
+    ' The code retries a failed run for 120 seconds before it gives up.
+    <Fact>
+    Public Sub MissingRoutineIsRetriedForTheCodesWindowThenAnswersFalse()
+        Dim Request = CType(WebRequest.Create("http://localhost:" & Port() & "/app/?callback=cb&session=&appserver=" &
+                                              WebUtility.UrlEncode(RoutineFolder("routines-missing")) & "&cmd1=" & WebUtility.UrlEncode("|NoSuchRoutine")), HttpWebRequest)
+        Request.Timeout = 180000
+        Using Answer As New StreamReader(Request.GetResponse.GetResponseStream)
+            Assert.Equal("cb({""success"":false});", Answer.ReadToEnd)
+        End Using
+        Assert.Contains("""NoSuchRoutine"" was not found", LogText())
+        Assert.Contains("Cannot Connect To The Appserver after 120 Seconds", LogText())
+    End Sub
+End Class

@@ -1,0 +1,31 @@
+Imports System.Net
+
+' What a web page asks of the program over HTTP (MainClass.URLtoCMDorSetting and the HTTP tables).
+Public Class RequestTests
+    <Fact>
+    Public Sub SubscriptionForAnotherDeviceGetsOnlyTheTimeout()
+        Dim Poll = Threading.Tasks.Task.Run(Function() Ask("thread=LPX&subscribe=" & WebUtility.UrlEncode("DataArrived|elsewhere:1|1500")))
+        Threading.Thread.Sleep(500)
+        Dim Sender As New MainClass(Frm.HTTPListener, False, "")
+        Sender.ProcessDataArrivedNewProcess(Environment.MachineName & ":10.0.0.1" & vbBack & "payload" & vbBack & "UDPData")
+        Assert.Equal("cb({""action"":""timeout""});", Poll.Result)
+    End Sub
+
+    <Fact>
+    Public Sub DebugKeySetsTheLogLevel()
+        Ask("debug=1")
+        Assert.Equal("1", LogsLevel)
+        Ask("debug=3")
+        Assert.Equal("3", LogsLevel)
+    End Sub
+
+    <Fact>
+    Public Sub SessionsSavedOnQuitComeBackAtTheNextStart()
+        Dim Listener As New CalneFen.HTTP(Frm)
+        Listener.GetSessionTable.Rows.Add("S-saved", "/tmp/routines", Nothing, False)
+        Listener.Dispose()
+        Dim NextStart As New CalneFen.HTTP(Frm)
+        Assert.Equal("S-saved", NextStart.GetSessionTable.Rows(0)("SessionID"))
+        Assert.Contains("Rows imported from XML File:1", LogText())
+    End Sub
+End Class
