@@ -546,6 +546,13 @@ Public Class CmdsClass : Implements IDisposable
 
                     CmdResults = DLLObject.ProcessCmd(CmdRowView("Cmd"), CmdRowView("Identifier"), LocalCopyOfParamsTable)
 
+                Case "ROUTINE"  ' A data-arrived routine: it runs on the AppServer, which answers in its row.
+
+                    llRowFound = True
+                    MainClassObj.Routine = CmdRowView("Cmd")
+                    MainClassObj.SpawnAppServ()
+                    CmdResults = MainClassObj.vbvicCmdsDataSet.Tables(0).Select("Target = 'Routine'")(0)("CmdResultMsg")
+
                 Case "FINALRESPONSE"    ' The answer's JSON, from the command's parameter.
 
                     llRowFound = True

@@ -14,6 +14,8 @@ Public Class AppServerTests
             "<Params><Identifier>1</Identifier><SessionID>R</SessionID><SubSessionID /><pOrder>1</pOrder><VarChar>first from " & Name & "</VarChar></Params>" &
             "<Params><Identifier>2</Identifier><SessionID>R</SessionID><SubSessionID /><pOrder>1</pOrder><VarChar>second from " & Name & "</VarChar></Params>" &
             "</Cmds>")
+        File.WriteAllText(Path.Combine(Folder, "OnData.xml"),
+            "<Cmds><vicCmd><Identifier>1</Identifier><SessionID>R</SessionID><SubSessionID /><cOrder>1</cOrder><CmdGroup>Main</CmdGroup><CmdProcessed>true</CmdProcessed><Target>Routine</Target><Cmd>OnData</Cmd><CmdResultMsg>seen by " & Name & "</CmdResultMsg></vicCmd></Cmds>")
         Return Folder
     End Function
 
@@ -47,6 +49,16 @@ Public Class AppServerTests
         RunGreet(Folder, "session=gone&")
         Assert.Contains("Attempting reconnection to the appserver", LogText())
         Assert.Contains("*NOT* Connected to App Server...", LogText())
+    End Sub
+
+    <Fact>
+    Public Sub DataArrivingFromADeviceRunsItsRoutine()
+        RunGreet(RoutineFolder("routines-data"), "session=data&")
+        Ask("dataarrivedroutine=" & WebUtility.UrlEncode(Environment.MachineName & ":scale|OnData"))
+        Dim Device As New MainClass(Frm.HTTPListener, False, "")
+        Device.SessionID = "data"
+        Device.ProcessDataArrivedNewProcess("localhost:scale" & vbBack & "12.5" & vbBack & "Weight")
+        Assert.Matches("Target:Routine; Command:OnData;[^\r\n]*Result:seen by routines-data", LogText())
     End Sub
 
     ' The code retries a failed run for 120 seconds before it gives up.
