@@ -21,6 +21,7 @@ Public Class RequestTests
 
     <Fact>
     Public Sub SessionsSavedOnQuitComeBackAtTheNextStart()
+        Port()
         Dim Listener As New CalneFen.HTTP(Frm)
         Listener.GetSessionTable.Rows.Add("S-saved", "/tmp/routines", Nothing, False)
         Listener.Dispose()
