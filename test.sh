@@ -3,9 +3,6 @@
 set -euo pipefail
 cd "$(dirname "$0")"
 export VIC_RUN_DIR="${VIC_RUN_DIR:-$(mktemp -d /tmp/vic.XXXX)}"
-mkdir -p "$VIC_RUN_DIR/temp" "$VIC_RUN_DIR/windir" "$VIC_RUN_DIR/localappdata" "$VIC_RUN_DIR/events" "$VIC_RUN_DIR/devices"
-export MONO_IOMAP=all TEMP="$VIC_RUN_DIR/temp" temp="$VIC_RUN_DIR/temp" windir="$VIC_RUN_DIR/windir" \
-  LocalAppData="$VIC_RUN_DIR/localappdata" MONO_EVENTLOG_TYPE="local:$VIC_RUN_DIR/events" \
-  VIC_DEVICE_DIR="$VIC_RUN_DIR/devices" PATH="$PWD/stubs:$PATH"
+. ./vicenv.sh
 dotnet build Backend.sln
 xvfb-run -a dotnet test Backend.sln --no-build
