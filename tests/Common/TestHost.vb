@@ -11,14 +11,11 @@ Public Module TestHost
     Public Function Port() As Integer
         SyncLock GetType(TestHost)
             If IsNothing(Frm) Then
+#If WINDOW_THREAD Then
                 ' The window lives on its own thread with its message loop, as in the program.
                 Dim Ready As New Threading.ManualResetEvent(False)
                 Dim UI As New Threading.Thread(Sub()
-                                                   Frm = New _VicMainFrm
-                                                   MainModule.SetFrm(Frm)
-                                                   Frm.UIThread = Frm
-                                                   Frm.HTTPListener = New CalneFen.HTTP(Frm)
-                                                   Frm.HTTPListener.StartHTTPListener("http://*:" & ListenPort & "/", False)
+                                                   StartProgram()
                                                    Frm.Show()
                                                    Ready.Set()
                                                    Windows.Forms.Application.Run()
@@ -31,10 +28,23 @@ Public Module TestHost
                 ' under Mono, and what is sent to it meanwhile is lost.
                 Ask("hideexe=No")
                 Threading.Thread.Sleep(500)
+#Else
+                ' No window handle: the window is worked on by whichever thread calls it (Mono's
+                ' forms on several threads at once, as the form plug-ins make, can stall).
+                StartProgram()
+#End If
             End If
             Return ListenPort
         End SyncLock
     End Function
+
+    Private Sub StartProgram()
+        Frm = New _VicMainFrm
+        MainModule.SetFrm(Frm)
+        Frm.UIThread = Frm
+        Frm.HTTPListener = New CalneFen.HTTP(Frm)
+        Frm.HTTPListener.StartHTTPListener("http://*:" & ListenPort & "/", False)
+    End Sub
 
     ' Each test assembly runs in its own process; its port comes from its name.
     Private ReadOnly ListenPort As Integer = 49000 + (Math.Abs(Reflection.Assembly.GetExecutingAssembly.GetName.Name.GetHashCode) Mod 900)
@@ -52,7 +62,11 @@ Public Module TestHost
     ''' The text of the window's log, once the lines already sent to it are in.
     ''' </summary>
     Public Function LogText() As String
+#If WINDOW_THREAD Then
         Return Frm.Invoke(New Func(Of String)(Function() Frm.LogMsg.Text))
+#Else
+        Return Frm.LogMsg.Text
+#End If
     End Function
 
     ''' <summary>
