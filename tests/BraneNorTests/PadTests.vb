@@ -14,14 +14,7 @@ Public Class PadTests
             If Split(LogText(), Name).Length > Before Then Exit For
             Threading.Thread.Sleep(100)
         Next
-        Return Last(Cmd.Split("|"c)(1))
-    End Function
-
-    Private Function Last(Cmd As String) As String
-        Dim Log As String = LogText()
-        Log = Log.Substring(Log.LastIndexOf("; Command:" & Cmd & "; "))
-        Log = Log.Substring(Log.IndexOf("Result:") + 7)
-        Return Log.Split({vbCr, vbLf}, StringSplitOptions.None)(0)
+        Return LastResult(Cmd.Split("|"c)(1))
     End Function
 
     Private Sub Pad(ParamArray Lines() As String)
@@ -107,6 +100,6 @@ Public Class PadTests
     Public Sub ClosedPadRefusesCommands()
         Pad()
         Assert.Equal("0", Run("BRANENOR|CLOSE", "&cmd3=" & WebUtility.UrlEncode("BRANENOR|VERSION")))
-        Assert.Equal("IPAD not connected", Last("VERSION"))
+        Assert.Equal("IPAD not connected", LastResult("VERSION"))
     End Sub
 End Class

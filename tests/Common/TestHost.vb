@@ -70,6 +70,25 @@ Public Module TestHost
     End Function
 
     ''' <summary>
+    ''' The result the log shows for the last run of the command (its first line).
+    ''' </summary>
+    Public Function LastResult(Cmd As String) As String
+        Dim Found = Text.RegularExpressions.Regex.Matches(LogText(), "; Command:" & Cmd & "; Command Elapsed Time: [^;]*; Result:([^\r\n]*)")
+        Return Found(Found.Count - 1).Groups(1).Value
+    End Function
+
+    ''' <summary>
+    ''' Waits up to 20 seconds for what a device or the window does after the answer, then checks it.
+    ''' </summary>
+    Public Sub WaitFor(Check As Func(Of Boolean))
+        Dim Start As DateTime = Now
+        Do Until Check() Or Now.Subtract(Start).TotalSeconds > 20
+            Threading.Thread.Sleep(100)
+        Loop
+        Xunit.Assert.True(Check())
+    End Sub
+
+    ''' <summary>
     ''' A folder for the device files of the stand-ins (VIC_DEVICE_DIR), made when missing.
     ''' </summary>
     Public Function DeviceDir() As String

@@ -35,14 +35,6 @@ Public Class ImagingTests
         Return Ask(Query)
     End Function
 
-    Private Sub WaitFor(Check As Func(Of Boolean))
-        Dim Start As DateTime = Now
-        Do Until Check() Or Now.Subtract(Start).TotalSeconds > 10
-            Thread.Sleep(100)
-        Loop
-        Assert.True(Check())
-    End Sub
-
     ''' <summary>
     ''' True when the picture's center pixel is near the shade (JPEG changes it a little).
     ''' </summary>

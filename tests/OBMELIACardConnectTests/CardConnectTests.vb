@@ -33,12 +33,6 @@ Public Class CardConnectTests
         Loop
     End Sub
 
-    ' The result the log shows for the last run of this command.
-    Private Function Result(Cmd As String) As String
-        Dim Found As MatchCollection = Regex.Matches(LogText(), "Target:CARDCONNECT; Command:" & Cmd & "; Command Elapsed Time: [^;]*; Result:([^\r\n]*)")
-        Return Found(Found.Count - 1).Groups(1).Value
-    End Function
-
     Private Function Shown() As String
         Dim Lines() As String = File.ReadAllLines(Path.Combine(DeviceDir(), "ccpanpad-display.txt"))
         Return Lines(Lines.Length - 1)
@@ -47,78 +41,78 @@ Public Class CardConnectTests
     <Fact>
     Public Sub LoadIniFileAndConnectAnswerOK()
         Run("")
-        Assert.Equal("OK", Result("LOADINIFILE"))
-        Assert.Equal("OK", Result("CONNECT"))
+        Assert.Equal("OK", LastResult("LOADINIFILE"))
+        Assert.Equal("OK", LastResult("CONNECT"))
     End Sub
 
     <Fact>
     Public Sub ConnectWithoutLoadIniFileIsAnError()
         AskAndWait("cmd1=" & WebUtility.UrlEncode("CARDCONNECT|CONNECT"), 1)
-        Assert.Equal("Error", Result("CONNECT"))
+        Assert.Equal("Error", LastResult("CONNECT"))
     End Sub
 
     <Fact>
     Public Sub InitializeShowsTheDefaultPromptOfTheSettings()
         Run("", "CARDCONNECT|INITIALIZE")
-        Assert.Equal("OK", Result("INITIALIZE"))
+        Assert.Equal("OK", LastResult("INITIALIZE"))
         Assert.Equal("Welcome to the shop", Shown())
     End Sub
 
     <Fact>
     Public Sub PingFindsThePad()
         Run("", "CARDCONNECT|PING")
-        Assert.Equal("true", Result("PING"))
+        Assert.Equal("true", LastResult("PING"))
     End Sub
 
     <Fact>
     Public Sub GetTrackGivesTheSwipe()
         Run("swipe=;4111111111111111=2512101?", "CARDCONNECT|GETTRACK|Swipe card|false")
-        Assert.Equal("GetTrack" & Chr(7) & ";4111111111111111=2512101?", Result("GETTRACK"))
+        Assert.Equal("GetTrack" & Chr(7) & ";4111111111111111=2512101?", LastResult("GETTRACK"))
         Assert.Equal("Swipe card", Shown())
     End Sub
 
     <Fact>
     Public Sub GetTokenManualGivesATokenOfTheKeyedCard()
         Run("manual=4012888888881881", "CARDCONNECT|GETTOKEN|GETTRACK|MANUAL|Key card|true")
-        Assert.Matches("^GetToken" & Chr(7) & "token=9\d{15}&data=\*{12}1881" & vbTab & "GetTrack=4012888888881881$", Result("GETTOKEN"))
+        Assert.Matches("^GetToken" & Chr(7) & "token=9\d{15}&data=\*{12}1881" & vbTab & "GetTrack=4012888888881881$", LastResult("GETTOKEN"))
     End Sub
 
     <Fact>
     Public Sub GetPinGivesThePinBlock()
         Run("pin=1234", "CARDCONNECT|GETPIN|Enter PIN|4111111111111111")
-        Assert.Equal("GetPin" & Chr(7) & "041225EEEEEEEEEE", Result("GETPIN"))
+        Assert.Equal("GetPin" & Chr(7) & "041225EEEEEEEEEE", LastResult("GETPIN"))
     End Sub
 
     <Fact>
     Public Sub GetSignatureGivesTheSignature()
         Run("signature=10,10;20,25;30,12", "CARDCONNECT|GETSIGNATURE|Sign here|4111111111111111")
-        Assert.Equal("GETSIGNATURE" & Chr(7) & "10,10;20,25;30,12", Result("GETSIGNATURE"))
+        Assert.Equal("GETSIGNATURE" & Chr(7) & "10,10;20,25;30,12", LastResult("GETSIGNATURE"))
     End Sub
 
     <Fact>
     Public Sub GetConfirmationIsTrueWhenTheCustomerSaysYes()
         Run("confirm=yes", "CARDCONNECT|GETCONFIRMATION|Pay 12.50?")
-        Assert.Equal("true", Result("GETCONFIRMATION"))
+        Assert.Equal("true", LastResult("GETCONFIRMATION"))
     End Sub
 
     <Fact>
     Public Sub SendPromptShowsTheText()
         Run("", "CARDCONNECT|SENDPROMPT|Please wait")
-        Assert.Equal("OK", Result("SENDPROMPT"))
+        Assert.Equal("OK", LastResult("SENDPROMPT"))
         Assert.Equal("Please wait", Shown())
     End Sub
 
     <Fact>
     Public Sub CancelGoesBackToTheDefaultPrompt()
         Run("", "CARDCONNECT|SENDPROMPT|Please wait", "CARDCONNECT|CANCEL")
-        Assert.Equal("OK", Result("CANCEL"))
+        Assert.Equal("OK", LastResult("CANCEL"))
         Assert.Equal("Welcome to the shop", Shown())
     End Sub
 
     <Fact>
     Public Sub DisconnectLeavesThePadUnreachable()
         Run("", "CARDCONNECT|DISCONNECT", "CARDCONNECT|PING")
-        Assert.Equal("OK", Result("DISCONNECT"))
-        Assert.Equal("false", Result("PING"))
+        Assert.Equal("OK", LastResult("DISCONNECT"))
+        Assert.Equal("false", LastResult("PING"))
     End Sub
 End Class

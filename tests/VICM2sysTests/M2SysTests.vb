@@ -19,14 +19,6 @@ Public Class M2SysTests
         Return Ask(Query)
     End Function
 
-    Private Sub WaitFor(Check As Func(Of Boolean))
-        Dim Start As DateTime = Now
-        Do Until Check() Or Now.Subtract(Start).TotalSeconds > 20
-            Threading.Thread.Sleep(200)
-        Loop
-        Assert.True(Check())
-    End Sub
-
     <Fact>
     Public Sub ScanAfterSetServerReachesRoutineAndLongPoll()
         File.WriteAllText(Server, "000000042" & vbTab & "alice-thumb" & vbLf)
