@@ -646,7 +646,10 @@ Partial Public Class MainClass
             SpawnAppServ()
             Cmd.ProcessCmds("Main", vbvicCmdsDataSet, Me.ToString) 'Process Cmds so App Servers can start up or CMDs can be run.
             If HTMLReturned = False And RepeatRequest = "" Then
+                RequestViaHTTP = True 'The request has waited for the last repeat.
                 ReturnHTMLResponse()
+            ElseIf RepeatRequest <> "" Then
+                EnableEventTimer(RepeatReqParms(0))
             End If
         Catch ex As Exception
             LogItMsg(1, "0-0010", ex)

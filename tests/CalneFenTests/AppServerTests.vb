@@ -61,6 +61,13 @@ Public Class AppServerTests
         Assert.Matches("Target:Routine; Command:OnData;[^\r\n]*Result:seen by routines-data", LogText())
     End Sub
 
+    <Fact>
+    Public Sub RepeatedRoutineRunsAgainUntilTheRequestIsOldThenAnswers()
+        Dim Folder As String = RoutineFolder("routines-repeat")
+        Assert.Equal("cb({""greeted"":true});", Ask("repeat=" & WebUtility.UrlEncode("300|1000") & "&session=&appserver=" & WebUtility.UrlEncode(Folder) & "&cmd1=" & WebUtility.UrlEncode("|Greet")))
+        Assert.True(Text.RegularExpressions.Regex.Matches(LogText(), "Result:first from routines-repeat").Count >= 2)
+    End Sub
+
     ' The code retries a failed run for 120 seconds before it gives up.
     <Fact>
     Public Sub MissingRoutineIsRetriedForTheCodesWindowThenAnswersFalse()
