@@ -213,6 +213,7 @@ Public Module MainModule
   ''' </summary>
   Public Sub ConnectionImage(ByVal iIndex As Integer)
     Try
+      If IsNothing(MainFrm) Then Exit Sub 'The service (WelneMex) has no window to show it in.
       If MainFrm.ConnectionImage.InvokeRequired Then
         MainFrm.ConnectionImage.BeginInvoke(New ConnectionImageDel(AddressOf ConnectionImage), iIndex)
 

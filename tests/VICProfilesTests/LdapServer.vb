@@ -2,7 +2,7 @@ Imports System.IO
 Imports System.Net.Sockets
 
 ''' <summary>
-''' Starts slapd on a free loopback port with the directory in ldap\ (from a copy in a temp folder),
+''' Starts slapd on a free loopback port with the directory of stubs/ldap (from a copy in a temp folder),
 ''' names the sign-in list and the server for paths without one, and stops slapd at the end.
 ''' </summary>
 Public Class LdapServer

@@ -27,8 +27,8 @@ Public Class ServiceTests
         Return False
     End Function
 
-    <Fact>
-    Public Sub MonoServiceStartsAnswersRunsAPluginCommandAndStops()
+    ' Starts the service from this folder on a free port, hands the port to Use, then stops it.
+    Private Shared Sub WithService(Use As Action(Of Integer))
         If IO.Directory.Exists(Run) Then IO.Directory.Delete(Run, True)
         IO.Directory.CreateDirectory(IO.Path.Combine(Run, "events"))
         Dim Port As Integer = FreePort()
@@ -38,15 +38,11 @@ Public Class ServiceTests
         Dim Lock As String = IO.Path.Combine(Run, "svc.lock")
         Dim Info As New ProcessStartInfo("mono-service", "--no-daemon -l:" & Lock & " -d:" & Here & " " & IO.Path.Combine(Here, "WelneMex.exe")) With {.UseShellExecute = False}
         Info.EnvironmentVariables("MONO_EVENTLOG_TYPE") = "local:" & IO.Path.Combine(Run, "events")
+        Info.EnvironmentVariables("temp") = Run ' where the sessions are saved on stop
         Using Service As Process = Process.Start(Info)
             Try
                 Assert.True(WaitFor(Function() EventText().Contains("Listening on http://*:" & Port & "/")), "the service did not listen")
-                Assert.Contains("Startup Parameter:update = ", EventText())
-                Using Client As New WebClient
-                    Assert.Equal("cb({""success"":true});", Client.DownloadString("http://localhost:" & Port & "/app/?callback=cb&cmd1=" & WebUtility.UrlEncode("TCPUDP|PAUSE|10")))
-                End Using
-                Assert.True(WaitFor(Function() EventText().Contains("Command:PAUSE;")))
-                Assert.Contains("Result:OK", EventText())
+                Use(Port)
                 Assert.True(WaitFor(Function() IO.File.Exists(Lock)))
                 Process.Start("kill", IO.File.ReadAllText(Lock).Trim).WaitForExit()
                 Assert.True(Service.WaitForExit(30000), "the service did not stop")
@@ -56,5 +52,31 @@ Public Class ServiceTests
                 If Not Service.HasExited Then Service.Kill()
             End Try
         End Using
+    End Sub
+
+    <Fact>
+    Public Sub MonoServiceStartsAnswersRunsAPluginCommandAndStops()
+        WithService(Sub(Port)
+                        Assert.Contains("Startup Parameter:update = ", EventText())
+                        Using Client As New WebClient
+                            Assert.Equal("cb({""success"":true});", Client.DownloadString("http://localhost:" & Port & "/app/?callback=cb&cmd1=" & WebUtility.UrlEncode("TCPUDP|PAUSE|10")))
+                        End Using
+                        Assert.True(WaitFor(Function() EventText().Contains("Command:PAUSE;")))
+                        Assert.Contains("Result:OK", EventText())
+                    End Sub)
+    End Sub
+
+    ' The service has no window: a routine logs no error from the window's connection image.
+    <Fact>
+    Public Sub RoutineRunsWithoutAWindowError()
+        Dim Folder As String = IO.Directory.CreateDirectory(IO.Path.Combine(IO.Path.GetTempPath, "WelneMexRoutines")).FullName
+        IO.File.WriteAllText(IO.Path.Combine(Folder, "Greet.xml"), "<Cmds><vicCmd><Identifier>1</Identifier><SessionID>R</SessionID><SubSessionID /><cOrder>1</cOrder><CmdGroup>Main</CmdGroup>" &
+            "<CmdProcessed>true</CmdProcessed><Target>FinalResponse</Target><Cmd>JSON</Cmd><CmdResultMsg>&lt;ajaxcallback&gt;({""greeted"":true});</CmdResultMsg></vicCmd></Cmds>")
+        WithService(Sub(Port)
+                        Using Client As New WebClient
+                            Assert.Equal("cb({""greeted"":true});", Client.DownloadString("http://localhost:" & Port & "/app/?callback=cb&session=&appserver=" & WebUtility.UrlEncode(Folder) & "&cmd1=" & WebUtility.UrlEncode("|Greet")))
+                        End Using
+                    End Sub)
+        Assert.DoesNotContain("ConnectionImage", EventText())
     End Sub
 End Class
