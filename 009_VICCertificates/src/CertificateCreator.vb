@@ -93,6 +93,18 @@ Public Class CertificateCreator
     End Sub
 
     ''' <summary>
+    ''' Takes the certificate out of Mono's new-format trusted roots again: every file there that
+    ''' holds it, whatever its suffix.
+    ''' </summary>
+    Friend Shared Sub Untrust(ByVal Cert As X509Certificate2)
+        Dim Folder As String = IO.Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData), ".mono", "new-certs", "Trust")
+        If Not IO.Directory.Exists(Folder) Then Return
+        For Each File As String In IO.Directory.GetFiles(Folder)
+            If String.Concat(IO.File.ReadAllLines(File)).Contains(Convert.ToBase64String(Cert.RawData)) Then IO.File.Delete(File)
+        Next
+    End Sub
+
+    ''' <summary>
     ''' Keeps a private key in Mono's machine key store under the thumbprint of its certificate, as
     ''' X509KeyStorageFlags.MachineKeySet Or PersistKeySet do on Windows (Mono ignores them). A
     ''' certificate without a key (a CA certificate in a PFX) has nothing to keep.

@@ -241,7 +241,8 @@ Public Class Certificates : Implements IDisposable
         End Try
     End Function
     ''' <summary>
-    ''' Unbinds the listed ports for each matching certificate and then removes it from Root. It
+    ''' Unbinds the listed ports for each matching certificate and then removes it from Root and
+    ''' from Mono's trusted roots (where ADDCERT put it too). It
     ''' then also removes matches from My, where IMPORTPFX places certificates. Only certificates
     ''' that pass validation are found.
     ''' </summary>
@@ -262,6 +263,7 @@ Public Class Certificates : Implements IDisposable
                     Shell("netsh.exe http delete sslcert ipport=0.0.0.0:" & CmdArg(Ports(i)), AppWinStyle.Hide, True)
                 Next
                 pStore.Remove(cert)
+                CertificateCreator.Untrust(cert)
             Next
             pStore = New X509Store(StoreName.My, StoreLocation.LocalMachine)
             pStore.Open(OpenFlags.ReadWrite)

@@ -101,7 +101,7 @@ Public Class UDPClntSrvr
                     If (Not Me.TCPSocket.Connected) Then
                         Me.TCPSocket.Connect(Params(0)("VarChar"), CInt(Params(1)("VarChar")))
                         ' Receiving is armed only right after a new connection. TCPDataArrived
-                        ' re-arms it after each callback.
+                        ' re-arms it after each callback that brought data.
                         Me.TCPSocket.BeginReceive(Me.TCPReceiveBuf, _
                                        0, _
                                        Me.TCPReceiveBuf.Length, _
@@ -306,7 +306,9 @@ Public Class UDPClntSrvr
             ' Get IP address this computer is assigned to for the output data
             Dim IPaddr As IPAddress = IPAddress.Loopback
             Dim Localep As IPEndPoint = New IPEndPoint(IPaddr, 0)
-            Dim DataArriveBuffer As String = System.Text.Encoding.ASCII.GetString(Me.TCPReceiveBuf, 0, Me.TCPReceiveBuf.Length)
+            Dim Received As Integer = Me.TCPSocket.EndReceive(Ia)
+            If (Received = 0) Then Exit Sub 'Connection Closed, Stop Receiving
+            Dim DataArriveBuffer As String = System.Text.Encoding.ASCII.GetString(Me.TCPReceiveBuf, 0, Received)
             If (DataArriveBuffer.Split(":").Count = 1) Then
                 DataArriveBuffer = Localep.Address.ToString & ControlChars.Back & DataArriveBuffer
                 Me.DataArrivedStr = My.Computer.Name & ":" & DataArriveBuffer & ControlChars.Back & "UDPData"

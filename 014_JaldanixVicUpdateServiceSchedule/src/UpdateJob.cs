@@ -151,13 +151,12 @@ namespace Jaldanix.Vic.UpdateService.Scheduler
             {
                 // A missing key or value leaves versionString null, and the null dereference below
                 // is caught and logged as a warning.
-                var versionString =
-                    Registry.LocalMachine.OpenSubKey("Software")
-                    ?.OpenSubKey("JALDANIX")
-                    ?.OpenSubKey("JALDANIX VIC")
-                    ?.GetValue("Version", null);
+                using (var key = Registry.LocalMachine.OpenSubKey(@"Software\JALDANIX\JALDANIX VIC"))
+                {
+                    var versionString = key?.GetValue("Version", null);
 
-                return new Version(versionString.ToString());
+                    return new Version(versionString.ToString());
+                }
             }
             catch (Exception ex)
             {

@@ -83,7 +83,8 @@ namespace UpdateServiceTests
 
         static void Versions(string installed, string offered)
         {
-            Registry.LocalMachine.CreateSubKey(@"Software\JALDANIX\JALDANIX VIC").SetValue("Version", installed);
+            using (var key = Registry.LocalMachine.CreateSubKey(@"Software\JALDANIX\JALDANIX VIC"))
+                key.SetValue("Version", installed);
             File.WriteAllText(Path.Combine(AppData, "vicversion.txt"), offered);
         }
 
@@ -135,6 +136,23 @@ namespace UpdateServiceTests
             Assert.Contains("Update check complete. No newer version found.", RunJob());
             Assert.Equal("", WaitForRun("/", 0));
             Assert.Contains(OldUrl, File.ReadAllText(Ini));
+        }
+
+        [Fact]
+        public void VersionWrittenByAnotherProcess_IsSeenByTheNextCheck()
+        {
+            Versions("1.2.9", "1.2.10");
+            KnownHost(host + "/vic/");
+            pages["/vic/vicupdates.txt"] = "[VICUpdater]";
+            Assert.Contains(RunJob(), m => m.StartsWith("Executing file"));
+
+            string script = Path.Combine(Dev, "version.cs");
+            File.WriteAllText(script, @"Microsoft.Win32.Registry.LocalMachine.CreateSubKey(@""Software\JALDANIX\JALDANIX VIC"").SetValue(""Version"", ""1.2.10"");");
+            Process.Start(new ProcessStartInfo("csharp", script) { UseShellExecute = false }).WaitForExit();
+
+            var log = RunJob();
+            Assert.Contains("Update check complete. No newer version found.", log);
+            Assert.DoesNotContain(log, m => m.StartsWith("Executing file"));
         }
 
         [Fact]

@@ -137,6 +137,19 @@ Public Class CertificatesTests
     End Sub
 
     <Fact>
+    Public Sub DelCertLeavesTheCertificateUntrusted()
+        Run("ADDCERT", "localhost", CStr(PortA))
+        Dim Cert As New X509Certificate2(BindingFile(PortA, ".cer"))
+        Try
+            Assert.True(Cert.Verify())
+            Run("DELCERT", Cert.Thumbprint, CStr(PortA))
+            Assert.False(Cert.Verify())
+        Finally
+            Forget(Cert.Thumbprint, PortA)
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub ImportPfxWithNoParametersBindsTheShippedPfxToTheConfiguredPorts()
         Dim Thumbprint As String = New X509Certificate2("misc/viclocalhost.pfx", "<pfx-password>").Thumbprint
         Try

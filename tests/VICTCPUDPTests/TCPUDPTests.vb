@@ -72,6 +72,22 @@ Public Class TCPUDPTests
     End Sub
 
     <Fact>
+    Public Sub TCPDataArrivesAsReceivedAndAClosedConnectionStopsIt()
+        Dim Server As New TcpListener(IPAddress.Loopback, 49735)
+        Server.Start()
+        Dim Poll = Threading.Tasks.Task.Run(Function() Ask("thread=LP3&subscribe=" & WebUtility.UrlEncode("DataArrived||10000")))
+        Threading.Thread.Sleep(1000)
+        Ask("thread=TCP3" & Cmd(1, "TCPUDP|STARTTCP|127.0.0.1|49735|64"))
+        Using Client = Server.AcceptTcpClient()
+            Client.GetStream.Write(Encoding.ASCII.GetBytes("order 17 ready"), 0, 14)
+        End Using
+        Server.Stop()
+        Assert.Contains("""dataarrived"":""order+17+ready""}", Poll.Result)
+        Threading.Thread.Sleep(1000)
+        Assert.Equal(1, RegularExpressions.Regex.Matches(LogText(), "TCP DataArrived:").Count)
+    End Sub
+
+    <Fact>
     Public Sub BadPortGivesTheErrorText()
         Ask(Cmd(1, "TCPUDP|STARTUDP|notaport"))
         Assert.Matches("Command:STARTUDP;[^\r\n]*Result:\(2-0005\)", LogText())
