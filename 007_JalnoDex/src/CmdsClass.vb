@@ -91,7 +91,7 @@ Public Class CmdsClass : Implements IDisposable
     End Sub
 
     ''' <summary>
-    ''' Started on an STA thread for the form plug-ins (M2SYS, TOPAZ): the form's constructor sets
+    ''' Run on the window's thread for the form plug-ins (M2SYS, TOPAZ): the form's constructor sets
     ''' DLLObject and runs the form's loop.
     ''' </summary>
     Public Sub DLLThread()
@@ -357,13 +357,14 @@ Public Class CmdsClass : Implements IDisposable
                 llGetOneCmdRow = False
             Else
                 ' Cache key: "Target_ThreadName" when threads are kept alive or a thread name was
-                ' given, else Target alone, shared by all callers. Example: Target "Phidget",
+                ' given (kept alive without a name: only this instance's own), else Target alone,
+                ' shared by all callers. Example: Target "Phidget",
                 ' DLLThreadName "T1" gives "Phidget_T1". The raw Target is used, so alias
                 ' spellings are cached separately.
                 If MainClassObj.KeepThreadAlive Or (DLLThreadName <> "" And Not IsNothing(DLLThreadName)) Then
 
                     If DLLThreadName = "" Then
-                        nRow = (DLLInstanceTable.Select("ObjectName = '" & CmdRowView("Target") & "_" & MainClassObj.ThreadName & "'" & " and ObjectType = 'DLL'" & " and ObjectMethod = '" & DLLMethod & "'"))
+                        nRow = (DLLInstanceTable.Select("ObjectName = '" & CmdRowView("Target") & "_" & MainClassObj.ThreadName & "'" & " and ObjectType = 'DLL'" & " and ObjectMethod = '" & DLLMethod & "'" & If(MainClassObj.ThreadName = "", " and ObjectOwnerHash = '" & GetHashCode() & "'", "")))
                     Else
                         nRow = (DLLInstanceTable.Select("ObjectName = '" & CmdRowView("Target") & "_" & DLLThreadName & "'" & " and ObjectType = 'DLL'" & " and ObjectMethod = '" & DLLMethod & "'"))
                     End If
@@ -381,15 +382,14 @@ Public Class CmdsClass : Implements IDisposable
                     End If
 
                     If llGetOneCmdRow Then
-                        ' These targets are started on an STA thread. The loop then polls
+                        ' These targets run on the window's thread (under Mono, forms with loops
+                        ' on several threads share one X connection and stall). The loop then polls
                         ' DLLObject every 100 ms and gives up with an error after 51 tries, about
                         ' 5.1 seconds.
                         If DLLTarget = "M2SYS" Or DLLTarget = "TOPAZ" Then
                             If llGetOneCmdRow Then
                                 ReTryCount = 0
-                                STA = New System.Threading.Thread(AddressOf DLLThread)
-                                STA.SetApartmentState(Threading.ApartmentState.STA)
-                                STA.Start()
+                                MainClassObj.UIThread.BeginInvoke(New MethodInvoker(AddressOf DLLThread))
                                 CmdResults = "OK"
                                 ReTryCount = 0
 

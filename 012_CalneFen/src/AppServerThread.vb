@@ -206,6 +206,7 @@ Public Class AppServerThread
 
         Catch ex As Exception
             ' Any failure in the run or the table update ends up here.
+            MainClassObj.DefaultJSONResponse = Nothing
             ConnectionImageObj.Invoke(2)
             MainClassObj.LogItMsg(1, "0-0050", ex)
             MainClassObj.LogItMsg(1, "*NOT* Connected to App Server...")

@@ -1078,6 +1078,8 @@ Partial Public Class MainClass
                         If Parts.Length > 2 Then LongPollingTimer.Change(CInt(Parts(2)), -1)
                     Else
                         DefaultJSONResponse = UnSubScribeResponse
+                        RepeatRequest = ""
+                        LongPollingTimer.Change(-1, -1)
                     End If
                     EventSubscriptions.AcceptChanges()
                 End SyncLock
@@ -1288,7 +1290,8 @@ Partial Public Class MainClass
                     CreateCmd(Nothing, True, Nothing, Nothing)
                 End If
                 i = CreateCmd("Main", True, "FinalResponse", "JSON")
-                If DebugOn Then  'Set GUI Object property values
+                'Without running the commands the text is the answer, unless a command has answered.
+                If DebugOn Or (Not LProcessCmds And vbvicCmdTable.Select("Cmd = 'JSON' and CmdResultMsg is not null").Length = 0) Then  'Set GUI Object property values
                     ResponseRows = vbvicCmdTable.Select("Identifier = " & i)
                     If Not IsNothing(ResponseRows) Then
                         If ResponseRows.Length > 0 Then

@@ -20,6 +20,11 @@ Public Class SystemTray
         NotifyIcon1.Visible = True
     End Sub
 
+    ' Mono draws a form of opacity 0 where no compositor runs, so it is never made visible.
+    Protected Overrides Sub SetVisibleCore(value As Boolean)
+        MyBase.SetVisibleCore(False)
+    End Sub
+
     Private Sub MenuShowVic_Click(sender As Object, e As EventArgs) Handles MenuShowVic.Click
         If MenuShowVic.Text = "&Display VIC" Then
             _VicMainFrm.HideExe("No")

@@ -97,7 +97,7 @@ Public Class _VicMainFrm
         Try
             My.User.InitializeWithWindowsUser()
             SystemTray.Show()
-            HideExe("Yes")
+            BeginInvoke(New MainClass.HideExeDel(AddressOf HideExe), "Yes") 'Once shown: Mono maps a window hidden in Load.
             ' A missing or non-numeric setting jumps to the Catch below, so HTTPListener is never
             ' created.
             VICStartup.StartupPort = Integer.Parse(ConfigurationManager.AppSettings("jaldanix.vic.exe.port").ToString)
@@ -235,8 +235,8 @@ Public Class _VicMainFrm
         Try
             Select Case OnOff.ToUpper
                 Case Is = "YES"
-                    Me.Visible = False
                     Me.ShowInTaskbar = False
+                    Me.Visible = False
                     CurrentExeDisplay = "YES"
                     SystemTray.MenuShowVic.Text = "&Display VIC"
                 Case Is = "NO"

@@ -46,7 +46,7 @@ Public Class AppServerTests
         Dim Folder As String = RoutineFolder("routines-gone")
         RunGreet(Folder, "session=gone&")
         Directory.Delete(Folder, True)
-        RunGreet(Folder, "session=gone&")
+        Assert.Equal("cb({""success"":false});", RunGreet(Folder, "session=gone&"))
         Assert.Contains("Attempting reconnection to the appserver", LogText())
         Assert.Contains("*NOT* Connected to App Server...", LogText())
     End Sub

@@ -22,6 +22,18 @@ Public Class EngineTests
         Assert.Equal("cb({""success"":true});", Answer)
     End Sub
 
+    ' The answers built without running the commands: a request that fails, and cmd=result pairs.
+    <Fact>
+    Public Sub AnswersBuiltWithoutRunningTheCommandsReachThePage()
+        Assert.Equal("cb({""error"":""Index was outside the bounds of the array.""});", Ask("cmd1=ERRORMESSAGE"))
+        Try
+            Assert.Equal("LOGONLY=alpha,LOGONLY=beta", Ask("raiseeventonbrowser=1&cmd1=" & WebUtility.UrlEncode("ERRORMESSAGE|LOGONLY|alpha") &
+                                                           "&cmd2=" & WebUtility.UrlEncode("ERRORMESSAGE|LOGONLY|beta")))
+        Finally
+            RaiseEventOnBrowser = False
+        End Try
+    End Sub
+
     <Fact>
     Public Sub BundleRunsTheCommandsOfItsGroup()
         Ask("cmd1=" & WebUtility.UrlEncode("TCPUDP|CMDBUNDLE|Bundled|T9") & "&cmd2=" & WebUtility.UrlEncode("Bundled:ERRORMESSAGE|LOGONLY|from the bundle"))

@@ -12,6 +12,16 @@ Public Class RequestTests
     End Sub
 
     <Fact>
+    Public Sub UnsubscribeIsAnsweredAndEndsTheTimer()
+        Dim Poll = Threading.Tasks.Task.Run(Function() Ask("thread=LPU&subscribe=" & WebUtility.UrlEncode("DataArrived||1500")))
+        Threading.Thread.Sleep(500)
+        Assert.Equal("cb({""success"":true});", Ask("thread=LPU&unsubscribe=1"))
+        Dim Timeouts As Integer = Text.RegularExpressions.Regex.Matches(LogText(), "timeout""}\);").Count
+        Threading.Thread.Sleep(1500)
+        Assert.Equal(Timeouts, Text.RegularExpressions.Regex.Matches(LogText(), "timeout""}\);").Count)
+    End Sub
+
+    <Fact>
     Public Sub DebugKeySetsTheLogLevel()
         Ask("debug=1")
         Assert.Equal("1", LogsLevel)

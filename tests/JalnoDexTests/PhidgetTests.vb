@@ -61,4 +61,14 @@ Public Class PhidgetTests
         Assert.Equal("cb({""success"":true});", Cmds("PHIDGET|OPEN|11005", "PHIDGET|OUTPUT|one|true", "PHIDGET|OUTPUT|1|true"))
         Assert.Equal({"state=open", "output1=True"}, File.ReadAllLines(BoardFile))
     End Sub
+
+    ' Without thread=, each request drives the board object it made, not an earlier request's.
+    <Fact>
+    Public Sub RequestsWithoutAThreadEachDriveTheirOwnBoard()
+        Dim First As String = Board(11006), Second As String = Board(11007)
+        Ask("cmd1=" & WebUtility.UrlEncode("PHIDGET|OPEN|11006") & "&cmd2=" & WebUtility.UrlEncode("PHIDGET|OUTPUT|0|true"))
+        Ask("cmd1=" & WebUtility.UrlEncode("PHIDGET|OPEN|11007") & "&cmd2=" & WebUtility.UrlEncode("PHIDGET|OUTPUT|4|true"))
+        Assert.Equal({"state=open", "output0=True"}, File.ReadAllLines(First))
+        Assert.Equal({"state=open", "output4=True"}, File.ReadAllLines(Second))
+    End Sub
 End Class

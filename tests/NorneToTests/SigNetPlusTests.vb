@@ -90,6 +90,23 @@ Public Class SigNetPlusTests
         Assert.Equal("Signature File is Invalid For Document.", Topaz(False, "VERIFYSIG|other.pdf|doc2.sig|ExportSignature"))
     End Sub
 
+    ' The log box scrolls while the pad's form is loaded: a signature still ends the wait.
+    <Fact>
+    Public Sub SignatureEndsTheWaitOnceTheLogScrolls()
+        For i As Integer = 1 To 60
+            Ask("cmd1=" & WebUtility.UrlEncode("ERRORMESSAGE|LOGONLY|filling the log " & i))
+        Next
+        Assert.Equal("DocWasSigned", Sign("doc4"))
+    End Sub
+
+    ' Without thread= the form goes with the request; the program goes on.
+    <Fact>
+    Public Sub PadCommandWithoutAThreadIsAnsweredAndTheProgramGoesOn()
+        Assert.Equal("cb({""success"":true});", Ask("cmd1=" & WebUtility.UrlEncode("TOPAZ|SETUPTOPAZTABLET")))
+        Threading.Thread.Sleep(2000)
+        Assert.Equal("cb({""success"":true});", Ask(""))
+    End Sub
+
     <Fact>
     Public Sub WaitForWithNobodySigningIsCancel()
         File.Delete(DeviceFile("topaz-pen.txt"))

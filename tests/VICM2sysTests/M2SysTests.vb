@@ -80,4 +80,20 @@ Public Class M2SysTests
         M2("CHANGEXREF|000000401|000000402")
         WaitFor(Function() File.ReadAllText(Server).Contains("000000402" & vbTab & "fay-thumb"))
     End Sub
+
+    ' The log box scrolls while the reader's form is loaded: an enrolled scan is still identified.
+    <Fact>
+    Public Sub ScanIsIdentifiedOnceTheLogScrolls()
+        File.WriteAllText(Server, "")
+        M2("ENROLLUSER|000000501")
+        Scan("gus-thumb")
+        WaitFor(Function() File.ReadAllText(Server).Contains("000000501"))
+        For i As Integer = 1 To 60
+            Ask("cmd1=" & WebUtility.UrlEncode("ERRORMESSAGE|LOGONLY|filling the log " & i))
+        Next
+        Dim Poll As Task(Of String) = Task.Run(Function() Ask("subscribe=" & WebUtility.UrlEncode("DataArrived||20000")))
+        Threading.Thread.Sleep(1000)
+        Scan("gus-thumb")
+        Assert.Contains("""dataarrived"":""000000501""", Poll.Result)
+    End Sub
 End Class
