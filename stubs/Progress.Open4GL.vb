@@ -1,7 +1,8 @@
 ' Stand-in for the AppServer client library (Progress.Open4GL): the connect string names a local
 ' folder (a path or a file: URL); running a routine reads <folder>/<routine>.xml, a "Cmds" DataSet
-' of vicCmd/Params/vicCmdJump rows, and hands it back as the output dataset. No folder: the
-' errors of a server that cannot be reached.
+' of vicCmd/Params/vicCmdJump rows, and hands it back in the dataset it was sent (an INPUT-OUTPUT
+' dataset's data is replaced on return); what it was sent, blobs too, is kept in
+' <folder>/<routine>.received.xml. No folder: the errors of a server that cannot be reached.
 Imports System.IO
 
 Namespace Global.Progress.Open4GL
@@ -103,8 +104,10 @@ Namespace Global.Progress.Open4GL.Proxy
             If Not isSessionAvailable Then Throw New Open4GLException("Communications failure: the AppServer at " & If(Conn Is Nothing, "", Conn.Folder) & " cannot be reached. (7175)")
             RequestId = Guid.NewGuid.ToString
             Dim RoutineFile As String = Path.Combine(Conn.Folder, CStr(Params.Values(3)).Split(ChrW(8))(0) & ".xml")
+            Dim Cmds As DataSet = CType(Params.Values(4), DataSet)
+            Cmds.WriteXml(Path.ChangeExtension(RoutineFile, ".received.xml"), XmlWriteMode.WriteSchema)
             If Not File.Exists(RoutineFile) Then Throw New Open4GLException("** """ & Params.Values(3) & """ was not found. (293)")
-            Dim Cmds As DataSet = CType(Params.Values(4), DataSet).Clone()
+            Cmds.Clear()
             Cmds.ReadXml(RoutineFile)
             Cmds.AcceptChanges()
             Dim Session As String = CStr(Params.Values(0))

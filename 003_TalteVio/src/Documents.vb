@@ -439,14 +439,15 @@ Public Class Documents
                     Dim eventLogTime As DateTime
 
                     For Each s In New String() {"WelneMex", "CalneFen"}
-
+                        Try
                         Dim log As System.Diagnostics.EventLog = New System.Diagnostics.EventLog()
 
                         log.Source = "JALDANIX" & s
+                        log.Log = System.Diagnostics.EventLog.LogNameFromSourceName(log.Source, ".")
 
                         Using sw As StreamWriter = New StreamWriter(ReplaceEnviromentVars("%TEMP%\" & sourceActivityLog & "." & s & ".log"))
                             For Each en In log.Entries()
-                                If en.Message.split("[").length > 1 Then
+                                If en.Source = log.Source AndAlso en.Message.split("[").length > 1 Then
                                     eventLogData = en.Message.split("[")(1).split("]")(0)
                                     eventLogData = eventLogData.Split("/")(1) & "/" & eventLogData.Split("@")(0).Split("/")(2) & "/" & eventLogData.Split("/")(0) & " " & eventLogData.Split("@")(1).Split("-")(0)
                                     eventLogTime = eventLogData
@@ -457,6 +458,9 @@ Public Class Documents
                             Next
                         End Using
                         log.Close()
+                        Catch ex As Exception
+                            MainClassObj.LogItMsg(1, "4-0010", ex)
+                        End Try
                     Next
                 Catch ex As Exception
                     MainClassObj.LogItMsg(1, "4-0010", ex)

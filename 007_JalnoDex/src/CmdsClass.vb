@@ -43,7 +43,8 @@ Public Class CmdsClass : Implements IDisposable
 
     ''' <summary>
     ''' The results are copied back into the main class tables only when ParentType ends in
-    ''' ".MAINCLASS", compared without case.
+    ''' ".MAINCLASS", compared without case, and something ran (an untouched dataset comes back as
+    ''' it was given, and may hold those very tables).
     ''' </summary>
     Public Sub ProcessCmds(ByVal CmdGroup As String, ByVal ivbvicCmdsDataSet As DataSet, ByVal ParentType As String)
 
@@ -54,7 +55,7 @@ Public Class CmdsClass : Implements IDisposable
 
         llvbvicCmdsDataSet = ProcessCmds(CmdGroup, ivbvicCmdsDataSet)
 
-        If ParentType.ToUpper Like "*.MAINCLASS" Then
+        If ParentType.ToUpper Like "*.MAINCLASS" And Not llvbvicCmdsDataSet Is ivbvicCmdsDataSet Then
 
             ' This relies on the rows being Unchanged, so Delete only marks them and indexes stay
             ' valid until AcceptChanges removes them.

@@ -95,7 +95,7 @@ Public Module MainModule
     Dim winEvent = New System.Diagnostics.EventLog()
     Dim SourceName As String
 
-    SourceName = "JALDANIX" & My.Application.ToString().Split(".")(0)
+    SourceName = "JALDANIX" & My.Application.Info.AssemblyName
 
     ' The offset hours and minutes are joined without a colon, so an offset of -05:00 gives
     ' "-0500".
@@ -126,7 +126,7 @@ Public Module MainModule
         Err.Clear()
 
         If Not System.Diagnostics.EventLog.SourceExists(SourceName) Then   'REGISTER THE SOURCE 
-          System.Diagnostics.EventLog.CreateEventSource(SourceName, SourceName)
+          System.Diagnostics.EventLog.CreateEventSource(SourceName, "Application")
 
           If Err.Number <> 0 Then
             MainFrm.LogMsg.AppendText(vbCr & "!" & vbTab & Stamp & "  -  " & "THIS ERROR MAY NOT LOG TO EVENT VIEWER... " & Err.Description & vbCrLf)
@@ -134,8 +134,6 @@ Public Module MainModule
         End If
       End If
 
-      ' The log and its source share one name.
-      winEvent.log = SourceName
       winEvent.Source = SourceName
       winEvent.MachineName = My.Computer.Name
 

@@ -35,6 +35,14 @@ Public Class AppServerTests
         Assert.Equal(Session, Frm.VICSessionID)
     End Sub
 
+    ' A routine that only answers (nothing left to run) keeps its answer.
+    <Fact>
+    Public Sub RoutineWithOnlyItsAnswerAnswers()
+        Dim Folder As String = RoutineFolder("routines-answer")
+        File.WriteAllText(Path.Combine(Folder, "Answer.xml"), File.ReadAllText(Path.Combine(Folder, "OnData.xml")).Replace(">Routine<", ">FinalResponse<").Replace(">OnData<", ">JSON<").Replace("seen by routines-answer", "&lt;ajaxcallback&gt;({""answered"":true});"))
+        Assert.Equal("cb({""answered"":true});", Ask("session=&appserver=" & WebUtility.UrlEncode(Folder) & "&cmd1=" & WebUtility.UrlEncode("|Answer")))
+    End Sub
+
     <Fact>
     Public Sub ServerThatCannotBeReachedAnswersFalse()
         Assert.Equal("cb({""success"":false});", RunGreet("/nonexistent/routines"))

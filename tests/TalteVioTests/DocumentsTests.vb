@@ -82,17 +82,26 @@ Public Class DocumentsTests
         Assert.True(Now.Subtract(Started).TotalSeconds >= 1)
     End Sub
 
-    ' Paper comes from the PDF's MediaBox (letter: 850x1100 hundredths of an inch); the printer is
-    ' the machine's default one. The path has a two-character root before its first backslash, as
-    ' GetLongFilename reads it ("\." under Mono, for a drive letter).
+    ' Paper comes from the PDF's MediaBox (in 1/72 inch); the printer is the machine's default one.
+    ' The path has a two-character root before its first backslash, as GetLongFilename reads it
+    ' ("\." under Mono, for a drive letter). Answers what the printer file holds.
+    Private Shared Function PrintPdf(MediaBox As String) As String
+        Dim Name As String = Path.Combine(Folder(), "doc.pdf")
+        File.WriteAllText(Name, "%PDF-1.4" & vbLf & "<< /Type /Page /MediaBox [0 0 " & MediaBox & "] >>" & vbLf)
+        Run("FILES|PRINT||\." & Name.Replace("/", "\") & "|")
+        Return File.ReadAllText(DeviceFile("printer-" & New Drawing.Printing.PrinterSettings().PrinterName & ".prn"))
+    End Function
+
+    ' Letter: 850x1100 hundredths of an inch.
     <Fact>
     Public Sub PrintPdfSendsItToThePrinter()
-        Dim Printer As String = New Drawing.Printing.PrinterSettings().PrinterName
-        Dim Dir As String = Folder()
-        File.WriteAllText(Path.Combine(Dir, "letter.pdf"), "%PDF-1.4" & vbLf & "<< /Type /Page /MediaBox [0 0 612 792] >>" & vbLf)
-        Run("FILES|PRINT||\." & Dir.Replace("/", "\") & "\letter.pdf|")
-        Dim Job As String = File.ReadAllText(DeviceFile("printer-" & Printer & ".prn"))
-        Assert.Contains("PdfPrint paper=850x1100 landscape=False scale=Shrink" & vbLf & "%PDF-1.4", Job)
+        Assert.Contains("PdfPrint paper=850x1100 landscape=False scale=Shrink" & vbLf & "%PDF-1.4" & vbLf & "<< /Type /Page /MediaBox [0 0 612 792]", PrintPdf("612 792"))
+    End Sub
+
+    ' Wider than high: the closest of the printer's paper sizes (its PPD), turned.
+    <Fact>
+    Public Sub PrintLandscapePdfTurnsThePaper()
+        Assert.Contains("landscape=True scale=Shrink" & vbLf & "%PDF-1.4" & vbLf & "<< /Type /Page /MediaBox [0 0 792 612]", PrintPdf("792 612"))
     End Sub
 
     <Fact>
@@ -126,17 +135,33 @@ Public Class DocumentsTests
         Assert.Equal(1600, PlayedSamples())
     End Sub
 
+    ' From a clean start: an empty store of its own, where no source is registered (Mono's local
+    ' event log store cannot read back an entry of several lines, which other tests log).
     <Fact>
     Public Sub EventLogOfThePeriodGoesToTheTempFile()
-        ' A store of its own: Mono's local event log store cannot read back an entry of several lines,
-        ' which other tests log. Both programs' sources are registered where the service is installed.
         Environment.SetEnvironmentVariable("MONO_EVENTLOG_TYPE", "local:" & Folder())
-        If Not EventLog.SourceExists("JALDANIXWelneMex") Then EventLog.CreateEventSource("JALDANIXWelneMex", "Application")
         Dim Marker As String = Guid.NewGuid.ToString("N")
         Run("ERRORMESSAGE|LOGONLY|" & Marker)
         Threading.Thread.Sleep(500)
         Run("FILES|GETEVENTLOG|" & Now.ToString("yyyy-MM-dd HH:mm:ss") & "|60|activity")
         Assert.Contains(Marker, File.ReadAllText(Path.Combine(Environment.GetEnvironmentVariable("TEMP"), "activity.CalneFen.log")))
+    End Sub
+
+    ' The imported bytes leave with the routine's next run; the AppServer stand-in keeps what it is sent.
+    <Fact>
+    Public Sub ImportedFileReachesTheAppServer()
+        Dim Dir As String = Folder()
+        File.WriteAllBytes(Path.Combine(Dir, "card.bin"), {7, 8, 9})
+        Dim Rows As String = "<vicCmd><Identifier>1</Identifier><cOrder>1</cOrder><CmdGroup>Main</CmdGroup><CmdProcessed>false</CmdProcessed><Target>FILES</Target><Cmd>IMPORT</Cmd></vicCmd>"
+        Dim Values As String() = {"card.bin", Dir, "no", "", ""}
+        For i As Integer = 1 To 5
+            Rows &= "<Params><Identifier>1</Identifier><pOrder>" & i & "</pOrder><VarChar>" & Values(i - 1) & "</VarChar></Params>"
+        Next
+        File.WriteAllText(Path.Combine(Dir, "Import.xml"), "<Cmds>" & Rows & "</Cmds>")
+        Ask("repeat=" & WebUtility.UrlEncode("300|2000") & "&session=&appserver=" & WebUtility.UrlEncode(Dir) & "&cmd1=" & WebUtility.UrlEncode("|Import"))
+        Dim Received As New DataSet
+        Received.ReadXml(Path.Combine(Dir, "Import.received.xml"))
+        Assert.Equal({CByte(7), CByte(8), CByte(9)}, Received.Tables("Params").Select("pOrder = 5")(0)("VarBlob"))
     End Sub
 
     <Fact>
