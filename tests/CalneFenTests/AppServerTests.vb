@@ -16,6 +16,8 @@ Public Class AppServerTests
             "</Cmds>")
         File.WriteAllText(Path.Combine(Folder, "OnData.xml"),
             "<Cmds><vicCmd><Identifier>1</Identifier><SessionID>R</SessionID><SubSessionID /><cOrder>1</cOrder><CmdGroup>Main</CmdGroup><CmdProcessed>true</CmdProcessed><Target>Routine</Target><Cmd>OnData</Cmd><CmdResultMsg>seen by " & Name & "</CmdResultMsg></vicCmd></Cmds>")
+        File.WriteAllText(Path.Combine(Folder, "Answer.xml"),
+            "<Cmds><vicCmd><Identifier>1</Identifier><SessionID>R</SessionID><SubSessionID /><cOrder>1</cOrder><CmdGroup>Main</CmdGroup><CmdProcessed>true</CmdProcessed><Target>FinalResponse</Target><Cmd>JSON</Cmd><CmdResultMsg>&lt;ajaxcallback&gt;({""answered"":true});</CmdResultMsg></vicCmd></Cmds>")
         Return Folder
     End Function
 
@@ -38,9 +40,7 @@ Public Class AppServerTests
     ' A routine that only answers (nothing left to run) keeps its answer.
     <Fact>
     Public Sub RoutineWithOnlyItsAnswerAnswers()
-        Dim Folder As String = RoutineFolder("routines-answer")
-        File.WriteAllText(Path.Combine(Folder, "Answer.xml"), File.ReadAllText(Path.Combine(Folder, "OnData.xml")).Replace(">Routine<", ">FinalResponse<").Replace(">OnData<", ">JSON<").Replace("seen by routines-answer", "&lt;ajaxcallback&gt;({""answered"":true});"))
-        Assert.Equal("cb({""answered"":true});", Ask("session=&appserver=" & WebUtility.UrlEncode(Folder) & "&cmd1=" & WebUtility.UrlEncode("|Answer")))
+        Assert.Equal("cb({""answered"":true});", Ask("session=&appserver=" & WebUtility.UrlEncode(RoutineFolder("routines-answer")) & "&cmd1=" & WebUtility.UrlEncode("|Answer")))
     End Sub
 
     <Fact>
