@@ -82,8 +82,10 @@ Public Class Imaging
                         MainClassObj.UIThread.MakeTopOnly(False)
                     End If
 
-                    Suspended = True
-                    DisableEventTimer()
+                    SyncLock EventTimer
+                        Suspended = True
+                        DisableEventTimer()
+                    End SyncLock
                     Dim SuspendPic As Image = Image.FromFile("misc/suspend.bmp")
                     MainClassObj.DisplayCameraImage("CameraImage", SuspendPic)
                     CmdResultMsg = "OK"
@@ -275,9 +277,12 @@ Public Class Imaging
     Public Sub EventTimerCallBack(ByVal StateInfo As Object)
 
         Try
-            DisableEventTimer()
-            ProcessFrame(Nothing, Nothing)
-            If Not Suspended Then EnableEventTimer(FrameRateDelay)
+            ' One frame at a time, and none once SUSPEND has run (it waits for a frame in flight).
+            SyncLock EventTimer
+                DisableEventTimer()
+                If Not Suspended Then ProcessFrame(Nothing, Nothing)
+                If Not Suspended Then EnableEventTimer(FrameRateDelay)
+            End SyncLock
         Catch ex As Exception
             MainClassObj.LogItMsg(1, "7-0004", ex)
 

@@ -11,7 +11,11 @@ Public Module TestHost
     Public Function Port() As Integer
         SyncLock GetType(TestHost)
             If IsNothing(Frm) Then
-#If WINDOW_THREAD Then
+                ' Each test process is one program with a %temp% of its own: the program deletes the
+                ' sessions file there (calnefen.xml) whenever it starts a request.
+                Dim Temp As String = IO.Directory.CreateDirectory(IO.Path.Combine(Environment.GetEnvironmentVariable("temp"), Reflection.Assembly.GetExecutingAssembly.GetName.Name)).FullName
+                Environment.SetEnvironmentVariable("temp", Temp)
+                Environment.SetEnvironmentVariable("TEMP", Temp)
                 ' The window lives on its own thread with its message loop, as in the program.
                 Dim Ready As New Threading.ManualResetEvent(False)
                 Dim UI As New Threading.Thread(Sub()
@@ -24,15 +28,19 @@ Public Module TestHost
                 UI.SetApartmentState(Threading.ApartmentState.STA)
                 UI.Start()
                 Ready.WaitOne(20000)
+                ' When the tests' domain is unloaded, the window is disposed and its loop ended on its
+                ' own thread first: the finalizer disposed it while that thread still used X.
+                AddHandler AppDomain.CurrentDomain.DomainUnload, Sub()
+                                                                     Frm.Invoke(Sub()
+                                                                                    Frm.Dispose()
+                                                                                    Windows.Forms.Application.ExitThread()
+                                                                                End Sub)
+                                                                     UI.Join(10000)
+                                                                 End Sub
                 ' Shown, as with hideexe=No: showing or hiding the window makes its handle anew
                 ' under Mono, and what is sent to it meanwhile is lost.
                 Ask("hideexe=No")
                 Threading.Thread.Sleep(500)
-#Else
-                ' No window handle: the window is worked on by whichever thread calls it (Mono's
-                ' forms on several threads at once, as the form plug-ins make, can stall).
-                StartProgram()
-#End If
             End If
             Return ListenPort
         End SyncLock
@@ -46,8 +54,9 @@ Public Module TestHost
         Frm.HTTPListener.StartHTTPListener("http://*:" & ListenPort & "/", False)
     End Sub
 
-    ' Each test assembly runs in its own process; its port comes from its name.
-    Private ReadOnly ListenPort As Integer = 49000 + (Math.Abs(Reflection.Assembly.GetExecutingAssembly.GetName.Name.GetHashCode) Mod 900)
+    ' Each test assembly runs in its own process; its port comes from its name, below the ports
+    ' Linux hands out to connections (32768 and up), which another test process may hold.
+    Private ReadOnly ListenPort As Integer = 29000 + (Math.Abs(Reflection.Assembly.GetExecutingAssembly.GetName.Name.GetHashCode) Mod 900)
 
     ''' <summary>
     ''' Sends the query (already URL-encoded where needed) and returns the answer.
@@ -62,11 +71,7 @@ Public Module TestHost
     ''' The text of the window's log, once the lines already sent to it are in.
     ''' </summary>
     Public Function LogText() As String
-#If WINDOW_THREAD Then
         Return Frm.Invoke(New Func(Of String)(Function() Frm.LogMsg.Text))
-#Else
-        Return Frm.LogMsg.Text
-#End If
     End Function
 
     ''' <summary>

@@ -6,10 +6,10 @@ Imports System.Text.RegularExpressions
 ' The CERTIFICATES plug-in as a request reaches it. A binding is the pair of files Mono's
 ' HttpListener reads for a port (written by the netsh stand-in); the tests use their own ports.
 Public Class CertificatesTests
-    Private Const ExeSslPort As Integer = 47981 'jaldanix.vic.exe.sslport and .svc.sslport in App.config
-    Private Const SvcSslPort As Integer = 47983
-    Private Const PortA As Integer = 47985
-    Private Const PortB As Integer = 47986
+    Private Const ExeSslPort As Integer = 27981 'jaldanix.vic.exe.sslport and .svc.sslport in App.config
+    Private Const SvcSslPort As Integer = 27983
+    Private Const PortA As Integer = 27985
+    Private Const PortB As Integer = 27986
 
     ''' <summary>
     ''' Runs one CERTIFICATES command through a request and returns its result from the log.

@@ -10,11 +10,11 @@ Public Class TCPUDPTests
 
     <Fact>
     Public Sub DatagramOnAStartedPortAnswersTheLongPoll()
-        Ask(Cmd(1, "TCPUDP|STARTUDP|49731"))
+        Ask(Cmd(1, "TCPUDP|STARTUDP|29731"))
         Dim Poll = Threading.Tasks.Task.Run(Function() Ask("thread=LP1&subscribe=" & WebUtility.UrlEncode("DataArrived||10000")))
         Threading.Thread.Sleep(1000)
         Using Sender As New UdpClient
-            Sender.Send(Encoding.ASCII.GetBytes("hello"), 5, "127.0.0.1", 49731)
+            Sender.Send(Encoding.ASCII.GetBytes("hello"), 5, "127.0.0.1", 29731)
         End Using
         Dim Answer As String = Poll.Result
         Assert.Contains("""location"":""" & Environment.MachineName & ":127.0.0.1"",""dataarrivedtype"":""udpdata"",""dataarrived"":""hello""", Answer)
@@ -28,8 +28,8 @@ Public Class TCPUDPTests
 
     <Fact>
     Public Sub SendUDPDataSendsEachParameterAsADatagram()
-        Using Receiver As New UdpClient(49732)
-            Ask(Cmd(1, "TCPUDP|SENDUDPDATA|127.0.0.1|49732|first|second"))
+        Using Receiver As New UdpClient(29732)
+            Ask(Cmd(1, "TCPUDP|SENDUDPDATA|127.0.0.1|29732|first|second"))
             Dim From As New IPEndPoint(IPAddress.Any, 0)
             Assert.Equal("first", Encoding.ASCII.GetString(Receiver.Receive(From)))
             Assert.Equal("second", Encoding.ASCII.GetString(Receiver.Receive(From)))
@@ -38,7 +38,7 @@ Public Class TCPUDPTests
 
     <Fact>
     Public Sub SendTCPAsyncReplacesBytesAndTagsTheReply()
-        Dim Server As New TcpListener(IPAddress.Loopback, 49733)
+        Dim Server As New TcpListener(IPAddress.Loopback, 29733)
         Server.Start()
         Dim Serve = Threading.Tasks.Task.Run(Function()
                                                  Using Client = Server.AcceptTcpClient()
@@ -48,7 +48,7 @@ Public Class TCPUDPTests
                                                      Return Buf.Take(Got).ToArray
                                                  End Using
                                              End Function)
-        Ask("thread=TCP1" & Cmd(1, "TCPUDP|SENDTCPASYNC|127.0.0.1|49733|AXB|tag|2000|2000|64|unused|X=1,2"))
+        Ask("thread=TCP1" & Cmd(1, "TCPUDP|SENDTCPASYNC|127.0.0.1|29733|AXB|tag|2000|2000|64|unused|X=1,2"))
         Server.Stop()
         Assert.Equal(New Byte() {65, 1, 2, 66, 0}, Serve.Result)
         Assert.Matches("Command:SENDTCPASYNC;[^\r\n]*Result:tag" & Chr(7) & "ACK", LogText())
@@ -56,7 +56,7 @@ Public Class TCPUDPTests
 
     <Fact>
     Public Sub StartTCPThenSendTCPAndClose()
-        Dim Server As New TcpListener(IPAddress.Loopback, 49734)
+        Dim Server As New TcpListener(IPAddress.Loopback, 29734)
         Server.Start()
         Dim Serve = Threading.Tasks.Task.Run(Function()
                                                  Using Client = Server.AcceptTcpClient()
@@ -64,7 +64,7 @@ Public Class TCPUDPTests
                                                      Return Encoding.ASCII.GetString(Buf, 0, Client.GetStream.Read(Buf, 0, 100))
                                                  End Using
                                              End Function)
-        Assert.Equal("cb({""success"":true});", Ask("thread=TCP2" & Cmd(1, "TCPUDP|STARTTCP|127.0.0.1|49734|64") & Cmd(2, "TCPUDP|SENDTCP|127.0.0.1|49734|ping") &
+        Assert.Equal("cb({""success"":true});", Ask("thread=TCP2" & Cmd(1, "TCPUDP|STARTTCP|127.0.0.1|29734|64") & Cmd(2, "TCPUDP|SENDTCP|127.0.0.1|29734|ping") &
                                                       Cmd(3, "TCPUDP|PAUSE|10") & Cmd(4, "TCPUDP|TCPCLOSE")))
         Server.Stop()
         Assert.Equal("ping", Serve.Result)
@@ -73,11 +73,11 @@ Public Class TCPUDPTests
 
     <Fact>
     Public Sub TCPDataArrivesAsReceivedAndAClosedConnectionStopsIt()
-        Dim Server As New TcpListener(IPAddress.Loopback, 49735)
+        Dim Server As New TcpListener(IPAddress.Loopback, 29735)
         Server.Start()
         Dim Poll = Threading.Tasks.Task.Run(Function() Ask("thread=LP3&subscribe=" & WebUtility.UrlEncode("DataArrived||10000")))
         Threading.Thread.Sleep(1000)
-        Ask("thread=TCP3" & Cmd(1, "TCPUDP|STARTTCP|127.0.0.1|49735|64"))
+        Ask("thread=TCP3" & Cmd(1, "TCPUDP|STARTTCP|127.0.0.1|29735|64"))
         Using Client = Server.AcceptTcpClient()
             Client.GetStream.Write(Encoding.ASCII.GetBytes("order 17 ready"), 0, 14)
         End Using
