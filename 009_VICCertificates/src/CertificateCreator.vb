@@ -16,15 +16,15 @@ Public Class CertificateCreator
     ''' Windows.
     ''' </summary>
     Public Shared Function CreateSelfSignCertificate(ByVal Subject As X500DistinguishedName, ByVal NotBefore As Date, ByVal NotAfter As Date) As X509Certificate2
-        Dim Key As New RSACryptoServiceProvider(2048)
         ' Mono's TLS (btls) fails to load some private keys one of whose numbers begins with a zero
         ' byte (about one key in a hundred), whose certificate then serves no HTTPS: such a key is
         ' made again.
-        Dim Numbers As RSAParameters = Key.ExportParameters(True)
-        Do While {Numbers.D, Numbers.P, Numbers.Q, Numbers.DP, Numbers.DQ, Numbers.InverseQ}.Any(Function(n) n(0) = 0)
+        Dim Key As RSACryptoServiceProvider
+        Dim Numbers As RSAParameters
+        Do
             Key = New RSACryptoServiceProvider(2048)
             Numbers = Key.ExportParameters(True)
-        Loop
+        Loop While {Numbers.D, Numbers.P, Numbers.Q, Numbers.DP, Numbers.DQ, Numbers.InverseQ}.Any(Function(n) n(0) = 0)
         Dim Builder As New Mono.Security.X509.X509CertificateBuilder(3)
         Dim Serial() As Byte = Guid.NewGuid.ToByteArray
         Serial(0) = Serial(0) And &H7F 'A positive serial number.
