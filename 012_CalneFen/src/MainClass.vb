@@ -58,6 +58,14 @@ Partial Public Class MainClass
     Private RequestViaHTTP As Boolean
     Private HTTPContextRequest As System.Net.HttpListenerRequest = Nothing
     Friend DLLInstance = Nothing
+    ' Each MainClass is told apart by its hash (kept threads, the listener's collection, the pinging
+    ' thread): Mono makes a hash from the object's address, which a later object can share while
+    ' this one lives.
+    Private Shared Instances As Integer
+    Private ReadOnly InstanceHash As Integer = Interlocked.Increment(Instances)
+    Public Overrides Function GetHashCode() As Integer
+        Return InstanceHash
+    End Function
 
     Private LogitMsgR As MainModule.LogItMsgDel = AddressOf MainModule.LogItMsgCallBack
     Public Sub LogItMsg(ErrLev As Int16, ErrNo As String, Ex As Exception)

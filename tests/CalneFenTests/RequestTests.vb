@@ -30,6 +30,13 @@ Public Class RequestTests
     End Sub
 
     <Fact>
+    Public Sub EveryRequestBesideKeptThreadsIsAnswered()
+        For i = 1 To 200
+            Assert.Equal("cb({""success"":true});", Ask("thread=Kept" & i))
+        Next
+    End Sub
+
+    <Fact>
     Public Sub SessionsSavedOnQuitComeBackAtTheNextStart()
         Port()
         Dim Listener As New CalneFen.HTTP(Frm)
