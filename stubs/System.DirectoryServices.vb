@@ -7,7 +7,8 @@ Namespace Global.System.DirectoryServices
     ''' <summary>
     ''' An entry at LDAP://host[:port]/dn. A path without a server (LDAP://dn, LDAP://rootDSE) goes
     ''' to the server named by the environment variable VIC_LDAP_SERVER (host[:port]; localhost
-    ''' when unset). Binds anonymously.
+    ''' when unset). Reads anonymously, without a bind: Mono's LDAP client can lose a bind's answer
+    ''' (its reader thread dies in Message.putReply), and the next search then waits for ever.
     ''' </summary>
     Public Class DirectoryEntry
         Implements IDisposable
@@ -97,7 +98,6 @@ Namespace Global.System.DirectoryServices
             If Conn Is Nothing Then
                 Conn = New LdapConnection
                 Conn.Connect(Host, Port)
-                Conn.Bind(LdapConnection.Ldap_V3, "", "")
             End If
             Dim Found As New List(Of LdapEntry)
             Dim Results As LdapSearchResults = Conn.Search(Base, Scope, Filter, Attrs, False)
