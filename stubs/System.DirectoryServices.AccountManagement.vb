@@ -13,6 +13,8 @@ Namespace Global.System.DirectoryServices.AccountManagement
     ''' Everything else is refused.
     ''' </summary>
     Public Class PrincipalContext
+        Implements IDisposable
+
         Public Sub New(ByVal contextType As ContextType)
         End Sub
 
@@ -29,6 +31,9 @@ Namespace Global.System.DirectoryServices.AccountManagement
             Next
             Return False
         End Function
+
+        Public Sub Dispose() Implements IDisposable.Dispose
+        End Sub
     End Class
 
 End Namespace

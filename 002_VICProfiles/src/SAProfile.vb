@@ -140,9 +140,12 @@ Public Class SAProfile
                                                 Else
                                                     Results = "ADAuthenticatedUser" + Chr(7) + "Not Authenticated or Not Allowed"
                                                 End If
+                                                ds.Dispose()
+                                                de.Dispose()
                                             Else
                                                 Results = "ADAuthenticatedUser" + Chr(7) + "Not Authenticated or Not Allowed"
                                             End If
+                                            pc.Dispose()
                                         Catch ex As Exception
                                             Results = "ADAuthenticatedUser" + Chr(7) + "Not Authenticated " + ex.Message + " (15-0001)"
                                         End Try
@@ -168,6 +171,8 @@ Public Class SAProfile
                                                 End If
                                             Next
                                             GroupsResult.Dispose()
+                                            ds.Dispose()
+                                            de.Dispose()
                                             Results = ReturnValue
                                         Catch ex As Exception
                                             Results = "GETGROUPS" + Chr(7) + ex.Message + " (15-0007)"
@@ -194,6 +199,8 @@ Public Class SAProfile
                                                 End If
                                             Next
                                             ComputerResults.Dispose()
+                                            ds.Dispose()
+                                            de.Dispose()
                                             Results = ReturnValue
                                         Catch ex As Exception
                                             Results = "GETCOMPUTERS" + Chr(7) + ex.Message + " (15-0007)"
@@ -225,6 +232,7 @@ Public Class SAProfile
                                                     For Each searchtext As String In filters
                                                         DirectorySearcher.Filter = "(&(objectCategory=person)(objectClass=user)" + searchtext + ")"
                                                         DirectorySearcher.PageSize = 1000
+                                                        SearchResultcol.Dispose()
                                                         SearchResultcol = DirectorySearcher.FindAll
                                                         For Each result As SearchResult In SearchResultcol
                                                             DirectoryEntryForUser = result.GetDirectoryEntry
@@ -243,6 +251,7 @@ Public Class SAProfile
                                                 If ReturnValue = "" Then
                                                     DirectorySearcher.Filter = "(&(objectCategory=person)(objectClass=user))"
                                                     DirectorySearcher.PageSize = 1000
+                                                    SearchResultcol.Dispose()
                                                     SearchResultcol = DirectorySearcher.FindAll
                                                     For Each result As SearchResult In SearchResultcol
                                                         DirectoryEntryForUser = result.GetDirectoryEntry
@@ -351,7 +360,7 @@ Public Class SAProfile
                                                             Exit For
                                                         End If
                                                     Next
-                                                Else
+                                                ElseIf UsersAllowed = "" Then
                                                     Authenticated = True
                                                 End If
                                             End If

@@ -85,6 +85,7 @@ Public Class AppServerThread
             If IsNothing(OpenAPIobjStrct.OpenAPIObj) Then
                 'IOM-44
                 MainClassObj.DefaultJSONResponse = Nothing
+                ServiceAdapterObj.Dispose()
                 Return
             End If
 
@@ -114,7 +115,7 @@ Public Class AppServerThread
 110:                Catch ex As Exception
 120:                    MainClassObj.LogItMsg((1), "0-0086", ex)
 
-130:                    CType(OpenAPIobjStrct.OpenAPIObj, ProObject).Dispose()
+130:                    If Not IsNothing(OpenAPIobjStrct.OpenAPIObj) Then CType(OpenAPIobjStrct.OpenAPIObj, ProObject).Dispose()
 140:                    OpenAPIobjStrct.OpenAPIObj = Nothing
 150:                    WEBSessionRows = WEBSessionTable.Select("SessionID = '" + Replace(MainClassObj.SessionID, "'", "''") + "' or ConnectStr = '" + Replace(OpenAPIobjStrct.ConnectionStr, "'", "''") + "'")
 160:                    For Each rowOfWebDataTable As DataRow In WEBSessionRows
@@ -207,6 +208,7 @@ Public Class AppServerThread
         Catch ex As Exception
             ' Any failure in the run or the table update ends up here.
             MainClassObj.DefaultJSONResponse = Nothing
+            ServiceAdapterObj.Dispose()
             ConnectionImageObj.Invoke(2)
             MainClassObj.LogItMsg(1, "0-0050", ex)
             MainClassObj.LogItMsg(1, "*NOT* Connected to App Server...")

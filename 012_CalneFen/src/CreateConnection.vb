@@ -25,7 +25,7 @@ Implements IDisposable
             Dim tmpSplt() As String = certificate.Subject.Split(",")
 
             For Each DNRecord As String In tmpSplt
-                If DNRecord.Split("=").Length >= 2 Then
+                If DNRecord.Split("=").Length >= 2 AndAlso DNRecord.Split("=")(0).Trim.ToUpper = "CN" Then
                     If sender.Address.Host.ToUpper Like DNRecord.Split("=")(1).ToUpper Then
                         MatchFound = True
                         If DisplayMsg = True Then
@@ -57,7 +57,7 @@ Implements IDisposable
                     End If
                 End While
             End If
-            If MatchFound = False Then
+            If MatchFound = False Or (sslPolicyErrors And SslPolicyErrors.RemoteCertificateNameMismatch) <> SslPolicyErrors.None Then
                 If DisplayMsg = True Then
                     LogItMsgCallBack(1, "Certificate Does not Match Site name Host or any Alt Subject Names:" & sender.Address.Host & " Certificate Subject:" & certificate.Subject)
                 End If
@@ -240,7 +240,7 @@ Public Class CreateConnection
                         RunSSLChk.DisplayMsg = DisplayErrors
                         RunSSLChk.OverrideValidation()
                         'Added in 3.0.7 - Protocol TLS1.1 and TLS1.2 are more secure, however if are not closest to the SERVER version.
-                        System.Net.ServicePointManager.SecurityProtocol = SecurityProtocolType.Ssl3 Or SecurityProtocolType.Tls Or SecurityProtocolType.Tls11 Or SecurityProtocolType.Tls12
+                        System.Net.ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls Or SecurityProtocolType.Tls11 Or SecurityProtocolType.Tls12
                     End If
 
                     If Not IsNothing(Tmp.OpenAPIObj) Then
@@ -274,11 +274,13 @@ Public Class CreateConnection
                         RunSSLChk.RemoveOverrideValidation()
                         RunSSLChk.Dispose()
                     End If
-                    For Each ss As DataRow In tmpsessiontable.Rows
-                        If ss("ConnectStr") = Tmp.ConnectionStr And IsDBNull(ss("ConnectionObj")) = False Then
-                            ss("ConnectionUsed") = True
-                        End If
-                    Next
+                    SyncLock tmpsessiontable
+                        For Each ss As DataRow In tmpsessiontable.Rows
+                            If ss("ConnectStr") = Tmp.ConnectionStr And IsDBNull(ss("ConnectionObj")) = False Then
+                                ss("ConnectionUsed") = True
+                            End If
+                        Next
+                    End SyncLock
                     ParentObj.LogitMsg(3, "Created Session-Free Connection Pool for AppServer " & Tmp.ConnectionStr & " (HashCode:" & Tmp.OpenAPIObj.GetHashCode.ToString & ")")
                 End SyncLock
             Catch ex As Exception

@@ -742,7 +742,7 @@ Partial Public Class MainClass
                             If VarCntr = 0 Then
                                 NameVal.Add(This_Key, This_Value.Split("&")(0))
                             Else
-                                NameVal.Add(This_Value.Split("&")(VarCntr).Split("=")(0), This_Value.Split("&")(VarCntr).Split("=")(1))
+                                NameVal.Add(This_Value.Split("&")(VarCntr).Split("=")(0), Mid(This_Value.Split("&")(VarCntr), This_Value.Split("&")(VarCntr).Split("=")(0).Length + 2))
                             End If
                         Next
                     Else
@@ -1008,8 +1008,8 @@ Partial Public Class MainClass
         For CmdCnt = 0 To CmdsLineArgs.Length - 1
             If Not IsNothing(CmdsLineArgs(CmdCnt)) Then
                 If CmdsLineArgs(CmdCnt).Contains("=") Then
-                    LogItMsg(3, "Startup Parameter:" & CmdsLineArgs(CmdCnt).Split("=")(0) & " = " & CmdsLineArgs(CmdCnt).Split("=")(1))
-                    URLtoCMDorSetting(CmdsLineArgs(CmdCnt).Split("=")(0), System.Net.WebUtility.UrlDecode(CmdsLineArgs(CmdCnt).Split("=")(1)))
+                    LogItMsg(3, "Startup Parameter:" & CmdsLineArgs(CmdCnt).Split("=")(0) & " = " & Mid(CmdsLineArgs(CmdCnt), CmdsLineArgs(CmdCnt).IndexOf("=") + 2))
+                    URLtoCMDorSetting(CmdsLineArgs(CmdCnt).Split("=")(0), System.Net.WebUtility.UrlDecode(Mid(CmdsLineArgs(CmdCnt), CmdsLineArgs(CmdCnt).IndexOf("=") + 2)))
                 End If
             End If
         Next
@@ -1220,10 +1220,10 @@ Partial Public Class MainClass
                        "<td width=300 valign=top BGCOLOR='#330000'><font color='#ffffff'><p><h2>Cmd Processed</h2></p></td>"
                     For Each LogCmdRow In iCmdTable.Rows
                         ResponseTxt += "<tr>"
-                        ResponseTxt += "<td width=319 valign=top><p>" & LogCmdRow.Item("CmdGroup") & "</p></td>" &
-                                        "<td width=300 valign=top><p>" & LogCmdRow.Item("Target") & "</p></td>" &
-                                        "</p></td><td width=300 valign=top><p>" & LogCmdRow.Item("Cmd") & "</p></td>" &
-                                        "</p></td><td width=300 valign=top><p>" & LogCmdRow.Item("CmdResultMsg") & "</p></td>" &
+                        ResponseTxt += "<td width=319 valign=top><p>" & System.Net.WebUtility.HtmlEncode(LogCmdRow.Item("CmdGroup") & "") & "</p></td>" &
+                                        "<td width=300 valign=top><p>" & System.Net.WebUtility.HtmlEncode(LogCmdRow.Item("Target") & "") & "</p></td>" &
+                                        "</p></td><td width=300 valign=top><p>" & System.Net.WebUtility.HtmlEncode(LogCmdRow.Item("Cmd") & "") & "</p></td>" &
+                                        "</p></td><td width=300 valign=top><p>" & System.Net.WebUtility.HtmlEncode(LogCmdRow.Item("CmdResultMsg") & "") & "</p></td>" &
                                         "</p></td><td width=300 valign=top><p>" & LogCmdRow.Item("CmdProcessed") & "</p></td>"
                         ResponseTxt += "</tr>"
                     Next
@@ -1281,7 +1281,7 @@ Partial Public Class MainClass
                 Dim Stage2Row As DataRow
                 ResponseTxt = ""
                 For Each Stage2Row In vbvicCmdTable.Rows
-                    If Stage2Row("CmdResultMsg") <> "" Then
+                    If Not IsDBNull(Stage2Row("CmdResultMsg")) AndAlso Stage2Row("CmdResultMsg") <> "" Then
                         If ResponseTxt = "" Then
                             ResponseTxt = Stage2Row("Cmd") & "=" & Stage2Row("CmdResultMsg")
                         Else
@@ -1469,7 +1469,7 @@ Partial Public Class MainClass
         On Error Resume Next
         If Not Me.disposedValue Then
             If disposing Then
-                EventTimer.Dispose()
+                If Not KeepThreadAlive Then EventTimer.Dispose()
                 Dim Session2ThreadFound() As DataRow
                 Session2ThreadFound = ParentObj.Session2ThreadTable.Select("SessionID = '" & SessionID & "'")
                 LongPollingTimer.Change(-1, -1)

@@ -78,9 +78,8 @@ Public Module MainModule
     ' reported.
     On Error Resume Next
     ' Masking starts 13 characters past the first PASSWORD (the word plus five more) and runs to
-    ' the next %2509 or to the end of the text. It only applies when PASSWORD is past the first
-    ' character.
-    If t.ToUpper.IndexOf("PASSWORD") > 0 Then
+    ' the next %2509 or to the end of the text.
+    If t.ToUpper.IndexOf("PASSWORD") >= 0 Then
       Dim mt As String = t.Substring(t.ToUpper.IndexOf("PASSWORD") + 13)
       Dim it As Int16 = t.ToUpper.IndexOf("%2509", t.ToUpper.IndexOf("PASSWORD") + 13)
       Dim Str As String = mt
@@ -153,6 +152,7 @@ Public Module MainModule
 
       Err.Clear()
     End If
+    winEvent.Dispose()
   End Sub
 
 
@@ -217,6 +217,7 @@ Public Module MainModule
 
       Else
         MainFrm.ConnectionImage.Image = MainFrm.ImageList1.Images.Item(iIndex)
+        Dim OldIcon As System.Drawing.Icon = SystemTray.NotifyIcon1.Icon
 
         If iIndex = 0 Then
           SystemTray.NotifyIcon1.Icon = System.Drawing.Icon.ExtractAssociatedIcon(My.Application.Info.DirectoryPath & "\misc\faviconVICBLUE.ico")
@@ -246,6 +247,7 @@ Public Module MainModule
           End Try
 
         End If
+        If Not IsNothing(OldIcon) AndAlso Not OldIcon Is SystemTray.NotifyIcon1.Icon Then OldIcon.Dispose()
       End If
     Catch ex As Exception
       LogItMsgCallBack(1, ex.Message & vbCrLf & ex.Source & vbCrLf & ex.StackTrace)

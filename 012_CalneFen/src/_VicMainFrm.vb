@@ -305,9 +305,8 @@ Public Class _VicMainFrm
         LogMsgSelected.Clear()
         LogMsgSelected.Visible = True
         For Each line As String In LogMsg.Lines
-            ' Like treats *, ?, # and [ in the selection as pattern characters. An empty selection
-            ' matches every line.
-            If line Like "*" & LogMsg.SelectedText & "*" Then
+            ' An empty selection matches every line.
+            If line.Contains(LogMsg.SelectedText) Then
                 ' Each match is prefixed with a line break, so the filtered text starts with an
                 ' empty line.
                 LogMsgSelected.Text += vbCrLf + line

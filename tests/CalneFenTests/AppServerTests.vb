@@ -49,14 +49,15 @@ Public Class AppServerTests
         Assert.Contains("Communications failure", LogText())
     End Sub
 
+    ' While a server is away, the run is retried (for up to 120 seconds) until it is back.
     <Fact>
-    Public Sub ServerThatGoesAwayIsGivenUp()
+    Public Sub ServerThatGoesAwayIsRetriedUntilItIsBack()
         Dim Folder As String = RoutineFolder("routines-gone")
         RunGreet(Folder, "session=gone&")
         Directory.Delete(Folder, True)
-        Assert.Equal("cb({""success"":false});", RunGreet(Folder, "session=gone&"))
+        Dim Back = Threading.Tasks.Task.Delay(3000).ContinueWith(Sub(t) RoutineFolder("routines-gone"))
+        Assert.Equal("cb({""greeted"":true});", RunGreet(Folder, "session=gone&"))
         Assert.Contains("Attempting reconnection to the appserver", LogText())
-        Assert.Contains("*NOT* Connected to App Server...", LogText())
     End Sub
 
     <Fact>
@@ -74,6 +75,16 @@ Public Class AppServerTests
         Dim Folder As String = RoutineFolder("routines-repeat")
         Assert.Equal("cb({""greeted"":true});", Ask("repeat=" & WebUtility.UrlEncode("300|1000") & "&session=&appserver=" & WebUtility.UrlEncode(Folder) & "&cmd1=" & WebUtility.UrlEncode("|Greet")))
         Assert.True(Text.RegularExpressions.Regex.Matches(LogText(), "Result:first from routines-repeat").Count >= 2)
+    End Sub
+
+    ' A kept thread's MainClass that was disposed still repeats its routine.
+    <Fact>
+    Public Sub KeptThreadDisposedStillRepeatsItsRoutine()
+        Port()
+        Dim Kept As New MainClass(Frm.HTTPListener, False, "KeptRepeat")
+        Kept.Dispose()
+        Assert.Equal("cb({""greeted"":true});", Ask("thread=KeptRepeat&repeat=" & WebUtility.UrlEncode("300|1000") & "&session=&appserver=" & WebUtility.UrlEncode(RoutineFolder("routines-kept")) & "&cmd1=" & WebUtility.UrlEncode("|Greet")))
+        Assert.True(Text.RegularExpressions.Regex.Matches(LogText(), "Result:first from routines-kept").Count >= 2)
     End Sub
 
     ' The code retries a failed run for 120 seconds before it gives up.

@@ -29,6 +29,9 @@ Public Class EngineTests
         Try
             Assert.Equal("LOGONLY=alpha,LOGONLY=beta", Ask("raiseeventonbrowser=1&cmd1=" & WebUtility.UrlEncode("ERRORMESSAGE|LOGONLY|alpha") &
                                                            "&cmd2=" & WebUtility.UrlEncode("ERRORMESSAGE|LOGONLY|beta")))
+            ' A command of a group that did not run has no result.
+            Assert.Equal("LOGONLY=alpha", Ask("raiseeventonbrowser=1&cmd1=" & WebUtility.UrlEncode("ERRORMESSAGE|LOGONLY|alpha") &
+                                              "&cmd2=" & WebUtility.UrlEncode("Other:ERRORMESSAGE|LOGONLY|beta")))
         Finally
             RaiseEventOnBrowser = False
         End Try

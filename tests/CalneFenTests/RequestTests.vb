@@ -29,6 +29,45 @@ Public Class RequestTests
         Assert.Equal("3", LogsLevel)
     End Sub
 
+    ' A value holds "&name=value" pairs; a pair's value may hold "=", and a part without "=" is a name.
+    <Fact>
+    Public Sub PairsInsideAValueKeepTheirWholeValue()
+        Assert.Equal("cb({""success"":true});", Ask("cmd1=" & WebUtility.UrlEncode("ERRORMESSAGE|LOGONLY|one&cmd2=ERRORMESSAGE|LOGONLY|a=b&fish")))
+        Assert.Equal("a=b", LastResult("LOGONLY"))
+    End Sub
+
+    <Fact>
+    Public Sub DebugPageShowsTheResultsAsText()
+        Try
+            Assert.Contains("<p>a&lt;i&gt;b</p>", Ask("debug=YES&cmd1=" & WebUtility.UrlEncode("ERRORMESSAGE|LOGONLY|a<i>b")))
+        Finally
+            Ask("debug=NO")
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub PasswordAtTheStartOfALogLineIsMasked()
+        Port()
+        LogItMsgCallBack(-3, "Password%2508plain-secret%2509 logged")
+        WaitFor(Function() LogText().Contains("Password%2508************%2509 logged"))
+        Assert.DoesNotContain("plain-secret", LogText())
+    End Sub
+
+    ' A double click on the log shows the lines that hold the selected text, taken as plain text.
+    <Fact>
+    Public Sub LogFilterTakesTheSelectionAsText()
+        Port()
+        LogItMsgCallBack(-3, "List`1[System.String #1 filtered")
+        WaitFor(Function() LogText().Contains("filtered"))
+        Dim Shown As String = Frm.Invoke(New Func(Of String)(Function()
+                                                                 Frm.LogMsg.Select(Frm.LogMsg.Text.IndexOf("[System.String #1"), 17)
+                                                                 GetType(Windows.Forms.Control).GetMethod("OnDoubleClick", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).Invoke(Frm.LogMsg, {EventArgs.Empty})
+                                                                 Return Frm.LogMsgSelected.Text
+                                                             End Function))
+        Assert.Contains("List`1[System.String #1 filtered", Shown)
+        Assert.DoesNotContain("Keeping", Shown)
+    End Sub
+
     <Fact>
     Public Sub EveryRequestBesideKeptThreadsIsAnswered()
         For i = 1 To 200

@@ -82,6 +82,11 @@ Public Class SAProfileTests
     End Sub
 
     <Fact>
+    Public Sub LoggedOnUserNotInAllowedUsersIsRefused()
+        Assert.Equal("ADBypassUser" & Chr(7) & "Authentication Failed", Run("LOGGEDONUSER", "DistinguishedADLocationforGroups", Users.Replace("ou=Users,", ""), "UsersAllowed", "nobody", "GroupsAllowed", ""))
+    End Sub
+
+    <Fact>
     Public Sub GetRootDSE()
         Assert.Equal("dc=vic,dc=test", Run("GETROOTDSE"))
     End Sub
