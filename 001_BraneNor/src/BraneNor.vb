@@ -39,6 +39,7 @@ Public Class BraneNor
                 RemoveHandler ipad.DataRequestCompleteEvent, AddressOf ipad_DataRequestCompleteEvent
                 RemoveHandler iPadMonitor.DeviceAttachedEvent, AddressOf iPadMonitor_DeviceAttached
                 RemoveHandler iPadMonitor.DeviceRemovedEvent, AddressOf iPadMonitor_DeviceRemoved
+                ipad.Close()
             End If
         End If
 
@@ -276,6 +277,7 @@ Public Class BraneNor
                         AddHandler ipad.DataRequestCompleteEvent, AddressOf ipad_DataRequestCompleteEvent
                         AddHandler iPadMonitor.DeviceAttachedEvent, AddressOf iPadMonitor_DeviceAttached
                         AddHandler iPadMonitor.DeviceRemovedEvent, AddressOf iPadMonitor_DeviceRemoved
+                        Initiated = True
                     End If
                     IsLibCmd = True
                     ipad.Connect(ipadManager.FindIPAD)

@@ -37,7 +37,7 @@ namespace Jaldanix.Vic.UpdateService
 
         protected override void OnStop()
         {
-            this.scheduler.Stop();
+            this.scheduler.Stop().GetAwaiter().GetResult();
 
             base.OnStop();
         }
@@ -73,6 +73,7 @@ namespace Jaldanix.Vic.UpdateService
             process.StartInfo = startInfo;
             // Not waited on, so the scheduler starts while the updater may still be running.
             process.Start();
+            process.Dispose();
         }
 
         protected override void Dispose(bool disposing)

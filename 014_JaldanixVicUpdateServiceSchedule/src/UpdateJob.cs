@@ -66,6 +66,7 @@ namespace Jaldanix.Vic.UpdateService.Scheduler
                 // The updater is started and not awaited; the job reports completion as soon as
                 // the process has launched.
                 p.Start();
+                p.Dispose();
 
                 logger.LogEvent("Update check complete.", EventLogEntryType.Information);
                 return Task.CompletedTask;

@@ -107,10 +107,11 @@ namespace Jaldanix.Vic.UpdateService.Scheduler.Utilities
         /// <returns>The url to the updater configuration file if verified or null if not found.</returns>
         private Uri FindUpdaterConfigurationFile(Uri uri)
         {
-            // Tiers are probed in parallel, and FirstOrDefault still returns the earliest tier in
-            // the sequence that matches, not whichever responds first.
+            // Tiers are probed in parallel; AsOrdered makes FirstOrDefault return the earliest tier
+            // in the sequence that matches, not whichever responds first.
             return this.GetUriPathTiers(uri)
                 .AsParallel()
+                .AsOrdered()
                 .FirstOrDefault(IsResponseInstallerConfiguration);
         }
 
