@@ -36,7 +36,7 @@ Public Class Bundler
             ' A new runner is built for every bundle, so no command state carries over between
             ' calls.
             Dim ThisCmds = New CmdsClass(MainClassObj)
-            ThisCmds.ProcessCmds("", PhidgetModule.BundleGrp, True, iBundleDataSet)
+            ThisCmds.ProcessCmds("", iBundleGrp, True, iBundleDataSet)
         Catch ex As Exception
             MainClassObj.LogItMsg(1, "10-0002", ex)
         End Try

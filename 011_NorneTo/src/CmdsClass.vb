@@ -88,7 +88,8 @@ Public Class CmdsClass
     End Sub
 
     Public Sub DLLThread()
-
+        On Error Resume Next
+        Activator.CreateInstance(Reflection.Assembly.LoadFrom(My.Application.Info.DirectoryPath & "\" & DLLFile).GetType(DLLMethod), MainClassObj, Me)
     End Sub
     ''' <summary>
     ''' Returns the command data set with CmdProcessed and CmdResultMsg filled in. A jump recurses
@@ -394,8 +395,8 @@ Public Class CmdsClass
                             For Each ParamDR In vbParamsTable.Rows
                                 If ParamDR.Item("Identifier") = vbvicCmdDRV.Item("Identifier") Then
                                     MainClassObj.LogItMsg(1, ParamDR.Item("VARChar"))
+                                    Result = Replace(ParamDR.Item("VARChar"), vbCrLf, "<br /><br />", , , CompareMethod.Text)
                                 End If
-                                Result = Replace(ParamDR.Item("VARChar"), vbCrLf, "<br /><br />", , , CompareMethod.Text)
                             Next
                     End Select
 
@@ -404,10 +405,28 @@ Public Class CmdsClass
                     Result = DLLObject.ProcessCmd(vbvicCmdDRV.Item("Cmd"), vbvicCmdDRV.Item("Identifier"), vbParamsTable)
 
 
+                Case "FILES"
+                    CmdError = True
+                    If vbvicCmdDRV.Item("Cmd").ToUpper = "EXPORT" Or vbvicCmdDRV.Item("Cmd").ToUpper = "IMPORT" Then
+                        Result = DLLObject.ProcessCmd(vbvicCmdDRV.Item("Cmd"), vbvicCmdDRV.Item("Identifier"), vbParamsTable)
+                    Else
+                        Result = DLLObject.ProcessCmd(vbvicCmdDRV.Item("Cmd"), vbParamsDR)
+                    End If
+
+                Case "SAPROFILE"
+                    CmdError = True
+                    Result = DLLObject.ProcessCmds(CmdGroup, vbvicCmdDRV.Item("Identifier"), PackageDataset(LocalCopyOfCmdTable, vbParamsTable, LocalCopyOfCmdJumpTable, ivbvicCmdsDataSet))
+
+                Case "IMAGING", "BRANENOR", "CC_MAGTEKIPAD", "M2SYS", "CERTIFICATES"
+                    CmdError = True
+                    Result = DLLObject.ProcessCmd(vbvicCmdDRV.Item("Cmd"), vbParamsDR)
+
                 Case "PRIDANIA_PHIDGET", "PHIDGET"
                     If vbvicCmdDRV.Item("Cmd").ToUpper = "CMDBUNDLE" Then
                         ' Bundles go through the main class rather than the loaded plug-in object.
                         Result = MainClassObj.ProcessCmd(vbvicCmdDRV.Item("Cmd"), vbParamsDR)
+                    Else
+                        Result = DLLObject.ProcessCmd(vbvicCmdDRV.Item("Cmd"), vbParamsDR)
                     End If
 
 
@@ -415,6 +434,8 @@ Public Class CmdsClass
                     CmdError = True
                     If vbvicCmdDRV.Item("Cmd").ToUpper = "CMDBUNDLE" Then
                         Result = MainClassObj.ProcessCmd(vbvicCmdDRV.Item("Cmd"), vbParamsDR)
+                    Else
+                        Result = DLLObject.ProcessCmd(vbvicCmdDRV.Item("Cmd"), vbParamsDR)
                     End If
 
                 Case "TOPAZ"

@@ -179,12 +179,14 @@ Public Class SigNetPlus
 		Dim iRes As String = ""
 		Dim Res As Boolean
 		Dim LineCount As Short, TotalChrCnt As Short
-		' This repeats until the pad accepts the refresh. There is no retry limit.
+		' This repeats until the pad accepts the refresh, while the pad control exists and the pad
+		' is connected; else the checks below answer.
 		While Not Res
 			Try
 				SigPlus.LCDRefresh(0, 1, 1, 1, 1)
 				Res = True
 			Catch ex As Exception
+				If IsNothing(SigPlus) OrElse Not SigPlus.TabletConnectQuery() Then Exit While
 			End Try
 		End While
 		If Not IsNothing(SigPlus) Then
@@ -210,15 +212,15 @@ Public Class SigNetPlus
 							Dim DocumentFileName As String = TempFilePath(DocumentName)
 							If System.IO.File.Exists(SignatureFileName) Then
 								SigPlus.ImportSigFile(SignatureFileName)
-								' The export below writes this same path. Between this delete and
-								' that export, an exception leaves no .sig file and returns the
-								' 6-0002 text.
-								System.IO.File.Delete(SignatureFileName)
 								SigPlus.SetEncryptionMode(0)
-								SigPlus.SetAutoKeyData(DocumentFileName)
+								SigPlus.SetAutoKeyData(Convert.ToBase64String(System.IO.File.ReadAllBytes(DocumentFileName)))
 								SigPlus.AutoKeyFinish()
 								SigPlus.SetEncryptionMode(2)
 								SigPlus.SetSigCompressionMode(0)
+								' The export below writes this same path. An exception before this
+								' delete (e.g. no document) keeps the .sig file and returns the
+								' 6-0002 text.
+								System.IO.File.Delete(SignatureFileName)
 								SigPlus.ExportSigFile(SignatureFileName)
 								SigPlus.SetTabletState(0)
 
@@ -243,7 +245,7 @@ Public Class SigNetPlus
 								SigPlus.SetSigCompressionMode(0)
 								SigPlus.SetEncryptionMode(0)
 								SigPlus.SetKeyString("0000000000000000")
-								SigPlus.SetAutoKeyData(TempFilePath(DocumentName))
+								SigPlus.SetAutoKeyData(Convert.ToBase64String(System.IO.File.ReadAllBytes(TempFilePath(DocumentName))))
 								SigPlus.AutoKeyFinish()
 
 								SigPlus.SetEncryptionMode(2)
@@ -335,11 +337,12 @@ Public Class SigNetPlus
 							' This strips every "<signaturecapture...>" tag. IndexOf is 0-based
 							' and Mid is 1-based, so +2 lands just after "<". For
 							' "ab<signaturecapture x>", StartPos is 4 and StrLen is 21-4=17, so
-							' Mid takes 18 chars: "signaturecapture x".
+							' Mid takes 18 chars: "signaturecapture x". A tag with no ">" after it
+							' ends the stripping and stays in the text.
 							Do While LCase(Txt2Display).Contains("<signaturecapture")
 								StartPos = LCase(Txt2Display).IndexOf("<signaturecapture") + 2
 								StrLen = LCase(Txt2Display).IndexOf(">", StartPos) - StartPos
-								If StrLen > 0 Then Param = Mid(Txt2Display, StartPos, StrLen + 1)
+								If StrLen > 0 Then Param = Mid(Txt2Display, StartPos, StrLen + 1) Else Exit Do
 								Txt2Display = Txt2Display.Replace("<" & Param & ">", "")
 							Loop
 
@@ -407,6 +410,9 @@ Public Class SigNetPlus
 													Txt2Display3 = word.Trim
 													TotLen = LineLen
 													AddPreceedingSpace = True
+												Else
+													' A first word wider than the line takes a row of its own.
+													Txt2Display3 = word.Trim
 												End If
 											End If
 										Next
@@ -483,7 +489,7 @@ Public Class SigNetPlus
 							' A sync is needed when either ini copy is missing or their write
 							' times differ.
 							If System.IO.File.Exists(ReplaceEnviromentVars("%windir%\SigPlus.Ini")) And System.IO.File.Exists(ReplaceEnviromentVars("%LocalAppData%" & "\VirtualStore\Windows\SigPlus.Ini")) Then
-								If Not DateTime.Compare(System.IO.File.GetLastWriteTime("%windir%\SigPlus.Ini"), System.IO.File.GetLastWriteTime("%LocalAppData%" & "\VirtualStore\Windows\SigPlus.Ini")) = 0 Then
+								If Not DateTime.Compare(System.IO.File.GetLastWriteTime(ReplaceEnviromentVars("%windir%\SigPlus.Ini")), System.IO.File.GetLastWriteTime(ReplaceEnviromentVars("%LocalAppData%" & "\VirtualStore\Windows\SigPlus.Ini"))) = 0 Then
 									WriteIniFile = True
 								End If
 							Else
@@ -516,11 +522,11 @@ Public Class SigNetPlus
 
 								If (Not System.IO.File.Exists(ReplaceEnviromentVars("%windir%\SigPlus.Ini")) And System.IO.File.Exists(ReplaceEnviromentVars("%LocalAppData%" & "\VirtualStore\Windows\SigPlus.Ini"))) Or
 								   (System.IO.File.Exists(ReplaceEnviromentVars("%windir%\SigPlus.Ini")) And System.IO.File.Exists(ReplaceEnviromentVars("%LocalAppData%" & "\VirtualStore\Windows\SigPlus.Ini")) _
-																						   And Not DateTime.Compare(System.IO.File.GetLastWriteTime("%windir%\SigPlus.Ini"), System.IO.File.GetLastWriteTime("%LocalAppData%" & "\VirtualStore\Windows\SigPlus.Ini")) = 0) Then
+																						   And Not DateTime.Compare(System.IO.File.GetLastWriteTime(ReplaceEnviromentVars("%windir%\SigPlus.Ini")), System.IO.File.GetLastWriteTime(ReplaceEnviromentVars("%LocalAppData%" & "\VirtualStore\Windows\SigPlus.Ini"))) = 0) Then
 									MainClassObj.LogitMsg(2, "*************** The file '%windir%\SigPlus.Ini' does not exist or is outdated.  VIC will attempt to copy the file to the windows folder, but due to permissions may not be able to. ***************")
-									System.IO.File.Copy(ReplaceEnviromentVars("%LocalAppData%" & "\VirtualStore\Windows\SigPlus.Ini"), ReplaceEnviromentVars("%windir%\SigPlus.Ini"))
+									System.IO.File.Copy(ReplaceEnviromentVars("%LocalAppData%" & "\VirtualStore\Windows\SigPlus.Ini"), ReplaceEnviromentVars("%windir%\SigPlus.Ini"), True)
 									If System.IO.File.Exists(ReplaceEnviromentVars("%windir%\SigPlus.Ini")) And System.IO.File.Exists(ReplaceEnviromentVars("%LocalAppData%" & "\VirtualStore\Windows\SigPlus.Ini")) And
-									   DateTime.Compare(System.IO.File.GetLastWriteTime("%windir%\SigPlus.Ini"), System.IO.File.GetLastWriteTime("%LocalAppData%" & "\VirtualStore\Windows\SigPlus.Ini")) = 0 Then
+									   DateTime.Compare(System.IO.File.GetLastWriteTime(ReplaceEnviromentVars("%windir%\SigPlus.Ini")), System.IO.File.GetLastWriteTime(ReplaceEnviromentVars("%LocalAppData%" & "\VirtualStore\Windows\SigPlus.Ini"))) = 0 Then
 										MainClassObj.LogitMsg(2, "*************** The file was successfully copied to '%windir%\SigPlus.Ini'  ***************")
 									Else
 										MainClassObj.LogitMsg(2, " *************** UNABLE to Copy the file '%LocalAppData%\VirtualStore\Windows\SigPlus.Ini' to '%windir%\SigPlus.Ini'.  You must copy the file manually. *************** ")
@@ -538,9 +544,9 @@ Public Class SigNetPlus
 									' while the adjust utility runs.
 									EndWaitForResult = "CANCEL"
 									EndWaitFor = True
-									System.IO.File.Copy(ReplaceEnviromentVars("%LocalAppData%" & "\VirtualStore\Windows\SigPlus.Ini"), ReplaceEnviromentVars("%windir%\SigPlus.Ini"))
+									System.IO.File.Copy(ReplaceEnviromentVars("%LocalAppData%" & "\VirtualStore\Windows\SigPlus.Ini"), ReplaceEnviromentVars("%windir%\SigPlus.Ini"), True)
 									If System.IO.File.Exists(ReplaceEnviromentVars("%windir%\SigPlus.Ini")) And System.IO.File.Exists(ReplaceEnviromentVars("%LocalAppData%" & "\VirtualStore\Windows\SigPlus.Ini")) And
-									   DateTime.Compare(System.IO.File.GetLastWriteTime("%windir%\SigPlus.Ini"), System.IO.File.GetLastWriteTime("%LocalAppData%" & "\VirtualStore\Windows\SigPlus.Ini")) = 0 Then
+									   DateTime.Compare(System.IO.File.GetLastWriteTime(ReplaceEnviromentVars("%windir%\SigPlus.Ini")), System.IO.File.GetLastWriteTime(ReplaceEnviromentVars("%LocalAppData%" & "\VirtualStore\Windows\SigPlus.Ini"))) = 0 Then
 										MainClassObj.LogitMsg(2, "*************** After SigAdjust.exe - The file was successfully copied to '%windir%\SigPlus.Ini'  ***************")
 									Else
 										MainClassObj.LogitMsg(2, " *************** After SigAdjust.exe - UNABLE to Copy the file '%LocalAppData%\VirtualStore\Windows\SigPlus.Ini' to '%windir%\SigPlus.Ini'.  You must copy the file manually. *************** ")

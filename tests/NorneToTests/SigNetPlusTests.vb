@@ -47,6 +47,12 @@ Public Class SigNetPlusTests
         Assert.True(File.Exists(Path.Combine(Environment.GetEnvironmentVariable("windir"), "SigPlus.Ini")))
         Assert.Equal("OK", Topaz(False, "LCDREFRESH|0|0|0|640|480"))
         Assert.Contains("refresh 0 0 0 640 480", Lcd())
+        ' An outdated %windir% copy is synced again.
+        Dim WinIni As String = Path.Combine(Environment.GetEnvironmentVariable("windir"), "SigPlus.Ini")
+        File.WriteAllText(WinIni, "[Tablet]" & vbLf)
+        File.SetLastWriteTime(WinIni, New DateTime(2020, 1, 1))
+        Assert.Equal("Error", Topaz(False, "LCDREFRESH|0|0|0|640|480"))
+        Assert.Contains("SigGemColor57", File.ReadAllText(WinIni))
     End Sub
 
     <Fact>
@@ -64,6 +70,10 @@ Public Class SigNetPlusTests
         Assert.All(Shown, Sub(t) Assert.InRange(CInt(t(3)), 1, 610))
         Assert.Equal(Words, String.Join(" ", Shown.Select(Function(t) String.Join(" ", t.Skip(4)))))
         Assert.Contains("misc\pagedn.bmp", Lcd())
+        ' A first word wider than the line, and a tag with no closing bracket, are shown too.
+        File.Delete(DeviceFile("topaz-lcd.txt"))
+        Assert.Equal("OK", Topaz(True, "LOADTEXT|WrapTxt|Arial,14,Regular|" & New String("W"c, 60) & " and <signaturecapture the rest", "SIGNDOCUMENT|doc0"))
+        Assert.Contains(" and <signaturecapture the rest" & vbLf, Lcd())
     End Sub
 
     <Fact>
@@ -83,11 +93,18 @@ Public Class SigNetPlusTests
 
     <Fact>
     Public Sub BoundSignatureVerifiesOnlyAgainstItsDocument()
+        File.WriteAllText(TempFile("contract.pdf"), "contract v1")
+        File.WriteAllText(TempFile("other.pdf"), "other")
         Sign("doc2")
         Assert.Equal("OK", Topaz(False, "BINDDOCSIG|contract.pdf|doc2"))
         Assert.Equal("OK", Topaz(False, "VERIFYSIG|contract.pdf|doc2.sig|ExportSignature"))
         Assert.True(File.Exists(TempFile("doc2.sig.jpg")))
         Assert.Equal("Signature File is Invalid For Document.", Topaz(False, "VERIFYSIG|other.pdf|doc2.sig|ExportSignature"))
+        ' A bind that fails (no document) keeps the signature; an edited document no longer verifies.
+        Assert.Equal("(6-0002)", Topaz(False, "BINDDOCSIG|missing.pdf|doc2"))
+        Assert.Equal("OK", Topaz(False, "VERIFYSIG|contract.pdf|doc2.sig|ExportSignature"))
+        File.WriteAllText(TempFile("contract.pdf"), "contract v2")
+        Assert.Equal("Signature File is Invalid For Document.", Topaz(False, "VERIFYSIG|contract.pdf|doc2.sig|ExportSignature"))
     End Sub
 
     ' The log box scrolls while the pad's form is loaded: a signature still ends the wait.
