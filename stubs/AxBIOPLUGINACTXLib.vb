@@ -3,6 +3,8 @@
 ' finger; BADSCAN is a scan that cannot be read), taken from the top and removed as the reader reads it; a line
 ' "serial=<number>" is the reader's serial number and stays. No file or no line: nobody is at the reader.
 ' The matching server's enrolled prints live in VIC_DEVICE_DIR/m2sys-server.txt, one "xref<TAB>scan" a line.
+' The BioPlugIn client runs unless VIC_DEVICE_DIR/m2sys-client.txt says "stopped". Once the control is disposed,
+' IsClientInstalled throws InvalidActiveXStateException, as the ActiveX wrapper does when its control is released.
 ' Events are raised on the thread that made the control, as the control does.
 Namespace Global.AxBIOPLUGINACTXLib
     Public Class AxBioPlugInActX
@@ -59,11 +61,12 @@ Namespace Global.AxBIOPLUGINACTXLib
         End Sub
 
         Public Function IsClientInstalled() As Boolean
+            If IsDisposed Then Throw New System.Windows.Forms.AxHost.InvalidActiveXStateException("IsClientInstalled", System.Windows.Forms.AxHost.ActiveXInvokeKind.MethodInvoke)
             Return True
         End Function
 
         Public Function IsClientRunning() As Boolean
-            Return True
+            Return Not (IO.File.Exists(DeviceFile("m2sys-client.txt")) AndAlso IO.File.ReadAllText(DeviceFile("m2sys-client.txt")).Trim = "stopped")
         End Function
 
         Public Function GetLastError() As Short

@@ -11,6 +11,7 @@ Namespace Global.NAudio.Wave
         Private Player As Thread
         Private Stopping As Boolean
         Public Property PlaybackState As PlaybackState = PlaybackState.Stopped
+        Public Event PlaybackStopped As EventHandler(Of StoppedEventArgs)
 
         ' With no sound device the default endpoint is not found, as the real one answers.
         Public Sub New(ByVal ShareMode As AudioClientShareMode, ByVal UseEventSync As Boolean, ByVal Latency As Integer)
@@ -40,6 +41,7 @@ Namespace Global.NAudio.Wave
                 End While
             End Using
             PlaybackState = PlaybackState.Stopped
+            RaiseEvent PlaybackStopped(Me, New StoppedEventArgs())
         End Sub
 
         Public Sub [Stop]()

@@ -214,6 +214,7 @@ Public Class Documents
                         Dim reader As AudioFileReader
                         reader = New AudioFileReader(Params(0).Item("VarChar"))
                         WaveOut.Init(reader)
+                        AddHandler WaveOut.PlaybackStopped, Sub(sender, e) reader.Dispose()
                         WaveOut.Play()
                         Result = "OK"
 
@@ -297,7 +298,7 @@ Public Class Documents
                         Dim Msg As String = ""
                         Dim lErr As Integer
                         Zbr.Open(System.Text.Encoding.ASCII.GetBytes(Prt), lErr)
-                        Dim Tracks As String() = Params(1).Item("VarChar").Split(Chr(&H8))
+                        Dim Tracks As String() = (Params(1).Item("VarChar") & Chr(&H8) & Chr(&H8)).Split(Chr(&H8))
                         If Not IsNothing(Tracks) Then
                             Dim trnum As Int16
                             If Tracks(0) <> "" Then trnum = 1
@@ -336,6 +337,7 @@ Public Class Documents
                     Dim pDeviceList As IntPtr = Marshal.AllocHGlobal(Marshal.SizeOf(GetType(SmartComm2.SMART_PRINTER_LIST)))
                     retVal = SmartComm2.SmartComm_GetDeviceList2(pDeviceList)
                     SMART_PRINTER_LIST = CType(Marshal.PtrToStructure(pDeviceList, GetType(SmartComm2.SMART_PRINTER_LIST)), SmartComm2.SMART_PRINTER_LIST)
+                    Marshal.FreeHGlobal(pDeviceList)
                     For Cnt = 0 To SMART_PRINTER_LIST.n - 1
                         DevNamePtr = New String(SMART_PRINTER_LIST.item(Cnt).desc)
                         If DevNamePtr.ToUpper Like (Params(0).Item("VarChar") & "*").ToUpper Then
@@ -422,7 +424,7 @@ Public Class Documents
                             If retVal = 0 Then retVal = ret2
                         End If
 
-                        Result = "OK"
+                        If retVal = 0 Then Result = "OK" Else Result = "Error: " & Hex(retVal)
 
                     Else
                         Result = "Error, Tracks=Nothing"
@@ -497,8 +499,9 @@ Public Class Documents
                         Dim CommandBytes As Byte() = System.Text.Encoding.ASCII.GetBytes(Params(0).Item("VarChar"))
                         If HID.IsConnected AndAlso HID.Write(CommandBytes) Then
                             Result = "OK"
+                        Else
+                            Result = "Error"
                         End If
-                        Result = "OK"
                     Else
                         Result = "Device Not Found/Connected/Open"
                     End If
@@ -573,6 +576,7 @@ Public Class Documents
                         Dim streamRead As New StreamReader(fileName)
                         Dim MediaBoxFound As Boolean = False
                         Dim oriland As Boolean = Prt.IsLandscape
+                        Using streamRead
                         While streamRead.Peek() >= 0
                             line = streamRead.ReadLine()
                             If line Like "*/MediaBox*" Or MediaBoxFound Then
@@ -587,7 +591,7 @@ Public Class Documents
                                 MediaBoxFound = True
                             End If
                         End While
-                        streamRead.Close()
+                        End Using
 
                         Dim oDefaultPrintSettings As New Drawing.Printing.PrinterSettings
                         Dim targetRatio0, closestRatio0 As Double
@@ -597,7 +601,9 @@ Public Class Documents
                         Dim defaultpaper As Drawing.Printing.PaperSize = oDefaultPrintSettings.DefaultPageSettings.PaperSize
                         Prt.PrinterName = DocPrinter
                         'Set Printer Paper Type
-                        If height1 = 1100 And width = 850 Then
+                        If width = 0 Or height1 = 0 Then
+                            Prt.PaperSize = defaultpaper
+                        ElseIf height1 = 1100 And width = 850 Then
                             Dim StandardPaper As New Drawing.Printing.PaperSize
                             StandardPaper.Width = width
                             StandardPaper.Height = height1
@@ -616,8 +622,8 @@ Public Class Documents
 
                                 If (closestRatio0 = 0 And IsNothing(closestPaper0)) Or Math.Abs(height - targetRatio0) < closestRatio0 Then
                                     closestPaper0 = paper0
+                                    closestRatio0 = Math.Abs(height - targetRatio0)
                                 End If
-                                closestRatio0 = Math.Abs(Math.Min(closestRatio0, height - targetRatio0))
                             Next
                             If defaultpaper.Width > defaultpaper.Height Then
                                 MainClassObj.LogitMsg(3, "Using Matching Paper: (" & closestPaper0.PaperName & ") In Default Orientation")
@@ -656,8 +662,8 @@ Public Class Documents
                     Else
                         Dim MainSubKey As Microsoft.Win32.RegistryKey
                         Dim Defprog As String = Nothing
-                        MainSubKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("Software").OpenSubKey("Classes").OpenSubKey(".pdf").OpenSubKey("OpenWithList", False)
-                        For Each PrgName In MainSubKey.GetSubKeyNames
+                        MainSubKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("Software")?.OpenSubKey("Classes")?.OpenSubKey(".pdf")?.OpenSubKey("OpenWithList", False)
+                        For Each PrgName In If(MainSubKey?.GetSubKeyNames, New String() {})
                             If Defprog = vbNullString Then
                                 Defprog = PrgName.ToUpper
                             End If
@@ -702,7 +708,7 @@ Public Class Documents
                         ShellExecute.StartInfo.Arguments = Arguments
                         ShellExecute.EnableRaisingEvents = True
 
-                        ShellExecute.Start()                   'Open Document
+                        If Not ShellExecute.Start() Then Return "OK" 'Open Document (no process: an application already running took it)
 
                         If ShellExecute.Responding Then
                             Return "OK"

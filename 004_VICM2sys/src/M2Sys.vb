@@ -31,9 +31,9 @@ Public Class M2Sys
             Me.ShowDialog()
         Catch ex As Exception
 
-            ' Any exception in the constructor is reported with this one fixed message, including
-            ' one thrown from InitializeComponent or ShowDialog.
-            MainClassObj.LogItMsg(1, "(5-0001) Error creating Object for M2Sys.  The VIC exe must be run for M2sys Biometrics.")
+            ' Any exception in the constructor is reported with this message and its own text,
+            ' including one thrown from InitializeComponent or ShowDialog.
+            MainClassObj.LogItMsg(1, "(5-0001) Error creating Object for M2Sys.  The VIC exe must be run for M2sys Biometrics." & vbCrLf & ex.Message)
         End Try
     End Sub
 
@@ -184,9 +184,10 @@ Public Class M2Sys
         ' ADDACCESSDEVICEINFO and the empty command, return this text because they never assign
         ' ProcessCmd.
         ProcessCmd = "Error in ProcessCmd in M2Sys Class"
-        ' This has no timeout. It retries every 200 ms until the ActiveX control answers without
+        ' It retries every 200 ms, for up to 10 seconds, until the ActiveX control answers without
         ' throwing, then beeps once. Every command, including an empty one, waits here first.
-        Do Until MyTest
+        Dim ProbeStart As DateTime = Now()
+        Do Until MyTest Or Now.Subtract(ProbeStart).TotalSeconds >= 10
             Try
 
                 AxBioPlugInActX1.IsClientInstalled()
@@ -213,11 +214,13 @@ Public Class M2Sys
                     If AxBioPlugInActX1.IsClientInstalled = False Then
                         ProcessCmd = "BioPlugIn Client not Installed."
                         RemoveDevice()
+                        Exit Function
                     End If
 
                     If AxBioPlugInActX1.IsClientRunning = False Then
                         ProcessCmd = "BioPlugIn Client not Running"
                         RemoveDevice()
+                        Exit Function
                     End If
 
                     Call Identify(Params(2)("VarChar"))
@@ -261,9 +264,9 @@ Public Class M2Sys
                     Do Until FingureDeleteComplete Or Now.Subtract(StartTime).TotalMilliseconds >= 60000
                         Thread.Sleep(1000)
                     Loop
-                    ' Success is decided only by elapsed time. A delete that completes on a poll
-                    ' taken at or after 60 seconds is still reported as failed.
-                    If Now.Subtract(StartTime).TotalMilliseconds >= 60000 Then
+                    ' Success is decided by the flag, so a delete that completes during the last
+                    ' poll is still reported as done.
+                    If Not FingureDeleteComplete Then
                         ProcessCmd = "Delete of Biometric data failed."
                     Else
                         ProcessCmd = "OK"

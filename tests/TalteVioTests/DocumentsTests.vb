@@ -98,10 +98,30 @@ Public Class DocumentsTests
         Assert.Contains("PdfPrint paper=850x1100 landscape=False scale=Shrink" & vbLf & "%PDF-1.4" & vbLf & "<< /Type /Page /MediaBox [0 0 612 792]", PrintPdf("612 792"))
     End Sub
 
-    ' Wider than high: the closest of the printer's paper sizes (its PPD), turned.
+    ' Wider than high: the closest of the printer's paper sizes (its PPD, A4 first), turned.
     <Fact>
     Public Sub PrintLandscapePdfTurnsThePaper()
-        Assert.Contains("landscape=True scale=Shrink" & vbLf & "%PDF-1.4" & vbLf & "<< /Type /Page /MediaBox [0 0 792 612]", PrintPdf("792 612"))
+        Assert.Contains("paper=850x1100 landscape=True scale=Shrink" & vbLf & "%PDF-1.4" & vbLf & "<< /Type /Page /MediaBox [0 0 792 612]", PrintPdf("792 612"))
+    End Sub
+
+    ' A MediaBox that no line shows (kept in a compressed object stream): the printer's default paper.
+    <Fact>
+    Public Sub PrintPdfWithoutAMediaBoxLineTakesTheDefaultPaper()
+        Dim Name As String = Path.Combine(Folder(), "packed.pdf")
+        File.WriteAllText(Name, "%PDF-1.5" & vbLf & "<< /Type /ObjStm /N 1 /Filter /FlateDecode >>" & vbLf)
+        Run("FILES|PRINT||\." & Name.Replace("/", "\") & "|")
+        Dim Printer As New Drawing.Printing.PrinterSettings
+        Dim Paper As Drawing.Printing.PaperSize = Printer.DefaultPageSettings.PaperSize
+        Assert.Contains("PdfPrint paper=" & Paper.Width & "x" & Paper.Height & " landscape=False scale=Shrink" & vbLf & "%PDF-1.5" & vbLf & "<< /Type /ObjStm", File.ReadAllText(DeviceFile("printer-" & Printer.PrinterName & ".prn")))
+    End Sub
+
+    ' Without the registry key HKLM\Software\Classes\.pdf\OpenWithList the file still goes to the shell.
+    <Fact>
+    Public Sub OpenHandsTheFileToTheShell()
+        Dim Name As String = Path.Combine(Folder(), "note.txt")
+        File.WriteAllText(Name, "x")
+        Run("FILES|OPEN|" & Name)
+        Assert.Contains("Filename Command Issued (Exe or File):" & Name, LogText())
     End Sub
 
     <Fact>
@@ -115,12 +135,23 @@ Public Class DocumentsTests
     Public Sub ZebraEncodesTheTracks()
         Run("FILES|ZEBRA|ZebraTest|%b12345^card?" & vbBack & vbBack & ";777?")
         Assert.Contains("ZebraTest|5|%B12345^CARD?||;777?", File.ReadAllText(DeviceFile("zebra.txt")))
+        Run("FILES|ZEBRA|ZebraTest|%b1^one?")
+        Assert.Contains("ZebraTest|1|%B1^ONE?||", File.ReadAllText(DeviceFile("zebra.txt")))
     End Sub
 
     <Fact>
     Public Sub IdpEncodesTheTracks()
         Run("FILES|IDP|SMART|%B999^IDP?" & vbBack & ";999?" & vbBack & "")
         Assert.Equal({"%B999^IDP?", ";999?", ""}, File.ReadAllLines(DeviceFile("idp.txt")))
+        ' No encoder attached (no device folder): the step that failed is the answer.
+        Dim Dir As String = DeviceDir()
+        Environment.SetEnvironmentVariable("VIC_DEVICE_DIR", Path.Combine(Dir, "absent"))
+        Try
+            Ask("cmd1=" & WebUtility.UrlEncode(WebUtility.UrlEncode("FILES|IDP|SMART|;1?")))
+        Finally
+            Environment.SetEnvironmentVariable("VIC_DEVICE_DIR", Dir)
+        End Try
+        Assert.Equal("Error: 80000001", LastResult("IDP"))
     End Sub
 
     <Fact>
@@ -170,6 +201,16 @@ Public Class DocumentsTests
         Run("FILES|HID-FINDANDOPEN|2049|3", "FILES|HID-WRITE|beep", "FILES|HID-CLOSE|")
         Assert.Equal("beep", File.ReadAllText(DeviceFile("hid-0801-0003.bin")))
         Assert.Matches("Command:HID-CLOSE; [^\n]*Result:OK", LogText())
+    End Sub
+
+    ' Unplugged after it was opened (a request kept alive as thread Hid): the write fails.
+    <Fact>
+    Public Sub HidWriteToAnUnpluggedDeviceFails()
+        File.WriteAllBytes(DeviceFile("hid-0801-0004.bin"), {})
+        Ask("thread=Hid&cmd1=" & WebUtility.UrlEncode("FILES|HID-FINDANDOPEN|2049|4"))
+        File.Delete(DeviceFile("hid-0801-0004.bin"))
+        Ask("thread=Hid&cmd1=" & WebUtility.UrlEncode("FILES|HID-WRITE|beep"))
+        Assert.Equal("Error", LastResult("HID-WRITE"))
     End Sub
 
     <Fact>

@@ -81,6 +81,23 @@ Public Class M2SysTests
         WaitFor(Function() File.ReadAllText(Server).Contains("000000402" & vbTab & "fay-thumb"))
     End Sub
 
+    ' The BioPlugIn client stopped: SETSERVER fails, and a command to the released control still
+    ' answers. Thread M2's reader comes first, as the other tests take the first reader's keeper.
+    <Fact>
+    Public Sub SetServerWithTheClientStoppedFails()
+        M2()
+        File.WriteAllText(Path.Combine(DeviceDir, "m2sys-client.txt"), "stopped")
+        Try
+            Dim Query As String = "thread=M2STOPPED&cmd1=" & WebUtility.UrlEncode("M2SYS|SETSERVER|localhost|9000|0")
+            Ask(Query)
+            Assert.Equal("BioPlugIn Client not Running", LastResult("SETSERVER"))
+            Ask(Query)
+            Assert.NotEqual("OK", LastResult("SETSERVER"))
+        Finally
+            File.Delete(Path.Combine(DeviceDir, "m2sys-client.txt"))
+        End Try
+    End Sub
+
     ' The log box scrolls while the reader's form is loaded: an enrolled scan is still identified.
     <Fact>
     Public Sub ScanIsIdentifiedOnceTheLogScrolls()
