@@ -82,7 +82,7 @@ Public Class _WelneMex
             My.User.InitializeWithWindowsUser()
 
             ' A missing key or a non-numeric value throws here. The Catch below logs it and
-            ' OnStart returns normally, so the service counts as started with no listener.
+            ' throws it on, so the service does not start.
             VICStartup.StartupPort = Integer.Parse(System.Configuration.ConfigurationManager.AppSettings("jaldanix.vic.svc.port").ToString())
             VICStartup.StartupPortSSL = Integer.Parse(System.Configuration.ConfigurationManager.AppSettings("jaldanix.vic.svc.sslport").ToString())
             VICStartup.HostsAllowed = "*"
@@ -98,6 +98,7 @@ Public Class _WelneMex
 
         Catch ex As Exception
             LogitMsg.Invoke(-3, "VIC Service Startup Error:" & ex.Message & vbNewLine & ex.Source & vbNewLine & ex.StackTrace)
+            Throw
         End Try
 
     End Sub

@@ -68,10 +68,13 @@ Public Class UDPClntSrvr
                 Try
                     If Not (IsNothing(Me.TCPSocket)) Then
                         ' Shutdown runs before Disconnect and Dispose so both directions stop
-                        ' first. Clearing the fields lets the next STARTTCP or SENDTCP build a
+                        ' first; a socket that never connected or lost its peer has neither to
+                        ' stop. Clearing the fields lets the next STARTTCP or SENDTCP build a
                         ' fresh client.
-                        Me.TCPSocket.Shutdown(SocketShutdown.Both)
-                        Me.TCPSocket.Disconnect(False)
+                        If Me.TCPSocket.Connected Then
+                            Me.TCPSocket.Shutdown(SocketShutdown.Both)
+                            Me.TCPSocket.Disconnect(False)
+                        End If
                         Me.TCPSocket.Dispose()  'Added To Insure Socket Reset Completely, hopefully, as needed
                         Me.TCPSocket = Nothing
                         If Not (IsNothing(Me.TCPClient)) Then
@@ -95,10 +98,11 @@ Public Class UDPClntSrvr
                         Me.TCPSocket.SetSocketOption(SocketOptionLevel.Socket, SocketOptionName.ReuseAddress, True)
                         Me.TCPSocket.SetSocketOption(SocketOptionLevel.Socket, SocketOptionName.DontLinger, False)
                     End If
-                    ' ReDim takes an upper bound, so the buffer holds Params(2) + 1 bytes; for
-                    ' example, 1024 gives 1025 bytes.
-                    ReDim Me.TCPReceiveBuf(CInt(Params(2)("VarChar")))
                     If (Not Me.TCPSocket.Connected) Then
+                        ' ReDim takes an upper bound, so the buffer holds Params(2) + 1 bytes; for
+                        ' example, 1024 gives 1025 bytes. A connection keeps the buffer its
+                        ' pending receive fills.
+                        ReDim Me.TCPReceiveBuf(CInt(Params(2)("VarChar")))
                         Me.TCPSocket.Connect(Params(0)("VarChar"), CInt(Params(1)("VarChar")))
                         ' Receiving is armed only right after a new connection. TCPDataArrived
                         ' re-arms it after each callback that brought data.
@@ -268,12 +272,12 @@ Public Class UDPClntSrvr
         Dim ReplaceByteArray As Byte()
         Dim NewByteArray As Byte()
 
-        ' Decodes with the system default code page and marks the pattern with a tab. Tabs already
-        ' in the data also act as markers. If the pattern is absent, there is no element (1) and
-        ' the exception reaches the caller's Catch.
-        BufferStr = System.Text.Encoding.Default.GetString(Bytes).Replace(Pattern, Chr(9))
-        BufferStr1 = BufferStr.Split(Chr(9))(0)
-        BufferStr2 = BufferStr.Split(Chr(9))(1)
+        ' Decodes with Latin-1 (28591), one character for each byte, and splits at the first
+        ' occurrence of the pattern; the next pair replaces the next one. If the pattern is absent,
+        ' Substring throws and the exception reaches the caller's Catch.
+        BufferStr = System.Text.Encoding.GetEncoding(28591).GetString(Bytes)
+        BufferStr1 = BufferStr.Substring(0, BufferStr.IndexOf(Pattern, StringComparison.Ordinal))
+        BufferStr2 = BufferStr.Substring(BufferStr1.Length + Pattern.Length)
 
         'ReplaceByteArray will be filled with the comma delimited Byte Strings
         'Lets get the Byte Array into a storage Byte Array, sized by the number of commas in the string + 1
@@ -285,13 +289,13 @@ Public Class UDPClntSrvr
         Next
 
         'Create our final Byte Array to return
-        ReDim NewByteArray((BufferStr1.Length + ReplaceByteArray.Length + BufferStr2.Length))
+        ReDim NewByteArray((BufferStr1.Length + ReplaceByteArray.Length + BufferStr2.Length) - 1)
         ' Offsets use string lengths, which equal byte counts only for a single-byte code page.
-        ' The ReDim upper bound leaves one trailing zero byte; for example, "AB", {1,2} and "C"
-        ' give 6 bytes, the last one zero.
-        System.Buffer.BlockCopy(Encoding.Default.GetBytes(BufferStr1).ToArray, 0, NewByteArray, 0, BufferStr1.Length)
+        ' The ReDim upper bound is the length less one; for example, "AB", {1,2} and "C" give
+        ' 5 bytes.
+        System.Buffer.BlockCopy(Encoding.GetEncoding(28591).GetBytes(BufferStr1).ToArray, 0, NewByteArray, 0, BufferStr1.Length)
         System.Buffer.BlockCopy(ReplaceByteArray.ToArray, 0, NewByteArray, BufferStr1.Length, ReplaceByteArray.Length)
-        System.Buffer.BlockCopy(Encoding.Default.GetBytes(BufferStr2).ToArray, 0, NewByteArray, (BufferStr1.Length + ReplaceByteArray.Length), BufferStr2.Length)
+        System.Buffer.BlockCopy(Encoding.GetEncoding(28591).GetBytes(BufferStr2).ToArray, 0, NewByteArray, (BufferStr1.Length + ReplaceByteArray.Length), BufferStr2.Length)
         Return NewByteArray
 
     End Function
@@ -311,11 +315,12 @@ Public Class UDPClntSrvr
             Dim DataArriveBuffer As String = System.Text.Encoding.ASCII.GetString(Me.TCPReceiveBuf, 0, Received)
             If (DataArriveBuffer.Split(":").Count = 1) Then
                 DataArriveBuffer = Localep.Address.ToString & ControlChars.Back & DataArriveBuffer
-                Me.DataArrivedStr = My.Computer.Name & ":" & DataArriveBuffer & ControlChars.Back & "UDPData"
+                DataArriveBuffer = My.Computer.Name & ":" & DataArriveBuffer & ControlChars.Back & "UDPData"
             Else
                 DataArriveBuffer = DataArriveBuffer.Replace(":", ControlChars.Back)
-                Me.DataArrivedStr = My.Computer.Name & ":" & DataArriveBuffer & ControlChars.Back & "UDPData"
+                DataArriveBuffer = My.Computer.Name & ":" & DataArriveBuffer & ControlChars.Back & "UDPData"
             End If
+            Me.DataArrivedStr = DataArriveBuffer
             ' The message string is built before the buffer is re-armed, so refilling the buffer
             ' cannot change it.
             Me.TCPSocket.BeginReceive(Me.TCPReceiveBuf, _
@@ -325,8 +330,8 @@ Public Class UDPClntSrvr
                                               New AsyncCallback(AddressOf TCPDataArrived), _
                                               Me)
             'Trigger Next Process To Run
-            Me.MainClassObj.ProcessDataArrivedNewProcess(Me.DataArrivedStr)
-            Me.MainClassObj.LogitMsg(3, "TCP DataArrived: " & Me.DataArrivedStr)
+            Me.MainClassObj.ProcessDataArrivedNewProcess(DataArriveBuffer)
+            Me.MainClassObj.LogitMsg(3, "TCP DataArrived: " & DataArriveBuffer)
         Catch ex As Exception
             Me.MainClassObj.LogItMsg(1, "2-0009", ex)
         End Try
@@ -348,16 +353,17 @@ Public Class UDPClntSrvr
                 Dim ArrivedStr As String = Encoding.ASCII.GetString(UDPresults)
                 If (ArrivedStr.Split(":").Count = 1) Then
                     ArrivedStr = Localep.Address.ToString & ControlChars.Back & ArrivedStr
-                    Me.DataArrivedStr = My.Computer.Name & ":" & ArrivedStr & ControlChars.Back & "UDPData"
+                    ArrivedStr = My.Computer.Name & ":" & ArrivedStr & ControlChars.Back & "UDPData"
                 Else
                     ArrivedStr = ArrivedStr.Replace(":", ControlChars.Back)
-                    Me.DataArrivedStr = My.Computer.Name & ":" & ArrivedStr & ControlChars.Back & "UDPData"
+                    ArrivedStr = My.Computer.Name & ":" & ArrivedStr & ControlChars.Back & "UDPData"
                 End If
+                Me.DataArrivedStr = ArrivedStr
                 ' This must run before the host processes the message. An exception before this
                 ' line stops all further UDP receiving.
                 Me.UDPReceiver.BeginReceive(New AsyncCallback(AddressOf UDPDataArrived), Me) 'Don't Forget To Reup Receive!!!!
-                Me.MainClassObj.ProcessDataArrivedNewProcess(Me.DataArrivedStr)
-                Me.MainClassObj.LogitMsg(3, "UDP DataArrived (End): " & Me.DataArrivedStr)
+                Me.MainClassObj.ProcessDataArrivedNewProcess(ArrivedStr)
+                Me.MainClassObj.LogitMsg(3, "UDP DataArrived (End): " & ArrivedStr)
             Catch ex As Exception
                 Me.MainClassObj.LogItMsg(1, "2-0004", ex)
             End Try
@@ -366,17 +372,20 @@ Public Class UDPClntSrvr
 
     ' IDisposable
     Protected Overridable Sub Dispose(ByVal disposing As Boolean)
-        ' Disconnect(True) allows the sockets to be reused.
+        ' Disconnect(True) allows the sockets to be reused; only a connected socket has one to end.
         If Not Me.disposedValue Then  'Dispose initialized Components
             If disposing Then  'If Disposing Equals True, dispose all managed and unmanaged resources
                 'Dispose managed resources.
                 If Not (IsNothing(Me.UDPReceiver)) Then
-                    Me.UDPReceiver.Client.Shutdown(SocketShutdown.Both)
-                    Me.UDPReceiver.Client.Disconnect(True)
+                    If Me.UDPReceiver.Client.Connected Then
+                        Me.UDPReceiver.Client.Shutdown(SocketShutdown.Both)
+                        Me.UDPReceiver.Client.Disconnect(True)
+                    End If
+                    Me.UDPReceiver.Close()
                     Me.UDPReceiver = Nothing
                 End If
                 If Not (IsNothing(Me.TCPClient)) Then
-                    Me.TCPSocket.Disconnect(True)
+                    If Me.TCPSocket.Connected Then Me.TCPSocket.Disconnect(True)
                     Me.TCPSocket.Close(-1)
                     Me.TCPClient.Close()
                 End If

@@ -48,9 +48,10 @@ Public Class TCPUDPTests
                                                      Return Buf.Take(Got).ToArray
                                                  End Using
                                              End Function)
-        Ask("thread=TCP1" & Cmd(1, "TCPUDP|SENDTCPASYNC|127.0.0.1|29733|AXB|tag|2000|2000|64|unused|X=1,2"))
+        ' Each pair replaces the next occurrence of its pattern; a tab in the packet is only data.
+        Ask("thread=TCP1" & Cmd(1, "TCPUDP|SENDTCPASYNC|127.0.0.1|29733|A" & vbTab & "XBXC|tag|2000|2000|64|unused|X=1,200|X=3"))
         Server.Stop()
-        Assert.Equal(New Byte() {65, 1, 2, 66, 0}, Serve.Result)
+        Assert.Equal(New Byte() {65, 9, 1, 200, 66, 3, 67}, Serve.Result)
         Assert.Matches("Command:SENDTCPASYNC;[^\r\n]*Result:tag" & Chr(7) & "ACK", LogText())
     End Sub
 
@@ -77,6 +78,7 @@ Public Class TCPUDPTests
         Server.Start()
         Dim Poll = Threading.Tasks.Task.Run(Function() Ask("thread=LP3&subscribe=" & WebUtility.UrlEncode("DataArrived||10000")))
         Threading.Thread.Sleep(1000)
+        Dim Before As Integer = RegularExpressions.Regex.Matches(LogText(), "TCP DataArrived:").Count ' other tests' arrivals
         Ask("thread=TCP3" & Cmd(1, "TCPUDP|STARTTCP|127.0.0.1|29735|64"))
         Using Client = Server.AcceptTcpClient()
             Client.GetStream.Write(Encoding.ASCII.GetBytes("order 17 ready"), 0, 14)
@@ -84,7 +86,42 @@ Public Class TCPUDPTests
         Server.Stop()
         Assert.Contains("""dataarrived"":""order+17+ready""}", Poll.Result)
         Threading.Thread.Sleep(1000)
-        Assert.Equal(1, RegularExpressions.Regex.Matches(LogText(), "TCP DataArrived:").Count)
+        Assert.Equal(Before + 1, RegularExpressions.Regex.Matches(LogText(), "TCP DataArrived:").Count)
+    End Sub
+
+    <Fact>
+    Public Sub TCPDataArrivingBackToBackIsEachPassedOnOnce()
+        Dim Server As New TcpListener(IPAddress.Loopback, 29736)
+        Server.Start()
+        Ask("thread=TCP4" & Cmd(1, "TCPUDP|STARTTCP|127.0.0.1|29736|3"))
+        Using Client = Server.AcceptTcpClient()
+            Client.GetStream.Write(Encoding.ASCII.GetBytes("aaaabbbbccccdddd"), 0, 16)
+            Threading.Thread.Sleep(2000)
+        End Using
+        Server.Stop()
+        For Each Part In {"aaaa", "bbbb", "cccc", "dddd"}
+            Assert.Equal(1, RegularExpressions.Regex.Matches(LogText(), "TCP DataArrived: [^\r\n]*" & Part).Count)
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub StartTCPAgainWhileConnectedKeepsTheArrivingData()
+        Dim Server As New TcpListener(IPAddress.Loopback, 29737)
+        Server.Start()
+        Ask("thread=TCP5" & Cmd(1, "TCPUDP|STARTTCP|127.0.0.1|29737|64"))
+        Using Client = Server.AcceptTcpClient()
+            Ask("thread=TCP5" & Cmd(1, "TCPUDP|STARTTCP|127.0.0.1|29737|64"))
+            Client.GetStream.Write(Encoding.ASCII.GetBytes("second start"), 0, 12)
+            WaitFor(Function() LogText().Contains("TCP DataArrived: " & Environment.MachineName & ":127.0.0.1" & ChrW(8) & "second start"))
+        End Using
+        Server.Stop()
+    End Sub
+
+    <Fact>
+    Public Sub TCPCloseAfterAFailedConnectAnswersOK()
+        Ask("thread=TCP6" & Cmd(1, "TCPUDP|STARTTCP|127.0.0.1|29738|64") & Cmd(2, "TCPUDP|TCPCLOSE"))
+        Assert.Matches("Command:STARTTCP;[^\r\n]*Result:\(2-0008\)", LogText())
+        Assert.Equal("OK", LastResult("TCPCLOSE"))
     End Sub
 
     <Fact>

@@ -66,6 +66,26 @@ Public Class ServiceTests
                     End Sub)
     End Sub
 
+    ' A port setting that is not a number: the service logs why and does not start.
+    <Fact>
+    Public Sub PortThatIsNoNumberStopsTheStart()
+        If IO.Directory.Exists(Run) Then IO.Directory.Delete(Run, True)
+        IO.Directory.CreateDirectory(IO.Path.Combine(Run, "events"))
+        IO.File.WriteAllText(IO.Path.Combine(Here, "WelneMex.exe.config"), "<configuration><appSettings>" &
+            "<add key=""jaldanix.vic.svc.port"" value=""notaport"" /><add key=""jaldanix.vic.svc.sslport"" value=""" & FreePort() & """ />" &
+            "</appSettings></configuration>")
+        Dim Info As New ProcessStartInfo("mono-service", "--no-daemon -l:" & IO.Path.Combine(Run, "svc.lock") & " -d:" & Here & " " & IO.Path.Combine(Here, "WelneMex.exe")) With {.UseShellExecute = False}
+        Info.EnvironmentVariables("MONO_EVENTLOG_TYPE") = "local:" & IO.Path.Combine(Run, "events")
+        Using Service As Process = Process.Start(Info)
+            Try
+                Assert.True(Service.WaitForExit(30000), "the service runs with no listener")
+                Assert.Contains("VIC Service Startup Error:Input string was not in a correct format.", EventText())
+            Finally
+                If Not Service.HasExited Then Service.Kill()
+            End Try
+        End Using
+    End Sub
+
     ' The service has no window: a routine logs no error from the window's connection image.
     <Fact>
     Public Sub RoutineRunsWithoutAWindowError()
