@@ -67,6 +67,7 @@ Namespace Global.Emgu.CV
     End Class
 
     Public Class Mat
+        Implements IDisposable
         Private ReadOnly Picture As Bitmap
 
         Friend Sub New(iPicture As Bitmap)
@@ -82,17 +83,31 @@ Namespace Global.Emgu.CV
         Public Function ToImage(Of TColor As Structure, TDepth As New)(Optional tryShareData As Boolean = False) As Image(Of TColor, TDepth)
             Return New Image(Of TColor, TDepth)(Picture).Convert(Of TColor, TDepth)()
         End Function
+
+        Public Sub Dispose() Implements IDisposable.Dispose
+            Picture.Dispose()
+        End Sub
     End Class
 
     ''' <summary>
     ''' An image kept as a 24-bit bitmap; a Gray image has equal red, green and blue.
     ''' </summary>
     Public Class Image(Of TColor As Structure, TDepth As New)
+        Implements IDisposable
         Friend ReadOnly Picture As Bitmap
 
-        Friend Sub New(iPicture As Bitmap)
+        Public Sub New(iPicture As Bitmap)
             Picture = VideoCapture.Rgb24(iPicture)
         End Sub
+
+        ''' <summary>
+        ''' The image as a Mat (here over a copy of its pixels).
+        ''' </summary>
+        Public ReadOnly Property Mat As Mat
+            Get
+                Return New Mat(VideoCapture.Rgb24(Picture))
+            End Get
+        End Property
 
         Public Function Convert(Of TOtherColor As Structure, TOtherDepth As New)() As Image(Of TOtherColor, TOtherDepth)
             Dim Result As New Image(Of TOtherColor, TOtherDepth)(Picture)
@@ -128,11 +143,19 @@ Namespace Global.Emgu.CV
                 g.DrawRectangle(Line, rect)
             End Using
         End Sub
+
+        Public Sub Dispose() Implements IDisposable.Dispose
+            Picture.Dispose()
+        End Sub
     End Class
 
     Public Class CascadeClassifier
+        Implements IDisposable
         Public Sub New(fileName As String)
             If Not File.Exists(fileName) Then Throw New ArgumentException("Fail to create cascade classifier from " & fileName)
+        End Sub
+
+        Public Sub Dispose() Implements IDisposable.Dispose
         End Sub
 
         Public Function DetectMultiScale(image As Image(Of [Structure].Gray, Byte), scaleFactor As Double, minNeighbors As Integer, minSize As Size, maxSize As Size) As Rectangle()

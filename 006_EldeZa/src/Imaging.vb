@@ -54,7 +54,8 @@ Public Class Imaging
                 Dim IncomingPic As Image = Nothing
                 IncomingPic = Image.FromFile(Params(0).Item("VarChar"))
                 ProcessFrame(IncomingPic, Nothing)
-                MainClassObj.DisplayCameraImage("CapturedImage", IncomingPic)
+                IncomingPic.Dispose()
+                MainClassObj.DisplayCameraImage("CapturedImage", crop)
                 CmdResultMsg = "OK"
             Case "STREAM"
                 Try
@@ -182,11 +183,11 @@ Public Class Imaging
 
                     End If
                     UseFacialRec = Rec
+                    CmdResultMsg = "OK"
 
                 Catch ex As Exception
                     CmdResultMsg = ex.Message & vbCrLf & ex.Source & vbCrLf & ex.StackTrace
                 End Try
-                CmdResultMsg = "OK"
 
         End Select
         Return CmdResultMsg
@@ -238,6 +239,7 @@ Public Class Imaging
                     CmdResultMsg = "No Face Detected..."
                     If Not IsNothing(UIThread.CapturedImage) Then
                         ProcessFrame(Nothing, Nothing)
+                        If System.IO.File.Exists(ImageFileName) Then CmdResultMsg = "OK"
                     End If
 
                 Catch ex As Exception
@@ -291,7 +293,7 @@ Public Class Imaging
 
     Private Sub ProcessFrame(ByVal sender As Object, ByVal arg As EventArgs)
         Try
-            Dim Frame As Emgu.CV.Mat = _capture.QueryFrame()
+            Dim Frame As Emgu.CV.Mat = If(IsNothing(sender), _capture.QueryFrame(), New Image(Of Bgr, Byte)(sender).Mat)
             Dim proc As Image(Of Bgr, Byte)
             proc = Nothing
             Dim imgFrame As Image(Of Bgr, Byte) = Frame.ToImage(Of Bgr, Byte)(False)
@@ -308,6 +310,7 @@ Public Class Imaging
 
                 Dim facesDetected As Rectangle() =
                     classifier.DetectMultiScale(imgGray, 1.1, 10, New Size(20, 20), Size.Empty)
+                classifier.Dispose()
                 For Each face As Rectangle In facesDetected
 
                     Dim newrect As Rectangle = New Rectangle
@@ -316,8 +319,10 @@ Public Class Imaging
                     newrect.Y = face.Y - (SavePH - face.Height) / 2
                     newrect.Width = SavePW
                     newrect.Height = SavePH
-                    crop = Frame.Bitmap
-                    crop = CropImage(crop, SavePH, SavePW, newrect.X * -1, newrect.Y * -1)
+                    If Not IsNothing(crop) Then crop.Dispose()
+                    Using Whole As Image = Frame.Bitmap
+                        crop = CropImage(Whole, SavePH, SavePW, newrect.X * -1, newrect.Y * -1)
+                    End Using
                     proc.Draw(newrect, New Bgr(Color.BlanchedAlmond), 2)
 
                 Next
@@ -339,7 +344,9 @@ Public Class Imaging
                             Dim outputStream As System.IO.Stream = response.OutputStream()
                             Dim MS As New IO.MemoryStream
                             Dim jpegImg As Byte() = Nothing
-                            imgFrame.ToBitmap.Save(MS, System.Drawing.Imaging.ImageFormat.Jpeg)
+                            Using FrameBitmap As Bitmap = imgFrame.ToBitmap
+                                FrameBitmap.Save(MS, System.Drawing.Imaging.ImageFormat.Jpeg)
+                            End Using
                             jpegImg = MS.ToArray()
                             imageBuff = Encoding.UTF8.GetBytes("--myboundary" + vbCrLf + "Content-Type: image/jpeg" + vbCrLf + "Content-Length: " & jpegImg.Length & vbCrLf & vbCrLf)
                             boundaryBuff = Encoding.UTF8.GetBytes(vbCrLf)
@@ -361,6 +368,12 @@ Public Class Imaging
                 Case "RECOGNIZE"
 
             End Select
+            ' The crop goes on to the display on a snap and to CROPFACE (the frame it sent); else it is done with.
+            If DoWhatWithImage.ToUpper <> "SNAP" And IsNothing(sender) And Not IsNothing(crop) Then crop.Dispose()
+            Frame.Dispose()
+            imgFrame.Dispose()
+            imgGray.Dispose()
+            proc.Dispose()
 
         Catch ex As System.Exception
             Suspended = True
@@ -381,11 +394,12 @@ Public Class Imaging
                     New Bitmap(width, height)
                 Using cropGraphic = Graphics.FromImage(crop)
                     cropGraphic.DrawImage(bmp, New Point(x, y))
+                    bmp.Dispose()
                     Return crop
                 End Using
             Else
 
-                Return Nothing
+                Return New Bitmap(img)
             End If
         Catch ex As Exception
             MainClassObj.LogItMsg(1, "7-0006", ex)

@@ -69,9 +69,10 @@ Public Class OBMELIA_CardConnect
                     End Try
                 Case "CONNECT"
                     Try
-                        ' CONNECT needs a prior successful LOADINIFILE. Without one, Ingenico
-                        ' keeps its earlier value, so a pad from a previous connect still reports
-                        ' "OK".
+                        ' CONNECT needs a prior successful LOADINIFILE. A pad from a previous
+                        ' connect is disconnected first and not kept.
+                        If Not IsNothing(Ingenico) Then Ingenico.disconnect()
+                        Ingenico = Nothing
                         If Not IsNothing(HashTable) Then
                             Ingenico = CCPanPad.CCPanPad.connectIngenico(HashTable)
                         End If
@@ -233,6 +234,8 @@ Public Class OBMELIA_CardConnect
                                         CmdResultMsg = "GetToken" & Chr(7) & Ingenico.getToken(Ingenico.getPin(vv(4)("VarChar"), CardData))
                                     Case "GETSIGNATURE"
                                         CmdResultMsg = "GetToken" & Chr(7) & Ingenico.getToken(Ingenico.getSignature(vv(4)("VarChar"), CardData))
+                                    Case Else
+                                        CmdResultMsg = "Error"
                                 End Select
                             Else
                                 CmdResultMsg = "Error"
@@ -358,10 +361,10 @@ Public Class OBMELIA_CardConnect
                             If Ingenico.getConfirmation(vv(0)("VarChar")) Then
                                 CmdResultMsg = "true"
                             Else
-                                CmdResultMsg = "Error"
+                                CmdResultMsg = "false"
                             End If
                         Else
-                            CmdResultMsg = "false"
+                            CmdResultMsg = "Error"
                         End If
                     Catch ex As Exception
                         MainClassObj.LogItMsg(1, "13-0017", ex)
@@ -370,9 +373,8 @@ Public Class OBMELIA_CardConnect
                     End Try
 
             End Select
-            ' CmdResultMsg is a field that no call resets. A Cmd that matches no Case, or a
-            ' GETTOKEN follow-up that matches none, returns whatever the previous call left, or
-            ' Nothing on the first call.
+            ' CmdResultMsg is a field that no call resets. A Cmd that matches no Case returns
+            ' whatever the previous call left, or Nothing on the first call.
             Return CmdResultMsg
         Catch ex As Exception
             MainClassObj.LogItMsg(1, "13-0018", ex)

@@ -97,10 +97,11 @@ Public Class Certificates : Implements IDisposable
                         Dim certs = New X509Certificate2Collection()
                         Dim CertBlob() As Byte = Nothing
                         Dim Ports() As String = Nothing
-                        ' Ports is a comma list. When it is DBNull or not given, the two ports come
+                        ' Ports is a comma list in the second row when the first names no file (else that
+                        ' row is the password). When it is DBNull or not given, the two ports come
                         ' from app settings. Integer.Parse throws if a setting is missing or not numeric,
                         ' and the catch then returns "Error - " plus the message.
-                        If Params.Count > 1 AndAlso IsDBNull(Params(1)("VarChar")) = False Then
+                        If Params.Count > 1 AndAlso IsDBNull(Params(0)("VarChar")) AndAlso IsDBNull(Params(1)("VarChar")) = False Then
                             Ports = Params(1)("VarChar").Split(",")
                         Else
                             Ports = New String(1) {}

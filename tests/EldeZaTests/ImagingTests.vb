@@ -12,13 +12,13 @@ Public Class ImagingTests
     End Function
 
     ''' <summary>
-    ''' Puts a face of the shade (an ellipse 60x80) on a white ground before the camera.
+    ''' Puts a face of the shade (an ellipse 60x80) on a white ground before the camera (or into the file).
     ''' </summary>
-    Private Sub Camera(Shade As Color)
+    Private Sub Camera(Shade As Color, Optional FileName As String = Nothing)
         Using Picture As New Bitmap(160, 120), g As Graphics = Graphics.FromImage(Picture)
             g.Clear(Color.White)
             g.FillEllipse(New SolidBrush(Shade), 50, 20, 60, 80)
-            Picture.Save(CameraFile, Imaging.ImageFormat.Jpeg)
+            Picture.Save(If(FileName, CameraFile), Imaging.ImageFormat.Jpeg)
         End Using
     End Sub
 
@@ -66,6 +66,7 @@ Public Class ImagingTests
             Run("snap", "IMAGEFILE|" & Photo, "SNAP")
             WaitFor(Function() FileShows(Photo, Color.Blue, New Size(160, 120)))
             WaitFor(Function() Shows(Frm.CapturedImage.Image, Color.Blue))
+            WaitFor(Function() LogText.Contains("Command:SNAP;") AndAlso LastResult("SNAP") = "OK")
         Finally
             CameraGone()
         End Try
@@ -148,6 +149,10 @@ Public Class ImagingTests
         Run("crop", "CROPFACE|" & Face)
         WaitFor(Function() Frm.CapturedImage.Image.Size = New Size(100, 80) And Shows(Frm.CapturedImage.Image, Color.Orange))
         WaitFor(Function() LogText.Contains("Command:CROPFACE;") And LogText.Contains("; Result:OK"))
+        ' With facial recognition the face is cut out of the file, no camera running.
+        Camera(Color.Purple, Face)
+        Run("crop", "PHOTOW|60", "PHOTOH|80", "USEFACIALREC|YES", "CROPFACE|" & Face)
+        WaitFor(Function() Frm.CapturedImage.Image.Size = New Size(60, 80) And Shows(Frm.CapturedImage.Image, Color.Purple))
     End Sub
 
     <Fact>

@@ -96,6 +96,14 @@ Public Class CardConnectTests
     End Sub
 
     <Fact>
+    Public Sub GetConfirmationIsFalseWhenTheCustomerSaysNoAndAnErrorWithoutAPad()
+        Run("confirm=no", "CARDCONNECT|GETCONFIRMATION|Pay 12.50?")
+        Assert.Equal("false", LastResult("GETCONFIRMATION"))
+        AskAndWait("cmd1=" & WebUtility.UrlEncode("CARDCONNECT|GETCONFIRMATION|Pay 12.50?"), 1)
+        Assert.Equal("Error", LastResult("GETCONFIRMATION"))
+    End Sub
+
+    <Fact>
     Public Sub SendPromptShowsTheText()
         Run("", "CARDCONNECT|SENDPROMPT|Please wait")
         Assert.Equal("OK", LastResult("SENDPROMPT"))

@@ -162,6 +162,18 @@ Public Class CertificatesTests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub ImportPfxOfAFileWithItsPasswordBindsItToTheConfiguredPorts()
+        Dim Thumbprint As String = New X509Certificate2("misc/viclocalhost.pfx", "<pfx-password>").Thumbprint
+        Try
+            Assert.Equal("OK", Run("IMPORTPFX", IO.Path.GetFullPath("misc/viclocalhost.pfx"), "<pfx-password>"))
+            Assert.Equal(Thumbprint, BoundTo(ExeSslPort))
+            Assert.Equal(Thumbprint, BoundTo(SvcSslPort))
+        Finally
+            Forget(Thumbprint, ExeSslPort, SvcSslPort)
+        End Try
+    End Sub
+
     ''' <summary>
     ''' A blob comes in the third parameter's VarBlob, from an AppServer routine (the stand-in reads
     ''' <folder>/<routine>.xml); a first parameter with no text means the placeholder password.
