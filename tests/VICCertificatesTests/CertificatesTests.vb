@@ -157,15 +157,8 @@ Public Class CertificatesTests
             Assert.True(InStore(StoreName.My, Thumbprint))
             Assert.Equal(Thumbprint, BoundTo(ExeSslPort))
             Assert.Equal(Thumbprint, BoundTo(SvcSslPort))
-        Finally
+            ' A file with its password goes to the same ports.
             Forget(Thumbprint, ExeSslPort, SvcSslPort)
-        End Try
-    End Sub
-
-    <Fact>
-    Public Sub ImportPfxOfAFileWithItsPasswordBindsItToTheConfiguredPorts()
-        Dim Thumbprint As String = New X509Certificate2("misc/viclocalhost.pfx", "<pfx-password>").Thumbprint
-        Try
             Assert.Equal("OK", Run("IMPORTPFX", IO.Path.GetFullPath("misc/viclocalhost.pfx"), "<pfx-password>"))
             Assert.Equal(Thumbprint, BoundTo(ExeSslPort))
             Assert.Equal(Thumbprint, BoundTo(SvcSslPort))
