@@ -290,12 +290,13 @@ Public Class UDPClntSrvr
 
         'Create our final Byte Array to return
         ReDim NewByteArray((BufferStr1.Length + ReplaceByteArray.Length + BufferStr2.Length) - 1)
-        ' Offsets use string lengths, which equal byte counts only for a single-byte code page.
+        ' Offsets use string lengths, which equal byte counts in Latin-1, so the parts before and
+        ' after the pattern are copied from the packet itself.
         ' The ReDim upper bound is the length less one; for example, "AB", {1,2} and "C" give
         ' 5 bytes.
-        System.Buffer.BlockCopy(Encoding.GetEncoding(28591).GetBytes(BufferStr1).ToArray, 0, NewByteArray, 0, BufferStr1.Length)
+        System.Buffer.BlockCopy(Bytes, 0, NewByteArray, 0, BufferStr1.Length)
         System.Buffer.BlockCopy(ReplaceByteArray.ToArray, 0, NewByteArray, BufferStr1.Length, ReplaceByteArray.Length)
-        System.Buffer.BlockCopy(Encoding.GetEncoding(28591).GetBytes(BufferStr2).ToArray, 0, NewByteArray, (BufferStr1.Length + ReplaceByteArray.Length), BufferStr2.Length)
+        System.Buffer.BlockCopy(Bytes, BufferStr1.Length + Pattern.Length, NewByteArray, (BufferStr1.Length + ReplaceByteArray.Length), BufferStr2.Length)
         Return NewByteArray
 
     End Function
