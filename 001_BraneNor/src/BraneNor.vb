@@ -120,7 +120,7 @@ Public Class BraneNor
 
     Public Function WaitForCmdResult(WaitForStateChangedEvent As Boolean, TimeOut As Int16) As String
         Try
-            Dim Timer As Int16 = 0
+            Dim Ticks As Int16 = 0
 
             ' Each tick is 100 ms, so the wait is TimeOut seconds plus a fixed 5 s margin. For
             ' example, TimeOut 30 gives 350 ticks, about 35 s, and TimeOut 0 gives about 5 s. A
@@ -130,23 +130,23 @@ Public Class BraneNor
             If WaitForStateChangedEvent Then
                 ' String comparison with Nothing also matches "", so an empty result counts as no
                 ' result and the wait goes on.
-                Do While DeviceState = Nothing And Timer < TimeOut
+                Do While DeviceState = Nothing And Ticks < TimeOut
                     Threading.Thread.Sleep(100)
-                    Timer += 1
-                    Console.Write(Timer)
+                    Ticks += 1
+                    Console.Write(Ticks)
                 Loop
-                If Timer = TimeOut Then
+                If Ticks = TimeOut Then
                     WaitForCmdResult = "TimeOut"
                 Else
                     WaitForCmdResult = DeviceState
                 End If
             Else
-                Do While EventResult = Nothing And Timer < TimeOut
+                Do While EventResult = Nothing And Ticks < TimeOut
                     Threading.Thread.Sleep(100)
-                    Timer += 1
-                    Console.Write(Timer)
+                    Ticks += 1
+                    Console.Write(Ticks)
                 Loop
-                If Timer = TimeOut Then
+                If Ticks = TimeOut Then
                     WaitForCmdResult = "TimeOut"
                 Else
                     WaitForCmdResult = EventResult
@@ -365,19 +365,19 @@ Public Class BraneNor
                 End Try
             Case "SENDAMOUNT" 'no event generated WIll crash iParent. Limit the command access
                 Dim sAmt As String = CStr(Params(0).Item("VarChar"))  ''Amount - abs(value) if negative number
-                Dim t As Int16
+                Dim Negative As Int16
                 ' The string is compared as a number. The sign is sent as the first argument (1 if
                 ' negative, 0 otherwise) and the magnitude as text. For example, "-12.50" is sent
                 ' as 1 and "12.5".
                 If sAmt < 0 Then
-                    t = 1
+                    Negative = 1
                     sAmt = Math.Abs(CDbl(sAmt))
                 Else
-                    t = 0
+                    Negative = 0
                 End If
                 Try
                     IsLibCmd = True
-                    ipad.SendAmount(t, sAmt)
+                    ipad.SendAmount(Negative, sAmt)
                 Catch ex As IPADLib.IPADException
                     Result = ex.Message
                 End Try
@@ -505,13 +505,12 @@ Public Class BraneNor
             If b Is Nothing Then
                 Return ""
             End If
-            Dim byteCount As Integer = b.Length
             Dim hex As String = ""
-            For i As Integer = 0 To byteCount - 1
+            For i As Integer = 0 To b.Length - 1
                 hex += b(i).ToString("X2") 'add each byte to the hex string
             Next i
 
-            Return hex.ToString
+            Return hex
 
         Catch ex As Exception
             Return ""
