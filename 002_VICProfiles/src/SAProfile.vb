@@ -24,17 +24,17 @@ Public Class SAProfile
         Dim Results As String = Nothing
         Dim ivicCmds As New DataTable
         'this is the table that all profiles should have
-        Dim TTPTE As New TTProfileTable
+        Dim TTProfile As New TTProfileTable
         'returns a empty table with defined columns 
-        TTPTE.BuildTTProfileTable()
+        TTProfile.BuildTTProfileTable()
         Dim ivicCmd As DataRowView
 
-        Dim ivicIVarsTable As DataTable = TTPTE.GetTTProfileTable 'this is our running profile table either empty or loaded from the DB
+        Dim ivicIVarsTable As DataTable = TTProfile.GetTTProfileTable 'this is our running profile table either empty or loaded from the DB
         Dim ivicvarsTable As DataTable = ivicCmdDataset.Tables(1) 'ivic variables
         'dataset to be filled with info read in
         Dim ivicInfoRows As DataRow
         Dim ProfileItem As String
-        Dim ogUser As String = ""
+        Dim ConsoleUser As String = ""
         'this code block gets the user name of the person logged into the console. Then it uses that info
         'to look up the security id for that user.
         Dim coll As ManagementObjectCollection
@@ -43,16 +43,16 @@ Public Class SAProfile
         coll = mos.Get
         Dim info As String() = New String(2) {}
         For Each proc As ManagementObject In coll
-            proc.InvokeMethod("GetOwner", CType(info, Object()))
+            proc.InvokeMethod("GetOwner", info)
 
             If proc("Name") = "explorer.exe" Then
-                ogUser = info(1) & "\" & info(0)
+                ConsoleUser = info(1) & "\" & info(0)
                 Exit For
             End If
         Next
 
-        If ogUser = "" Then
-            ogUser = My.User.Name
+        If ConsoleUser = "" Then
+            ConsoleUser = My.User.Name
         End If
 
         Dim ivicDataSortedView As New DataView(ivicCmdDataset.Tables(0))
@@ -236,13 +236,12 @@ Public Class SAProfile
                                                         SearchResultcol = DirectorySearcher.FindAll
                                                         For Each result As SearchResult In SearchResultcol
                                                             DirectoryEntryForUser = result.GetDirectoryEntry
-                                                            Dim props = DirectoryEntryForUser.Properties
                                                             Dim oSid As New System.Security.Principal.SecurityIdentifier(CType(DirectoryEntryForUser.Properties("objectSid").Value, Byte()), 0)
                                                             If Not CBool(DirectoryEntryForUser.Properties("userAccountControl").Value And 2) And Not CBool(DirectoryEntryForUser.Properties("userAccountControl").Value And &H10) Then 'Bit 1 or hexidecimal 0x0002 which is the disabled account flag. bit 5 or 0x0010 which is lockout
                                                                 If ReturnValue = "" Then
-                                                                    ReturnValue = ogUser.Split("\")(0) + "\" & DirectoryEntryForUser.Properties("sAMAccountName").Value & Chr(9) & oSid.ToString
+                                                                    ReturnValue = ConsoleUser.Split("\")(0) + "\" & DirectoryEntryForUser.Properties("sAMAccountName").Value & vbTab & oSid.ToString
                                                                 Else
-                                                                    ReturnValue = ReturnValue + "," + ogUser.Split("\")(0) + "\" & DirectoryEntryForUser.Properties("sAMAccountName").Value & Chr(9) & oSid.ToString
+                                                                    ReturnValue = ReturnValue + "," + ConsoleUser.Split("\")(0) + "\" & DirectoryEntryForUser.Properties("sAMAccountName").Value & vbTab & oSid.ToString
                                                                 End If
                                                             End If
                                                         Next
@@ -255,13 +254,12 @@ Public Class SAProfile
                                                     SearchResultcol = DirectorySearcher.FindAll
                                                     For Each result As SearchResult In SearchResultcol
                                                         DirectoryEntryForUser = result.GetDirectoryEntry
-                                                        Dim props = DirectoryEntryForUser.Properties
                                                         Dim oSid As New System.Security.Principal.SecurityIdentifier(CType(DirectoryEntryForUser.Properties("objectSid").Value, Byte()), 0)
                                                         If Not CBool(DirectoryEntryForUser.Properties("userAccountControl").Value And 2) And Not CBool(DirectoryEntryForUser.Properties("userAccountControl").Value And &H10) Then 'Bit 1 or hexidecimal 0x0002 which is the disabled account flag. bit 5 or 0x0010 which is lockout
                                                             If ReturnValue = "" Then
-                                                                ReturnValue = ogUser.Split("\")(0) + "\" & DirectoryEntryForUser.Properties("sAMAccountName").Value & Chr(9) & oSid.ToString
+                                                                ReturnValue = ConsoleUser.Split("\")(0) + "\" & DirectoryEntryForUser.Properties("sAMAccountName").Value & vbTab & oSid.ToString
                                                             Else
-                                                                ReturnValue = ReturnValue + "," + ogUser.Split("\")(0) + "\" & DirectoryEntryForUser.Properties("sAMAccountName").Value & Chr(9) & oSid.ToString
+                                                                ReturnValue = ReturnValue + "," + ConsoleUser.Split("\")(0) + "\" & DirectoryEntryForUser.Properties("sAMAccountName").Value & vbTab & oSid.ToString
                                                             End If
                                                         End If
                                                     Next
@@ -281,13 +279,12 @@ Public Class SAProfile
                                                     Dim DirectoryEntryForUser As New DirectoryEntry(member)
                                                     If DirectoryEntryForUser.SchemaClassName.ToLower = "user" Then
                                                         'find the sid for this user so we can check the group membership to see if they are in that group. We dont want to create a sid on something not in that group.
-                                                        Dim props = DirectoryEntryForUser.Properties
                                                         Dim oSid As New System.Security.Principal.SecurityIdentifier(CType(DirectoryEntryForUser.Properties("objectSid").Value, Byte()), 0)
                                                         If Not CBool(DirectoryEntryForUser.Properties("userAccountControl").Value And 2) And Not CBool(DirectoryEntryForUser.Properties("userAccountControl").Value And &H10) Then 'Bit 1 or hexidecimal 0x0002 which is the disabled account flag. bit 5 or 0x0010 which is lockout
                                                             If ReturnValue = "" Then
-                                                                ReturnValue = ogUser.Split("\")(0) + "\" & DirectoryEntryForUser.Properties("sAMAccountName").Value & Chr(9) & oSid.ToString
+                                                                ReturnValue = ConsoleUser.Split("\")(0) + "\" & DirectoryEntryForUser.Properties("sAMAccountName").Value & vbTab & oSid.ToString
                                                             Else
-                                                                ReturnValue = ReturnValue + "," + ogUser.Split("\")(0) + "\" & DirectoryEntryForUser.Properties("sAMAccountName").Value & Chr(9) & oSid.ToString
+                                                                ReturnValue = ReturnValue + "," + ConsoleUser.Split("\")(0) + "\" & DirectoryEntryForUser.Properties("sAMAccountName").Value & vbTab & oSid.ToString
                                                             End If
                                                         End If
                                                     End If
@@ -319,10 +316,10 @@ Public Class SAProfile
 
                                             If UsersAllowed <> "" Then
                                                 For User_Counter = 0 To UsersAllowed.Split(",").Count - 1
-                                                    If UsersAllowed.Split(",")(User_Counter).Split("\").Length = 1 And ogUser.Split("\")(1) = UsersAllowed.Split(",")(User_Counter) Then
+                                                    If UsersAllowed.Split(",")(User_Counter).Split("\").Length = 1 And ConsoleUser.Split("\")(1) = UsersAllowed.Split(",")(User_Counter) Then
                                                         Authenticated = True
                                                     End If
-                                                    If UsersAllowed.Split(",")(User_Counter).Split("\").Length = 2 And ogUser = UsersAllowed.Split(",")(User_Counter) Then
+                                                    If UsersAllowed.Split(",")(User_Counter).Split("\").Length = 2 And ConsoleUser = UsersAllowed.Split(",")(User_Counter) Then
                                                         Authenticated = True
                                                     End If
                                                     If Authenticated Then
@@ -332,7 +329,7 @@ Public Class SAProfile
                                             End If
 
                                             '%%%%%%% We can get the authentication from the users that are explicetly allowed above
-                                            DirectorySearcher.Filter = "(sAMAccountName=" + EscapeLdapFilterValue(ogUser.Split("\")(1)) + ")"
+                                            DirectorySearcher.Filter = "(sAMAccountName=" + EscapeLdapFilterValue(ConsoleUser.Split("\")(1)) + ")"
                                             DirectorySearcher.PageSize = 1000
                                             DirectorySearcher.PropertiesToLoad.Add("memberOf")
                                             DirectorySearcher.PropertiesToLoad.Add("objectSid")
@@ -366,8 +363,7 @@ Public Class SAProfile
                                             End If
 
                                             If Authenticated Then
-                                                Results = ogUser
-                                                Results = "ADBypassUser" + Chr(7) + ogUser + vbTab + sidstring
+                                                Results = "ADBypassUser" + Chr(7) + ConsoleUser + vbTab + sidstring
                                             Else
                                                 Results = "ADBypassUser" + Chr(7) + "Authentication Failed"
                                             End If
