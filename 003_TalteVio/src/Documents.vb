@@ -31,7 +31,7 @@ Public Class Documents
 
     Public Function ProcessCmd(ByVal Cmd As String, ByVal CmdIdentifier As Integer, ByVal ParamsTable As DataTable)
         Dim ts As DateTime = Now
-        Dim waitforfinish As Boolean = False
+        Dim deleteAfterImport As Boolean = False
         Select Case Cmd.ToUpper
             Case "EXPORT"
                 Dim dr As DataRowView
@@ -89,7 +89,7 @@ Public Class Documents
                         FileNamePath = ReplaceEnviromentVars(dr.Item("VarChar"))
                     ElseIf dr.Item("pOrder") = 3 Then
                         If dr.Item("VarChar").ToUpper = "TRUE" Or dr.Item("VarChar").ToUpper = "YES" Then
-                            waitforfinish = True
+                            deleteAfterImport = True
                         End If
                     ElseIf dr.Item("pOrder") = 4 Then
                         If Not IsDBNull(dr.Item("VarDateTime")) Then
@@ -111,7 +111,7 @@ Public Class Documents
                                 MainClassObj.LogitMsg(3, "Files, File Imported " & FileNamePath & "\" & Fn)
                                 blobResult.Blob = dr.Item("VarBlob")
                                 blobResult.PathFileName = FileNamePath & "\" & Fn
-                                If waitforfinish Then
+                                If deleteAfterImport Then
                                     Dim t As New System.Threading.Thread(AddressOf DelThread)
                                     t.Start(FileNamePath & "\" & Fn)
                                 End If
@@ -279,13 +279,13 @@ Public Class Documents
                 SyncLock PrintingSyncObj
                     Try
                         'rawprint using OpenPrint, SendStringToPrinter, ClosePrint
-                        Dim Prt1 As NativeMethods = New NativeMethods(MainClassObj)
-                        Prt1.OpenPrint(Prt)
+                        Dim RawPrinter As NativeMethods = New NativeMethods(MainClassObj)
+                        RawPrinter.OpenPrint(Prt)
                         Dim Tokens As String() = Params(1).Item("VarChar").Split(",")
                         For Each tkn As String In Tokens
-                            If tkn <> "" Then Prt1.SendStringToPrinter(Prt, Chr(tkn))
+                            If tkn <> "" Then RawPrinter.SendStringToPrinter(Prt, Chr(tkn))
                         Next
-                        Prt1.ClosePrint()
+                        RawPrinter.ClosePrint()
                         Result = "OK"
                     Catch ex As Exception
                         Result = ex.Message & vbCrLf & ex.Source & vbCrLf & ex.StackTrace
@@ -298,7 +298,7 @@ Public Class Documents
                         Dim Msg As String = ""
                         Dim lErr As Integer
                         Zbr.Open(System.Text.Encoding.ASCII.GetBytes(Prt), lErr)
-                        Dim Tracks As String() = (Params(1).Item("VarChar") & Chr(&H8) & Chr(&H8)).Split(Chr(&H8))
+                        Dim Tracks As String() = (Params(1).Item("VarChar") & ControlChars.Back & ControlChars.Back).Split(ControlChars.Back)
                         If Not IsNothing(Tracks) Then
                             Dim trnum As Int16
                             If Tracks(0) <> "" Then trnum = 1
@@ -321,11 +321,11 @@ Public Class Documents
             Case "IDP"
                 Dim retVal As Int32
                 Dim DevHdl As Int32
-                Dim DevNamePtr As String = Nothing
-                Dim SMART_PRINTER_LIST As SmartComm2.SMART_PRINTER_LIST
+                Dim DevName As String = Nothing
+                Dim DeviceList As SmartComm2.SMART_PRINTER_LIST
                 Dim Cnt As Int32
                 Dim pHDevice As IntPtr
-                Dim PrtNumPtr As IntPtr
+                Dim pDevName As IntPtr
                 Dim Track1Buffer As String = ""
                 Dim Track2Buffer As String = ""
                 Dim Track3Buffer As String = ""
@@ -336,24 +336,24 @@ Public Class Documents
                     '--- 1 ---[[ Get Device List and Set Device Name ]]--- 
                     Dim pDeviceList As IntPtr = Marshal.AllocHGlobal(Marshal.SizeOf(GetType(SmartComm2.SMART_PRINTER_LIST)))
                     retVal = SmartComm2.SmartComm_GetDeviceList2(pDeviceList)
-                    SMART_PRINTER_LIST = CType(Marshal.PtrToStructure(pDeviceList, GetType(SmartComm2.SMART_PRINTER_LIST)), SmartComm2.SMART_PRINTER_LIST)
+                    DeviceList = CType(Marshal.PtrToStructure(pDeviceList, GetType(SmartComm2.SMART_PRINTER_LIST)), SmartComm2.SMART_PRINTER_LIST)
                     Marshal.FreeHGlobal(pDeviceList)
-                    For Cnt = 0 To SMART_PRINTER_LIST.n - 1
-                        DevNamePtr = New String(SMART_PRINTER_LIST.item(Cnt).desc)
-                        If DevNamePtr.ToUpper Like (Params(0).Item("VarChar") & "*").ToUpper Then
+                    For Cnt = 0 To DeviceList.n - 1
+                        DevName = New String(DeviceList.item(Cnt).desc)
+                        If DevName.ToUpper Like (Params(0).Item("VarChar") & "*").ToUpper Then
                             Exit For
                         End If
                     Next
                     '--- 2 ---[[ Open Device ]]--- 
                     pHDevice = Marshal.AllocHGlobal(Marshal.SizeOf(GetType(Integer)))
-                    PrtNumPtr = Marshal.StringToHGlobalUni(DevNamePtr)
-                    retVal = SmartComm2.SmartDCL_OpenDevice2(pHDevice, PrtNumPtr, SmartComm2.BaudRate.Auto, SmartComm2.DataBits.Auto)
+                    pDevName = Marshal.StringToHGlobalUni(DevName)
+                    retVal = SmartComm2.SmartDCL_OpenDevice2(pHDevice, pDevName, SmartComm2.BaudRate.Auto, SmartComm2.DataBits.Auto)
 
                     If retVal = 0 Then
                         DevHdl = Marshal.ReadInt32(pHDevice)
                     End If
                     Marshal.FreeHGlobal(pHDevice)
-                    Marshal.FreeHGlobal(PrtNumPtr)
+                    Marshal.FreeHGlobal(pDevName)
 
                     '--- 3 ---[[ SBS Start ]]--- 
                     If retVal = 0 Then retVal = SmartComm2.SmartComm_SBSStart(DevHdl)
@@ -365,7 +365,7 @@ Public Class Documents
                         retVal = SmartComm2.SmartComm_Move(DevHdl, SmartComm2.MovePosition.CardFeedToReadWritePosition)
                     End If
 
-                    Dim Tracks As String() = Params(1).Item("VarChar").Split(Chr(&H8))
+                    Dim Tracks As String() = Params(1).Item("VarChar").Split(ControlChars.Back)
                     If Not IsNothing(Tracks) Then
                         If Tracks.Length >= 1 Then Track1Buffer = Tracks(0)
                         If Tracks.Length >= 2 Then Track2Buffer = Tracks(1)
@@ -569,13 +569,13 @@ Public Class Documents
                         '1.3888888888888888 * 1/72 inch values / (25.4 * 100) mm default
 
                         Dim CurrPS, NewPS As New Drawing.Printing.PaperSize
-                        Dim height As Double
-                        Dim height1 As Int16
+                        Dim paperRatio As Double
+                        Dim height As Int16
                         Dim width As Int16
                         Dim line As String
                         Dim streamRead As New StreamReader(fileName)
                         Dim MediaBoxFound As Boolean = False
-                        Dim oriland As Boolean = Prt.IsLandscape
+                        Dim wasLandscape As Boolean = Prt.IsLandscape
                         Using streamRead
                         While streamRead.Peek() >= 0
                             line = streamRead.ReadLine()
@@ -584,7 +584,7 @@ Public Class Documents
                                 If line.Split("[").Length >= 2 Then
                                     Dim paper As String() = Trim(line.Split("[")(1).Split("]")(0)).Split(" ")
                                     width = CShort(paper(2) * 1.38888888888888889)
-                                    height1 = CShort(paper(3) * 1.38888888888888889)
+                                    height = CShort(paper(3) * 1.38888888888888889)
                                     Exit While
                                 End If
                                 If MediaBoxFound Then Exit While
@@ -594,52 +594,52 @@ Public Class Documents
                         End Using
 
                         Dim oDefaultPrintSettings As New Drawing.Printing.PrinterSettings
-                        Dim targetRatio0, closestRatio0 As Double
-                        Dim closestPaper0 As PaperSize = Nothing
+                        Dim targetRatio, closestRatio As Double
+                        Dim closestPaper As PaperSize = Nothing
 
                         oDefaultPrintSettings.PrinterName = DocPrinter
                         Dim defaultpaper As Drawing.Printing.PaperSize = oDefaultPrintSettings.DefaultPageSettings.PaperSize
                         Prt.PrinterName = DocPrinter
                         'Set Printer Paper Type
-                        If width = 0 Or height1 = 0 Then
+                        If width = 0 Or height = 0 Then
                             Prt.PaperSize = defaultpaper
-                        ElseIf height1 = 1100 And width = 850 Then
+                        ElseIf height = 1100 And width = 850 Then
                             Dim StandardPaper As New Drawing.Printing.PaperSize
                             StandardPaper.Width = width
-                            StandardPaper.Height = height1
+                            StandardPaper.Height = height
                             Prt.PaperSize = StandardPaper
                             MainClassObj.LogitMsg(3, "Using Standard 8.5x11 paper Size")
                         ElseIf width = 283 Then
                             Dim Paper80 As New Drawing.Printing.PaperSize
                             Paper80.Width = width
-                            Paper80.Height = height1
+                            Paper80.Height = height
                             Prt.PaperSize = Paper80
                             MainClassObj.LogitMsg(3, "Using Custom Rcpt Size")
-                        ElseIf width > height1 Then
-                            targetRatio0 = width / height1
-                            For Each paper0 As PaperSize In oDefaultPrintSettings.PaperSizes
-                                height = paper0.Height / paper0.Width
+                        ElseIf width > height Then
+                            targetRatio = width / height
+                            For Each printerPaper As PaperSize In oDefaultPrintSettings.PaperSizes
+                                paperRatio = printerPaper.Height / printerPaper.Width
 
-                                If (closestRatio0 = 0 And IsNothing(closestPaper0)) Or Math.Abs(height - targetRatio0) < closestRatio0 Then
-                                    closestPaper0 = paper0
-                                    closestRatio0 = Math.Abs(height - targetRatio0)
+                                If (closestRatio = 0 And IsNothing(closestPaper)) Or Math.Abs(paperRatio - targetRatio) < closestRatio Then
+                                    closestPaper = printerPaper
+                                    closestRatio = Math.Abs(paperRatio - targetRatio)
                                 End If
                             Next
                             If defaultpaper.Width > defaultpaper.Height Then
-                                MainClassObj.LogitMsg(3, "Using Matching Paper: (" & closestPaper0.PaperName & ") In Default Orientation")
-                                Prt.PaperSize = closestPaper0
+                                MainClassObj.LogitMsg(3, "Using Matching Paper: (" & closestPaper.PaperName & ") In Default Orientation")
+                                Prt.PaperSize = closestPaper
                             Else
-                                MainClassObj.LogitMsg(3, "Using Matching Paper: (" & closestPaper0.PaperName & ") In Landscape Orientation")
-                                Prt.PaperSize = closestPaper0
+                                MainClassObj.LogitMsg(3, "Using Matching Paper: (" & closestPaper.PaperName & ") In Landscape Orientation")
+                                Prt.PaperSize = closestPaper
                                 Prt.IsLandscape = True
                             End If
                         Else
                             'Set New Paper Size & other props
-                            Dim NewPaperWidth0 As New Drawing.Printing.PaperSize
-                            NewPaperWidth0.Width = width
-                            NewPaperWidth0.Height = height1
-                            Prt.PaperSize = NewPaperWidth0
-                            MainClassObj.LogitMsg(3, "Using Paper Size " & width & "x" & height1)
+                            Dim NewPaper As New Drawing.Printing.PaperSize
+                            NewPaper.Width = width
+                            NewPaper.Height = height
+                            Prt.PaperSize = NewPaper
+                            MainClassObj.LogitMsg(3, "Using Paper Size " & width & "x" & height)
                         End If
                         If IsNothing(Prt.PaperSize) Then Prt.PaperSize = defaultpaper
                         Select Case Scale.ToUpper
@@ -653,7 +653,7 @@ Public Class Documents
                                 Prt.Scale = PdfPrint.ScaleTypes.Shrink
                         End Select
                         Result = Prt.Print(fileName)
-                        Prt.IsLandscape = oriland
+                        Prt.IsLandscape = wasLandscape
                         If Result = PdfPrint.Status.Success Then
                             Return "OK"
                         Else
@@ -671,7 +671,7 @@ Public Class Documents
                         If Right(Trim(fileName), 4).ToUpper = ".PDF" And Defprog = "ACRORD32.EXE" Then
                             'Default App For .PDF is acrobat
                             MainSubKey = Microsoft.Win32.Registry.ClassesRoot.OpenSubKey("acrobat").OpenSubKey("shell").OpenSubKey("open").OpenSubKey("command", False)
-                            ShellExecute.StartInfo.FileName = MainSubKey.GetValue("").split(Chr(&H22))(1)               'filename for acro.exe
+                            ShellExecute.StartInfo.FileName = MainSubKey.GetValue("").split(ControlChars.Quote)(1)               'filename for acro.exe
                             ShellExecute.StartInfo.UseShellExecute = False
                         Else
                             ShellExecute.StartInfo.FileName = fileName
