@@ -66,9 +66,9 @@ Public Class SAProfile
                         If ivicVar("Identifier") = ivicCmd("Identifier") Then
                             ProfileItem = (ivicVar("VARChar"))
                             ivicInfoRows = ivicIVarsTable.NewRow()
-                            ivicInfoRows("ProfileType") = ProfileItem.Split(Chr(8))(0)
-                            ivicInfoRows("FieldName") = ProfileItem.Split(Chr(8))(1)
-                            ivicInfoRows("FieldValue") = ProfileItem.Split(Chr(8))(2)
+                            ivicInfoRows("ProfileType") = ProfileItem.Split(ControlChars.Back)(0)
+                            ivicInfoRows("FieldName") = ProfileItem.Split(ControlChars.Back)(1)
+                            ivicInfoRows("FieldValue") = ProfileItem.Split(ControlChars.Back)(2)
                             ivicIVarsTable.Rows.Add(ivicInfoRows)
                         End If
                     Next
