@@ -14,7 +14,7 @@ Public Class M2Sys
     ''' </summary>
     Event DataArrived(ByVal sender As Object, ByVal e As EventArgs)
     Public DataArrivedStr As String
-    Private FingureDeleteComplete As Boolean = False
+    Private FingerDeleteComplete As Boolean = False
 
     Public Sub New(iMainClassObj As Object, iParent As Object)
         Try
@@ -65,7 +65,7 @@ Public Class M2Sys
 
     Private Sub AxBioPlugInActX1_OnDelete(ByVal sender As Object, ByVal e As System.EventArgs) Handles AxBioPlugInActX1.OnDelete
         ' DELETEFINGERSWAIT polls this flag.
-        FingureDeleteComplete = True
+        FingerDeleteComplete = True
     End Sub
 
     Private Sub AxBioPlugInActX1_OnError(ByVal sender As Object, ByVal e As System.EventArgs) Handles AxBioPlugInActX1.OnError
@@ -74,8 +74,8 @@ Public Class M2Sys
 
     Private Sub AxBioPlugInActX1_OnIdentify(ByVal sender As Object, ByVal e As System.EventArgs) Handles AxBioPlugInActX1.OnIdentify
         Try
-            Dim tempreaderid As String
-            tempreaderid = AxBioPlugInActX1.result
+            Dim ScanResult As String
+            ScanResult = AxBioPlugInActX1.result
 
             Dim ReaderSerialNo As String
             ReaderSerialNo = AxBioPlugInActX1.RegistrationNo
@@ -89,7 +89,7 @@ Public Class M2Sys
                 ReaderSerialNo = "1Device"
             End Try
 
-            Select Case tempreaderid.ToUpper
+            Select Case ScanResult.ToUpper
                 Case "-1"
                     MainClassObj.LogitMsg(1, "The identification failed, or was cancelled before completion")
                 ' The control returns "000000000" when a scan matches no enrolled print.
@@ -100,13 +100,13 @@ Public Class M2Sys
                 Case "LICENSE_ERROR"
                     MainClassObj.LogitMsg(3, "License Error")
                 Case Else
-                    MainClassObj.LogitMsg(3, "DataArrived: " & tempreaderid)
+                    MainClassObj.LogitMsg(3, "DataArrived: " & ScanResult)
             End Select
 
             ' This is sent for every result, including "-1", BADSCAN and LICENSE_ERROR. Fields are
             ' separated by Chr(8), for example "PC1:1234" + Chr(8) + "000000042" + Chr(8) +
             ' "M2SYS".
-            DataArrivedStr = My.Computer.Name & ":" & ReaderSerialNo & Chr(8) & tempreaderid & Chr(8) & "M2SYS"
+            DataArrivedStr = My.Computer.Name & ":" & ReaderSerialNo & ControlChars.Back & ScanResult & ControlChars.Back & "M2SYS"
             RaiseEvent DataArrived(Me, New EventArgs())
 
             CmdResultMsg = GetLastError()
@@ -117,11 +117,11 @@ Public Class M2Sys
 
     Private Sub AxBioPlugInActX1_OnRegister(ByVal sender As Object, ByVal e As System.EventArgs) Handles AxBioPlugInActX1.OnRegister
         Try
-            Dim tempreaderid As String
-            tempreaderid = AxBioPlugInActX1.result
+            Dim ScanResult As String
+            ScanResult = AxBioPlugInActX1.result
             Threading.Thread.Sleep(1000)
 
-            Select Case tempreaderid.ToUpper
+            Select Case ScanResult.ToUpper
                 Case "-1"
                     CmdResultMsg = GetLastError()
                     'No record found
@@ -147,11 +147,11 @@ Public Class M2Sys
                 ' scan, and the host is sent a notification command.
                 Case Else
                     'Result was an actual member code
-                    CmdResultMsg = "**********************  DUPLICATE SCAN.  This Scan is Already Linked to Member: " & tempreaderid & "  **********************"
+                    CmdResultMsg = "**********************  DUPLICATE SCAN.  This Scan is Already Linked to Member: " & ScanResult & "  **********************"
                     'Need to send a notification
                     Dim LCmdTable As DataSet = Nothing
                     MainClassObj.CreateCmd(Nothing, Nothing, Nothing, Nothing)
-                    Dim CommandId As Short = MainClassObj.CreateCmd("Main", True, "Routine", "Notifications" & Chr(8) & "NotificationVIC")
+                    Dim CommandId As Short = MainClassObj.CreateCmd("Main", True, "Routine", "Notifications" & ControlChars.Back & "NotificationVIC")
                     MainClassObj.CreateParam(CommandId, "VICNotificationText" & Chr(7) & CmdResultMsg, Nothing, Nothing)
                     Dim LCmdsClass As New CmdsClass(MainClassObj)
                     LCmdTable = MainClassObj.vbvicCmdsDataSet
@@ -178,8 +178,7 @@ Public Class M2Sys
     End Sub
 
     Public Function ProcessCmd(ByVal Cmd As String, ByVal Params() As DataRow) As String
-        Dim MyTest As Boolean = False
-        Dim CmdResult As String = ""
+        Dim ControlAnswered As Boolean = False
         ' This is the default result. Any command that is not matched, and also
         ' ADDACCESSDEVICEINFO and the empty command, return this text because they never assign
         ' ProcessCmd.
@@ -187,11 +186,11 @@ Public Class M2Sys
         ' It retries every 200 ms, for up to 10 seconds, until the ActiveX control answers without
         ' throwing, then beeps once. Every command, including an empty one, waits here first.
         Dim ProbeStart As DateTime = Now()
-        Do Until MyTest Or Now.Subtract(ProbeStart).TotalSeconds >= 10
+        Do Until ControlAnswered Or Now.Subtract(ProbeStart).TotalSeconds >= 10
             Try
 
                 AxBioPlugInActX1.IsClientInstalled()
-                MyTest = True
+                ControlAnswered = True
                 Beep()
             Catch ex As Exception
             End Try
@@ -257,16 +256,16 @@ Public Class M2Sys
                     Dim StartTime As DateTime = Now()
                     ' The flag is cleared before DeletePrint so that an OnDelete from an earlier
                     ' delete cannot end this wait.
-                    FingureDeleteComplete = False
+                    FingerDeleteComplete = False
                     AxBioPlugInActX1.DeletePrint(Params(0)("VarChar"))
                     ' Polls once a second for up to 60 seconds, waiting for OnDelete to set the
                     ' flag.
-                    Do Until FingureDeleteComplete Or Now.Subtract(StartTime).TotalMilliseconds >= 60000
+                    Do Until FingerDeleteComplete Or Now.Subtract(StartTime).TotalMilliseconds >= 60000
                         Thread.Sleep(1000)
                     Loop
                     ' Success is decided by the flag, so a delete that completes during the last
                     ' poll is still reported as done.
-                    If Not FingureDeleteComplete Then
+                    If Not FingerDeleteComplete Then
                         ProcessCmd = "Delete of Biometric data failed."
                     Else
                         ProcessCmd = "OK"
@@ -296,7 +295,6 @@ Public Class M2Sys
                 End Try
 
             Case ""
-                CmdResult = ""
 
         End Select
     End Function
@@ -313,7 +311,6 @@ Public Class M2Sys
     End Sub
 
     Public Function SetServerInfo(ByVal MatchingServer As String, ByVal MatchingServerPort As Integer) As String
-        Dim CmdResult As String = ""
         Try
             AxBioPlugInActX1.SetServerInfo(MatchingServer, MatchingServerPort)
             SetServerInfo = "OK"
@@ -381,7 +378,7 @@ Public Class M2Sys
                 Case -1
                     resultErr = "-1 error - OnRegister"
                 Case Else
-                    resultErr = "Unknown Error #: " & CInt(ErrorNo)
+                    resultErr = "Unknown Error #: " & ErrorNo
             End Select
             GetLastError = resultErr
         Catch ex As Exception
