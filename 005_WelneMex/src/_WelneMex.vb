@@ -35,7 +35,7 @@ Public Class _WelneMex
         {
             "update=" +
             (FileVersionInfo.GetVersionInfo(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory,
-                                            My.Application.Info.AssemblyName.ToString + ".exe")).ProductVersion)
+                                            My.Application.Info.AssemblyName + ".exe")).ProductVersion)
         }
     Public cOc As Short = 1 'Number of Click Once Parameters: the startup MainClass takes ClickOnceParameters like the program's
     Public ServiceMode As Int16 = 1
@@ -175,10 +175,8 @@ End Class
         ' compares equal to "" in VB, so the service then falls back to LocalSystem.
         If Not Context.Parameters("user") = "" And Not Context.Parameters("password") = "" Then
             ServiceProcessInstaller1.Account = ServiceProcess.ServiceAccount.User
-            Dim strUsername As String = Context.Parameters("user")
-            Dim strPassword As String = Context.Parameters("password")
-            ServiceProcessInstaller1.Password = strPassword
-            ServiceProcessInstaller1.Username = strUsername
+            ServiceProcessInstaller1.Password = Context.Parameters("password")
+            ServiceProcessInstaller1.Username = Context.Parameters("user")
         Else
             ServiceProcessInstaller1.Account = ServiceProcess.ServiceAccount.LocalSystem
             ServiceProcessInstaller1.Password = Nothing
