@@ -21,7 +21,7 @@ Public Class Imaging
 
     Public Delegate Sub MakeTopOnlyDel(ByVal OnOff As Boolean)
     Public Delegate Sub HideExeDel(ByVal OnOff As String)
-    Private SizeImage As SizeImagegDel = Nothing
+    Private SizeImage As SizeImageDel = Nothing
     Private _capture As VideoCapture
     Private _HandlerCreated As Boolean
     Public ImageFileName As String
@@ -102,7 +102,7 @@ Public Class Imaging
                         MainClassObj.UIThread.HideExe("MakeVisible")
                     End If
                     Suspended = False
-                    EnableEventTimer(35)
+                    EnableEventTimer(FrameRateDelay)
                     CmdResultMsg = "OK"
                 Catch ex As Exception
                     CmdResultMsg = ex.Message & vbCrLf & ex.Source & vbCrLf & ex.StackTrace
@@ -119,7 +119,7 @@ Public Class Imaging
                     DoWhatWithImage = "Preview"
                     CmdResultMsg = LoadCapture(False)
                     Suspended = False
-                    EnableEventTimer(35)
+                    EnableEventTimer(FrameRateDelay)
                 Catch ex As Exception
                     CmdResultMsg = ex.Message & vbCrLf & ex.Source & vbCrLf & ex.StackTrace
                 End Try
@@ -130,7 +130,7 @@ Public Class Imaging
                     DoWhatWithImage = "Remember"
                     CmdResultMsg = LoadCapture(False)
                     Suspended = False
-                    EnableEventTimer(35)
+                    EnableEventTimer(FrameRateDelay)
                 Catch ex As Exception
                     CmdResultMsg = ex.Message & vbCrLf & ex.Source & vbCrLf & ex.StackTrace
                 End Try
@@ -139,7 +139,7 @@ Public Class Imaging
                     DoWhatWithImage = "Recognize"
                     CmdResultMsg = LoadCapture(False)
                     Suspended = False
-                    EnableEventTimer(35)
+                    EnableEventTimer(FrameRateDelay)
                 Catch ex As Exception
                     CmdResultMsg = ex.Message & vbCrLf & ex.Source & vbCrLf & ex.StackTrace
                 End Try

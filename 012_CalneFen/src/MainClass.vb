@@ -1365,7 +1365,7 @@ Partial Public Class MainClass
     Public Sub SizeImageRelay(cw As Int16, ch As Int16, pw As Int16, ph As Int16)
         Try
             If MainModule.MainFrm.InvokeRequired Then
-                MainModule.MainFrm.BeginInvoke(New SizeImagegDel(AddressOf SizeImageRelay), cw, ch, pw, ph)
+                MainModule.MainFrm.BeginInvoke(New SizeImageDel(AddressOf SizeImageRelay), cw, ch, pw, ph)
             Else
                 If Not IsNothing(cw) And cw > 0 Then ParentObj.UIThread.CameraImage.width = cw
                 If Not IsNothing(ch) And ch > 0 Then ParentObj.UIThread.CameraImage.Height = ch

@@ -39,7 +39,7 @@ Public Module MainModule
 
   Public Delegate Sub RaiseEventOnServerONDel()
   Public Delegate Sub RaiseEventOnBrowserONDel()
-  Public Delegate Sub SizeImagegDel(cw As Short, ch As Short, pw As Short, ph As Short)
+  Public Delegate Sub SizeImageDel(cw As Short, ch As Short, pw As Short, ph As Short)
 
 
   Public Sub SetFrm(ByVal iMainFrm As Object)
