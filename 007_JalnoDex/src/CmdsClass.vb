@@ -125,14 +125,14 @@ Public Class CmdsClass : Implements IDisposable
         Dim JumpCondRowView As DataRowView
         Dim llRowFound As Boolean
         Dim llError As Boolean
-        Dim llGetOneCmdRow As Boolean
+        Dim llNewDLLInstance As Boolean
 
         Dim CmdResults As String
 
         Dim CmdResultsParm As DataRow
         Dim CmdView As DataView = Nothing
         Dim ParamsView As DataView = Nothing
-        Dim CmdsParamsRow As DataRow()
+        Dim CmdRow As DataRow()
         Dim nRow As DataRow()
         Dim parent As Object
         Dim llDLLType As Type
@@ -231,7 +231,7 @@ Public Class CmdsClass : Implements IDisposable
             MainClassObj.CMDStartTime = Now
 
             llRowFound = False
-            llGetOneCmdRow = False
+            llNewDLLInstance = False
             ' Get all of the paramaters that need to be passed to the command
             ' Get Params (there COULD be more than one!)
 
@@ -355,7 +355,7 @@ Public Class CmdsClass : Implements IDisposable
             llRowFound = False
 
             If IsNothing(DLLInstanceTable) Then
-                llGetOneCmdRow = False
+                llNewDLLInstance = False
             Else
                 ' Cache key: "Target_ThreadName" when threads are kept alive or a thread name was
                 ' given (kept alive without a name: only this instance's own), else Target alone,
@@ -377,18 +377,18 @@ Public Class CmdsClass : Implements IDisposable
 
                 If Not DLLFile = "" Then
                     If IsNothing(nRow) Then
-                        llGetOneCmdRow = True
+                        llNewDLLInstance = True
                     ElseIf nRow.Length = 0 Then
-                        llGetOneCmdRow = True
+                        llNewDLLInstance = True
                     End If
 
-                    If llGetOneCmdRow Then
+                    If llNewDLLInstance Then
                         ' These targets run on the window's thread (under Mono, forms with loops
                         ' on several threads share one X connection and stall). The loop then polls
                         ' DLLObject every 100 ms and gives up with an error after 51 tries, about
                         ' 5.1 seconds.
                         If DLLTarget = "M2SYS" Or DLLTarget = "TOPAZ" Then
-                            If llGetOneCmdRow Then
+                            If llNewDLLInstance Then
                                 ReTryCount = 0
                                 MainClassObj.UIThread.BeginInvoke(New MethodInvoker(AddressOf DLLThread))
                                 CmdResults = "OK"
@@ -625,12 +625,12 @@ Public Class CmdsClass : Implements IDisposable
                 ' follows, not one raised by the driver call above.
                 Err.Clear()
 
-                CmdsParamsRow = LocalCopyOfCmdTable.Select("Identifier = " & CmdRowView("Identifier"))
+                CmdRow = LocalCopyOfCmdTable.Select("Identifier = " & CmdRowView("Identifier"))
 
                 If Err.Number <> 0 Then
-                    CmdsParamsRow = Nothing
+                    CmdRow = Nothing
                     DLLObject = Nothing
-                    llGetOneCmdRow = False
+                    llNewDLLInstance = False
 
                     If Err.Number = 5 Then  'This is a major error with the DLL... assume it crashed.. The RUN command should rerun it.
                         Err.Clear()
@@ -644,12 +644,12 @@ Public Class CmdsClass : Implements IDisposable
 
                 'This record should be returned by the DLL...
 
-                If CmdsParamsRow.Length > 0 Then
-                    CmdsParamsRow(0).BeginEdit()
-                    CmdsParamsRow(0)("CmdResultMsg") = CmdResults
-                    CmdsParamsRow(0)("CmdProcessed") = True
-                    CmdsParamsRow(0).EndEdit()
-                    CmdsParamsRow(0).AcceptChanges()
+                If CmdRow.Length > 0 Then
+                    CmdRow(0).BeginEdit()
+                    CmdRow(0)("CmdResultMsg") = CmdResults
+                    CmdRow(0)("CmdProcessed") = True
+                    CmdRow(0).EndEdit()
+                    CmdRow(0).AcceptChanges()
                 End If
 
                 ' Only "OK" or "0" is success. llError stays set for the rest of this call, so one
@@ -844,13 +844,13 @@ Public Class CmdsClass : Implements IDisposable
             DLLObject = Nothing
             llDLLType = Nothing
             llAssembly = Nothing
-            llGetOneCmdRow = False
+            llNewDLLInstance = False
 
         Next CmdRowView
 
-        If llGetOneCmdRow Then
+        If llNewDLLInstance Then
 
-            llGetOneCmdRow = False
+            llNewDLLInstance = False
 
             ivbvicCmdsDataSet = PackageDataset(LocalCopyOfCmdTable, LocalCopyOfParamsTable, LocalCopyOfCmdJumpTable, ivbvicCmdsDataSet)
 
