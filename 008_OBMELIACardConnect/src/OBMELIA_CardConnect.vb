@@ -13,7 +13,7 @@ Public Class OBMELIA_CardConnect
     ''' message or a code and an exception. VB matches the name regardless of case.
     ''' </summary>
     Friend MainClassObj As Object
-    Private HashTable As Hashtable
+    Private PadSettings As Hashtable
     Private Ingenico As IngenicoBase
     ''' <summary>
     '''  ResultMsg  plus any delimed params to pass back to VI CC caller
@@ -46,9 +46,9 @@ Public Class OBMELIA_CardConnect
     Public Function ProcessCmd(Cmd As String, CmdIdentifier As Integer, ParamsTable As DataTable) As String
         Try
             ' Parameters are positional: only rows whose Identifier equals CmdIdentifier are kept,
-            ' sorted by pOrder, so vv(0), vv(1)… follow pOrder. A missing row throws inside the
+            ' sorted by pOrder, so Params(0), Params(1)… follow pOrder. A missing row throws inside the
             ' command's Try and the command returns "Error".
-            Dim vv As New DataView(ParamsTable, "Identifier = " & CmdIdentifier, "pOrder ASC", DataViewRowState.CurrentRows)
+            Dim Params As New DataView(ParamsTable, "Identifier = " & CmdIdentifier, "pOrder ASC", DataViewRowState.CurrentRows)
             ' Command names are matched case-insensitively.
             Select Case Cmd.ToUpper
                 Case "LOADINIFILE"
@@ -57,8 +57,8 @@ Public Class OBMELIA_CardConnect
                         ' Environment variables in the file name are expanded before loading. A
                         ' Nothing table means the settings did not load, and CONNECT then cannot
                         ' create a pad.
-                        HashTable = CCPanPad.CCPanPad.loadIniFile(MainModule.ReplaceEnviromentVars(vv(0)("VarChar")))
-                        If IsNothing(HashTable) Then
+                        PadSettings = CCPanPad.CCPanPad.loadIniFile(MainModule.ReplaceEnviromentVars(Params(0)("VarChar")))
+                        If IsNothing(PadSettings) Then
                             CmdResultMsg = "Error"
                         Else
                             CmdResultMsg = "OK"
@@ -73,8 +73,8 @@ Public Class OBMELIA_CardConnect
                         ' connect is disconnected first and not kept.
                         If Not IsNothing(Ingenico) Then Ingenico.disconnect()
                         Ingenico = Nothing
-                        If Not IsNothing(HashTable) Then
-                            Ingenico = CCPanPad.CCPanPad.connectIngenico(HashTable)
+                        If Not IsNothing(PadSettings) Then
+                            Ingenico = CCPanPad.CCPanPad.connectIngenico(PadSettings)
                         End If
                         If IsNothing(Ingenico) Then
                             CmdResultMsg = "Error"
@@ -134,9 +134,9 @@ Public Class OBMELIA_CardConnect
                     Try
                         If Not IsNothing(Ingenico) Then
                             ' Chr(7) separates the reply tag from the pad's payload, so callers
-                            ' split on it. vv(1) must convert with CBool, for example "True",
+                            ' split on it. Params(1) must convert with CBool, for example "True",
                             ' "False" or a number.
-                            CmdResultMsg = "GetTrack" & Chr(7) & Ingenico.getTrack(vv(0)("VarChar"), CBool(vv(1)("VarChar")))
+                            CmdResultMsg = "GetTrack" & Chr(7) & Ingenico.getTrack(Params(0)("VarChar"), CBool(Params(1)("VarChar")))
                         Else
                             CmdResultMsg = "Error"
                         End If
@@ -149,7 +149,7 @@ Public Class OBMELIA_CardConnect
                         If Not IsNothing(Ingenico) Then
                             ' CInt of a Boolean in VB gives -1 for True and 0 for False, so a
                             ' "True" parameter reaches getEMV as -1, not 1.
-                            CmdResultMsg = "GetEmv" & Chr(7) & Ingenico.getEMV(vv(0)("VarChar"), CInt(CBool(vv(1)("VarChar"))))
+                            CmdResultMsg = "GetEmv" & Chr(7) & Ingenico.getEMV(Params(0)("VarChar"), CInt(CBool(Params(1)("VarChar"))))
                         Else
                             CmdResultMsg = "Error"
                         End If
@@ -160,7 +160,7 @@ Public Class OBMELIA_CardConnect
                 Case "GETPIN"
                     Try
                         If Not IsNothing(Ingenico) Then
-                            CmdResultMsg = "GetPin" & Chr(7) & Ingenico.getPin(vv(0)("VarChar"), vv(1)("VarChar"))
+                            CmdResultMsg = "GetPin" & Chr(7) & Ingenico.getPin(Params(0)("VarChar"), Params(1)("VarChar"))
                         Else
                             CmdResultMsg = "Error"
                         End If
@@ -173,8 +173,8 @@ Public Class OBMELIA_CardConnect
                         If Not IsNothing(Ingenico) Then
                             ' This tag is upper-case, unlike the other reply tags.
                             CmdResultMsg = "GETSIGNATURE" & Chr(7) & Ingenico.getSignature(
-                                    vv(0)("VarChar"),
-                                    vv(1)("VarChar"))
+                                    Params(0)("VarChar"),
+                                    Params(1)("VarChar"))
                         Else
                             CmdResultMsg = "Error"
                         End If
@@ -187,22 +187,22 @@ Public Class OBMELIA_CardConnect
                         Dim CardData As String = Nothing
 
                         If Not IsNothing(Ingenico) Then
-                            ' GETTOKEN rows: vv(0) picks the follow-up read, vv(1) is MANUAL or
-                            ' AMT, vv(2) and vv(3) feed getTrack, and vv(4) and vv(5) feed the
-                            ' follow-up. Any other vv(1) leaves CardData as Nothing, so the result
+                            ' GETTOKEN rows: Params(0) picks the follow-up read, Params(1) is MANUAL or
+                            ' AMT, Params(2) and Params(3) feed getTrack, and Params(4) and Params(5) feed the
+                            ' follow-up. Any other Params(1) leaves CardData as Nothing, so the result
                             ' is "Error".
-                            Select Case vv(1)("VarChar").ToUpper
+                            Select Case Params(1)("VarChar").ToUpper
                                 Case "MANUAL"
-                                    ' MANUAL converts vv(3) to Boolean, while AMT converts it to
+                                    ' MANUAL converts Params(3) to Boolean, while AMT converts it to
                                     ' Integer, e.g. "1250" is passed as 1250. Text that does not
                                     ' convert throws and gives "Error".
-                                    CardData = Ingenico.getTrack(vv(2)("VarChar"), CBool(vv(3)("VarChar")))
+                                    CardData = Ingenico.getTrack(Params(2)("VarChar"), CBool(Params(3)("VarChar")))
                                 Case "AMT"
-                                    CardData = Ingenico.getTrack(vv(2)("VarChar"), CInt(vv(3)("VarChar")))
+                                    CardData = Ingenico.getTrack(Params(2)("VarChar"), CInt(Params(3)("VarChar")))
                             End Select
                             If Not IsNothing(CardData) Then
                                 Dim rv As String
-                                Select Case vv(0)("VarChar").ToUpper
+                                Select Case Params(0)("VarChar").ToUpper
                                     Case "GETTRACK"
                                         rv = Ingenico.getToken(CardData)
                                         ' ToUpper followed by Like "*&DATA=*" accepts "&data="
@@ -220,8 +220,8 @@ Public Class OBMELIA_CardConnect
                                         ' on the EMV path. CardData is only used to gate this
                                         ' call.
                                         rv = Ingenico.getToken(Ingenico.getEMV(
-                                                CStr(vv(4)("VarChar")),
-                                                 CInt(vv(5)("VarChar"))))
+                                                CStr(Params(4)("VarChar")),
+                                                 CInt(Params(5)("VarChar"))))
                                         If rv.ToUpper Like "*&DATA=*" Then
                                             CmdResultMsg = "GetToken" & Chr(7) & rv
                                         Else
@@ -231,9 +231,9 @@ Public Class OBMELIA_CardConnect
                                         ' The PIN and signature paths return the token without the
                                         ' "&DATA=" check. The card data read above is passed as
                                         ' the second argument.
-                                        CmdResultMsg = "GetToken" & Chr(7) & Ingenico.getToken(Ingenico.getPin(vv(4)("VarChar"), CardData))
+                                        CmdResultMsg = "GetToken" & Chr(7) & Ingenico.getToken(Ingenico.getPin(Params(4)("VarChar"), CardData))
                                     Case "GETSIGNATURE"
-                                        CmdResultMsg = "GetToken" & Chr(7) & Ingenico.getToken(Ingenico.getSignature(vv(4)("VarChar"), CardData))
+                                        CmdResultMsg = "GetToken" & Chr(7) & Ingenico.getToken(Ingenico.getSignature(Params(4)("VarChar"), CardData))
                                     Case Else
                                         CmdResultMsg = "Error"
                                 End Select
@@ -268,12 +268,12 @@ Public Class OBMELIA_CardConnect
                 Case "SENDPROMPT"
                     Try
                         If Not IsNothing(Ingenico) Then
-                            Ingenico.sendPrompt(vv(0)("VarChar"))
-                            If vv.Count > 1 Then
+                            Ingenico.sendPrompt(Params(0)("VarChar"))
+                            If Params.Count > 1 Then
                                 ' The optional second row is a delay in milliseconds that blocks
                                 ' the calling thread, e.g. "2000" waits two seconds after the
                                 ' prompt is sent.
-                                Thread.Sleep(vv(1)("VarChar"))
+                                Thread.Sleep(Params(1)("VarChar"))
                             End If
                             CmdResultMsg = "OK"
                         Else
@@ -315,10 +315,10 @@ Public Class OBMELIA_CardConnect
                 Case "GETINPUT"
                     Try
                         If Not IsNothing(Ingenico) Then
-                            ' The reply tag comes from the caller in vv(2). Only CCPanPadException
+                            ' The reply tag comes from the caller in Params(2). Only CCPanPadException
                             ' is caught here; any other exception goes to the outer handler, which
                             ' logs 13-0018 and still returns "Error".
-                            CmdResultMsg = vv(2)("VarChar") & Chr(7) & Ingenico.getInput(vv(0)("VarChar"), vv(1)("VarChar"))
+                            CmdResultMsg = Params(2)("VarChar") & Chr(7) & Ingenico.getInput(Params(0)("VarChar"), Params(1)("VarChar"))
                         Else
                             CmdResultMsg = "Error"
 
@@ -344,7 +344,7 @@ Public Class OBMELIA_CardConnect
                 Case "SETDEFAULTPROMPT"
                     Try
                         If Not IsNothing(Ingenico) Then
-                            Ingenico.setDefaultPrompt(vv(0)("VarChar"))
+                            Ingenico.setDefaultPrompt(Params(0)("VarChar"))
                             CmdResultMsg = "OK"
                         Else
                             CmdResultMsg = "Error"
@@ -358,7 +358,7 @@ Public Class OBMELIA_CardConnect
                 Case "GETCONFIRMATION"
                     Try
                         If Not IsNothing(Ingenico) Then
-                            If Ingenico.getConfirmation(vv(0)("VarChar")) Then
+                            If Ingenico.getConfirmation(Params(0)("VarChar")) Then
                                 CmdResultMsg = "true"
                             Else
                                 CmdResultMsg = "false"
