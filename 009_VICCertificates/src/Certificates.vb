@@ -196,7 +196,7 @@ Public Class Certificates : Implements IDisposable
     End Sub
     Public Function AddCert(ByVal CertList As String, ByVal PortList As String, ByVal AppID As String) As String
         Try
-            Dim strCert As X509Certificate2
+            Dim Cert As X509Certificate2
             Dim Certs() As String = CertList.Split(",")
             Dim Ports() As String = PortList.Split(",")
             Dim FinalName As String
@@ -225,13 +225,13 @@ Public Class Certificates : Implements IDisposable
                 End If
                 ' Validity starts one day back so a client clock slightly behind still accepts the
                 ' certificate, and it lasts 20 years.
-                strCert = CertificateCreator.CreateSelfSignCertificate(New System.Security.Cryptography.X509Certificates.X500DistinguishedName("cn=" & FinalName), Now.AddDays(-1), Now.AddYears(20))
+                Cert = CertificateCreator.CreateSelfSignCertificate(New System.Security.Cryptography.X509Certificates.X500DistinguishedName("cn=" & FinalName), Now.AddDays(-1), Now.AddYears(20))
                 ' Adding to the machine Root store makes this self-signed certificate trusted on
                 ' this machine. BindCert and DelCert look for it there too.
-                pStore.Add(strCert)
+                pStore.Add(Cert)
                 For i As Integer = 0 To Ports.Length - 1
                     Shell("netsh.exe http delete sslcert ipport=0.0.0.0:" & CmdArg(Ports(i)), AppWinStyle.Hide, True)
-                    Shell("netsh.exe http add sslcert ipport=0.0.0.0:" & CmdArg(Ports(i)) & " certhash=" & strCert.GetCertHashString & " appid=" & CmdArg(AppID), AppWinStyle.Hide, True)
+                    Shell("netsh.exe http add sslcert ipport=0.0.0.0:" & CmdArg(Ports(i)) & " certhash=" & Cert.GetCertHashString & " appid=" & CmdArg(AppID), AppWinStyle.Hide, True)
                 Next
             Next
             pStore.Close()
