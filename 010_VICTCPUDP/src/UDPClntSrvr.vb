@@ -205,7 +205,7 @@ Public Class UDPClntSrvr
                         Else
                             ' The result is the tag in Params(3), then a Bell, then the reply text
                             ' cut at the first NUL.
-                            myStr = Params(3)("VarChar") & Chr(7) & (Encoding.UTF8.GetString(tempbuf).Split(Chr(0))(0))
+                            myStr = Params(3)("VarChar") & Chr(7) & (Encoding.UTF8.GetString(tempbuf).Split(ControlChars.NullChar)(0))
                         End If
                     Else
                         myStr = System.Text.Encoding.ASCII.GetString(tempbuf, 0, tempbuf.Length)
@@ -295,7 +295,7 @@ Public Class UDPClntSrvr
         ' The ReDim upper bound is the length less one; for example, "AB", {1,2} and "C" give
         ' 5 bytes.
         System.Buffer.BlockCopy(Bytes, 0, NewByteArray, 0, BufferStr1.Length)
-        System.Buffer.BlockCopy(ReplaceByteArray.ToArray, 0, NewByteArray, BufferStr1.Length, ReplaceByteArray.Length)
+        System.Buffer.BlockCopy(ReplaceByteArray, 0, NewByteArray, BufferStr1.Length, ReplaceByteArray.Length)
         System.Buffer.BlockCopy(Bytes, BufferStr1.Length + Pattern.Length, NewByteArray, (BufferStr1.Length + ReplaceByteArray.Length), BufferStr2.Length)
         Return NewByteArray
 
