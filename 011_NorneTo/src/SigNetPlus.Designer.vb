@@ -23,7 +23,7 @@ Partial Class SigNetPlus
 	<System.Diagnostics.DebuggerStepThrough()> _
 	Private Sub InitializeComponent()
 		Me.SigPlus = New Topaz.SigPlusNET()
-		Me.Button1 = New System.Windows.Forms.Button()
+		Me.HideButton = New System.Windows.Forms.Button()
 		Me.SuspendLayout()
 		'
 		'SigPlus
@@ -36,25 +36,25 @@ Partial Class SigNetPlus
 		Me.SigPlus.TabIndex = 2
 		Me.SigPlus.Text = "SigPlusNET1"
 		'
-		'Button1
+		'HideButton
 		'
-		Me.Button1.DialogResult = System.Windows.Forms.DialogResult.Cancel
-		Me.Button1.Location = New System.Drawing.Point(349, 142)
-		Me.Button1.Name = "Button1"
-		Me.Button1.Size = New System.Drawing.Size(146, 31)
-		Me.Button1.TabIndex = 3
-		Me.Button1.Text = "Hide"
-		Me.Button1.UseVisualStyleBackColor = True
+		Me.HideButton.DialogResult = System.Windows.Forms.DialogResult.Cancel
+		Me.HideButton.Location = New System.Drawing.Point(349, 142)
+		Me.HideButton.Name = "HideButton"
+		Me.HideButton.Size = New System.Drawing.Size(146, 31)
+		Me.HideButton.TabIndex = 3
+		Me.HideButton.Text = "Hide"
+		Me.HideButton.UseVisualStyleBackColor = True
 		'
 		'SigNetPlus
 		'
-		Me.AcceptButton = Me.Button1
+		Me.AcceptButton = Me.HideButton
 		Me.AutoScaleDimensions = New System.Drawing.SizeF(6.0!, 13.0!)
 		Me.AutoScaleMode = System.Windows.Forms.AutoScaleMode.Font
-		Me.CancelButton = Me.Button1
+		Me.CancelButton = Me.HideButton
 		Me.ClientSize = New System.Drawing.Size(502, 185)
 		Me.ControlBox = False
-		Me.Controls.Add(Me.Button1)
+		Me.Controls.Add(Me.HideButton)
 		Me.Controls.Add(Me.SigPlus)
 		Me.Cursor = System.Windows.Forms.Cursors.No
 		Me.MaximizeBox = False
@@ -69,5 +69,5 @@ Partial Class SigNetPlus
 
 	End Sub
 	Friend WithEvents SigPlus As Topaz.SigPlusNET
-	Friend WithEvents Button1 As System.Windows.Forms.Button
+	Friend WithEvents HideButton As System.Windows.Forms.Button
 End Class

@@ -177,14 +177,14 @@ Public Class SigNetPlus
 	End Sub
 	Public Function ProcessCmd(ByVal Cmd As String, ByVal Params() As DataRow) As String
 		Dim iRes As String = ""
-		Dim Res As Boolean
+		Dim Refreshed As Boolean
 		Dim LineCount As Short, TotalChrCnt As Short
 		' This repeats until the pad accepts the refresh, while the pad control exists and the pad
 		' is connected; else the checks below answer.
-		While Not Res
+		While Not Refreshed
 			Try
 				SigPlus.LCDRefresh(0, 1, 1, 1, 1)
-				Res = True
+				Refreshed = True
 			Catch ex As Exception
 				If IsNothing(SigPlus) OrElse Not SigPlus.TabletConnectQuery() Then Exit While
 			End Try
@@ -326,9 +326,9 @@ Public Class SigNetPlus
 							Dim StartPos As Short, StrLen As Short
 							Dim Param As String = ""
 							Dim row As Short
-							Dim Txt2Display3 As String = ""
+							Dim LineTxt As String = ""
 							Dim RowDR As DataRow
-							Dim LineLen As Integer = 0, TotLen As Short = 0
+							Dim WordWidth As Integer = 0, TotLen As Short = 0
 
 							ResetHardware()
 							LoadedText = True
@@ -351,10 +351,10 @@ Public Class SigNetPlus
 							SetupFont(Params(1)("VarChar"))
 							If WrapTxt Then
 								Dim AddPreceedingSpace = False
-								Dim ChkPos As Short
+								Dim Tries As Short
 
 								For Each tmpLine As String In Txt2Display.Split(vbNewLine)
-									Txt2Display3 = ""
+									LineTxt = ""
 									' A blank line is stored as vbNewLine rather than "", so
 									' DisplayText still writes it and it takes a line of height.
 									If tmpLine = "" Then
@@ -369,23 +369,23 @@ Public Class SigNetPlus
 										For Each word In tmpLine.Split(" ")
 											Try
 												If AddPreceedingSpace Then word = " " & word
-												ChkPos = 0
-												LineLen = 0
+												Tries = 0
+												WordWidth = 0
 												' Up to four measurements are tried. GetWordLength
 												' returns 0 after a failed call, and a
 												' whitespace-only word is never measured.
-												While LineLen = 0 And Not word.Trim = "" And ChkPos <= 3 'loop in case Topaz library bombs out
-													LineLen = GetWordLength(word)
-													ChkPos += 1
+												While WordWidth = 0 And Not word.Trim = "" And Tries <= 3 'loop in case Topaz library bombs out
+													WordWidth = GetWordLength(word)
+													Tries += 1
 												End While
-												TotLen += LineLen
+												TotLen += WordWidth
 											Catch ex As Exception
 												' If measuring throws, average characters per
 												' finished line decides the break. For example, 120
 												' chars over LineCount 5 gives a threshold of
 												' 120/4=30 chars. A break is forced by pushing
 												' TotLen one past the limit.
-												If (TotalChrCnt > 0) And (Txt2Display3.Length + word.Length >= TotalChrCnt / (LineCount - 1)) Then
+												If (TotalChrCnt > 0) And (LineTxt.Length + word.Length >= TotalChrCnt / (LineCount - 1)) Then
 													TotLen = xSize - 30 + 1
 												End If
 											End Try
@@ -393,26 +393,26 @@ Public Class SigNetPlus
 											' The line width limit is the pad width less 30 px,
 											' e.g. 610 px on a 640-wide pad.
 											If TotLen <= xSize - 30 Then
-												Txt2Display3 &= word
+												LineTxt &= word
 												AddPreceedingSpace = True
 											Else
-												If Not Txt2Display3 = "" Then
+												If Not LineTxt = "" Then
 													RowDR = Txt.NewRow
 													RowDR("LineNo") = row
-													RowDR("Txt") = Txt2Display3
+													RowDR("Txt") = LineTxt
 													RowDR("BlankLn") = 0
 													LineCount += 1
-													TotalChrCnt += Txt2Display3.Length
+													TotalChrCnt += LineTxt.Length
 													row += 1
 													Txt.Rows.Add(RowDR)
 													' The next line starts with this word trimmed, and
 													' its width restarts from this word's measurement.
-													Txt2Display3 = word.Trim
-													TotLen = LineLen
+													LineTxt = word.Trim
+													TotLen = WordWidth
 													AddPreceedingSpace = True
 												Else
 													' A first word wider than the line takes a row of its own.
-													Txt2Display3 = word.Trim
+													LineTxt = word.Trim
 												End If
 											End If
 										Next
@@ -420,12 +420,12 @@ Public Class SigNetPlus
 										' row, even when empty.
 										RowDR = Txt.NewRow
 										RowDR("LineNo") = row
-										RowDR("Txt") = Txt2Display3
+										RowDR("Txt") = LineTxt
 										RowDR("BlankLn") = 0
 										row += 1
 										Txt.Rows.Add(RowDR)
 										TotLen = 0
-										Txt2Display3 = ""
+										LineTxt = ""
 										AddPreceedingSpace = False
 									End If
 								Next
@@ -536,10 +536,10 @@ Public Class SigNetPlus
 								If PadIni.GetString("Tablet", "TabletModel", "") <> TopazModel Then
 									MainClassObj.LogitMsg(2, "*************** Topaz selected in INI file does Not match Topaz Model parameter passed from RecTrac.  Run The SigPlusAdjust.exe utility.  You must restart VIC after doing so. ***************")
 									MainClassObj.LogitMsg(2, " *************** Recopy the file '%LocalAppData%\VirtualStore\Windows\SigPlus.Ini' to '%windir%\SigPlus.Ini' manually.. *************** ")
-									Dim FWDr As New Process
-									FWDr.StartInfo.FileName = "SigPlusAdjust.exe"
-									FWDr.StartInfo.WorkingDirectory = My.Application.Info.DirectoryPath
-									FWDr.Start()
+									Dim AdjustProcess As New Process
+									AdjustProcess.StartInfo.FileName = "SigPlusAdjust.exe"
+									AdjustProcess.StartInfo.WorkingDirectory = My.Application.Info.DirectoryPath
+									AdjustProcess.Start()
 									' Setting the flag ends any WAITFOR in progress with "CANCEL"
 									' while the adjust utility runs.
 									EndWaitForResult = "CANCEL"
@@ -564,11 +564,11 @@ Public Class SigNetPlus
 					' elapsed gives 70000 ms, which is 700 polls of 100 ms. A budget at or below
 					' the reserve polls zero times and goes straight to timeout.
 					Case "WAITFOR"
-						Dim ThreadCnt As Integer = Params(0)("VarChar")
+						Dim WaitMs As Integer = Params(0)("VarChar")
 						Dim CntElapsed As Integer = 0, PassWaitFor As Boolean = True
-						ThreadCnt = ThreadCnt - DateDiff(DateInterval.Second, StartTime, Now) * 1000 - 20000
+						WaitMs = WaitMs - DateDiff(DateInterval.Second, StartTime, Now) * 1000 - 20000
 
-						While CntElapsed < ThreadCnt / 100
+						While CntElapsed < WaitMs / 100
 							System.Threading.Thread.Sleep(100)
 							CntElapsed += 1
 							' EndWaitFor is set by PenUp (OK or cancel) or by LCDREFRESH. It stays
@@ -633,7 +633,7 @@ Public Class SigNetPlus
 
 		End Try
 	End Function
-	Private Sub Button1_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button1.Click
+	Private Sub HideButton_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles HideButton.Click
 		Try
 			ResetHardware()
 			SigPlus.ImportSigFile("")
@@ -774,13 +774,13 @@ Public Class SigNetPlus
     End Try
   End Function
 
-  Public Function DisplayText(p0 As String) As String
+  Public Function DisplayText(PageDownTxt As String) As String
 
     Try
-      Dim ScrollDownOneLine As Boolean = p0.ToUpper = "TRUE" Or p0.ToUpper = "YES"
+      Dim PageDown As Boolean = PageDownTxt.ToUpper = "TRUE" Or PageDownTxt.ToUpper = "YES"
       Dim FirstPage As Boolean = False
       Dim DisplayDv As DataView = Nothing
-      Dim IncCnt As Short = 0, TopDimArea As Short = 0
+      Dim TextY As Short = 0, TopDimArea As Short = 0
 
       ' When the button strip is shown, it is reserved plus half a line, e.g. 33 + 10 = 43 for a
       ' 20 px font.
@@ -797,41 +797,41 @@ Public Class SigNetPlus
       ' LastTxtLine is the last row shown. Page up subtracts two pages, one for the current page
       ' and one for the page before it. With PageLines 10 and rows 11-20 shown, it returns to 0,
       ' so rows 1-10 are shown. Page down keeps the value and continues from row 21.
-      If Not ScrollDownOneLine Then LastTxtLine -= 2 * PageLines
+      If Not PageDown Then LastTxtLine -= 2 * PageLines
       If LastTxtLine < 0 Then LastTxtLine = 0
       DisplayDv = New DataView(Txt, "LineNo > " & LastTxtLine, "LineNo ASC", DataViewRowState.CurrentRows)
 
       If Not IsNothing(DisplayDv) AndAlso DisplayDv.Count > 0 Then
         SigPlus.LCDRefresh(0, 0, 0, xSize, ySize - 33)
         SigPlus.LCDSetPixelDepth(0)
-        For Each objGREM As Object In DisplayDv
-          If Not (IsNothing(objGREM) Or objGREM("Txt") = "") Then
-            If IncCnt + TheFont.Height >= ySize - TopDimArea Then Exit For
+        For Each TxtRow As Object In DisplayDv
+          If Not (IsNothing(TxtRow) Or TxtRow("Txt") = "") Then
+            If TextY + TheFont.Height >= ySize - TopDimArea Then Exit For
             Try
-              SigPlus.LCDWriteString(0, 2, tMargin, IncCnt + CInt(TheFont.Height / 2), TheFont, CStr(objGREM("Txt")))
+              SigPlus.LCDWriteString(0, 2, tMargin, TextY + CInt(TheFont.Height / 2), TheFont, CStr(TxtRow("Txt")))
             Catch ex As Exception
-              MainClassObj.LogitMsg(2, "*** Difficulty Displaying Text:" & objGREM("Txt"))
+              MainClassObj.LogitMsg(2, "*** Difficulty Displaying Text:" & TxtRow("Txt"))
 
               ' A row that fails to draw is split at its last space, and the tail goes on the next
               ' line if room remains.
-              SigPlus.LCDWriteString(0, 2, tMargin, IncCnt + CInt(TheFont.Height / 2), TheFont, CStr(objGREM("Txt").Substring(0, InStrRev(objGREM("Txt"), " ") - 1)))
-              If IncCnt + TheFont.Height < ySize - TopDimArea Then
-							IncCnt += TheFont.Height
-                SigPlus.LCDWriteString(0, 2, tMargin, IncCnt + CInt(TheFont.Height / 2), TheFont, CStr(objGREM("Txt").Substring(InStrRev(objGREM("Txt"), " "))))
+              SigPlus.LCDWriteString(0, 2, tMargin, TextY + CInt(TheFont.Height / 2), TheFont, CStr(TxtRow("Txt").Substring(0, InStrRev(TxtRow("Txt"), " ") - 1)))
+              If TextY + TheFont.Height < ySize - TopDimArea Then
+							TextY += TheFont.Height
+                SigPlus.LCDWriteString(0, 2, tMargin, TextY + CInt(TheFont.Height / 2), TheFont, CStr(TxtRow("Txt").Substring(InStrRev(TxtRow("Txt"), " "))))
               End If
             End Try
           End If
 
           ' The page ends when two more lines would not fit or the last row (LineNo = row count)
           ' is reached.
-          If IncCnt + TheFont.Height * 2 > ySize - TopDimArea Or CInt(objGREM("LineNo")) = Txt.Rows.Count Then '2 line padding
-            LastTxtLine = objGREM("LineNo")
+          If TextY + TheFont.Height * 2 > ySize - TopDimArea Or CInt(TxtRow("LineNo")) = Txt.Rows.Count Then '2 line padding
+            LastTxtLine = TxtRow("LineNo")
             If FirstPage Then
               PageLines = LastTxtLine
             End If
             Exit For
           End If
-          IncCnt += TheFont.Height
+          TextY += TheFont.Height
         Next
         SigPlus.SetLCDCaptureMode(2)
         DisplayedTxt = True
