@@ -96,7 +96,7 @@ Public Class CmdsClass
     ''' into this same function, and its result replaces the local tables.
     ''' </summary>
     Public Function ProcessCmds(ByVal CmdGroup As String, ByVal ivbvicCmdsDataSet As DataSet) As DataSet
-        Dim LocalCopyOfCmdTable As New DataTable, vbvicCmdJumpTable As New DataTable, vbParamsTable As New DataTable
+        Dim LocalCopyOfCmdTable As New DataTable, CmdIdentTable As New DataTable, vbParamsTable As New DataTable
         Dim LocalCopyOfCmdJumpTable As New DataTable
         Dim vbvicCmdDR() As DataRow, vbvicCmdDRV As DataRowView
         Dim vbParamsDR() As DataRow
@@ -111,9 +111,9 @@ Public Class CmdsClass
         Dim vbParamsView As DataView = Nothing
         Dim CmdDR() As DataRow
         Dim NewDR As DataRow
-        Dim TPMTPOCallLocker As Object
-        Dim s As Int16
-        Dim DLLObjectAlive As Boolean = False
+        Dim InstanceTableLock As Object
+        Dim Sleeps As Int16
+        Dim NewDLLInstance As Boolean = False
         Dim DLLType As Type
         Dim DLLAssembly As Reflection.Assembly
         Dim LocalCmdsView As DataView = Nothing
@@ -146,12 +146,12 @@ Public Class CmdsClass
         CmdError = False
         ' The view runs over this separate copy. Marking a row processed here changes neither
         ' LocalCopyOfCmdTable nor the data set handed to a jump.
-        vbvicCmdJumpTable = ivbvicCmdsDataSet.Tables(0).Clone
+        CmdIdentTable = ivbvicCmdsDataSet.Tables(0).Clone
         For i = 0 To LocalCopyOfCmdTable.Rows.Count - 1
-            vbvicCmdJumpTable.ImportRow(LocalCopyOfCmdTable.Rows(i))
+            CmdIdentTable.ImportRow(LocalCopyOfCmdTable.Rows(i))
         Next
         ' A group name containing a single quote breaks this filter.
-        LocalCmdsView = New DataView(vbvicCmdJumpTable, "CmdGroup = '" & CmdGroup & "' and not CmdProcessed = true", "cOrder ASC", DataViewRowState.CurrentRows)
+        LocalCmdsView = New DataView(CmdIdentTable, "CmdGroup = '" & CmdGroup & "' and not CmdProcessed = true", "cOrder ASC", DataViewRowState.CurrentRows)
 
         ' A group with nothing left to run returns the caller's own data set object unchanged.
         If LocalCmdsView.Count = 0 Then
@@ -258,7 +258,7 @@ Public Class CmdsClass
             End Select
 
 
-            DLLObjectAlive = False
+            NewDLLInstance = False
             If IsNothing(DLLInstanceTable) Then
                 CmdDR = Nothing
             ElseIf MainClassObj.KeepThreadAlive Or (DLLThreadName <> "" And Not IsNothing(DLLThreadName)) Then
@@ -272,32 +272,32 @@ Public Class CmdsClass
             End If
             If DLLFile <> "" Then
 
-                ' DLLObjectAlive set here means no cached row was found, so a new instance is
+                ' NewDLLInstance set here means no cached row was found, so a new instance is
                 ' created.
                 If IsNothing(CmdDR) Then
-                    DLLObjectAlive = True
+                    NewDLLInstance = True
                 ElseIf CmdDR.Length = 0 Then
-                    DLLObjectAlive = True
+                    NewDLLInstance = True
                 End If
-                If DLLObjectAlive Then
+                If NewDLLInstance Then
                     ' These two targets get an STA thread. The loop polls until DLLObject is set.
                     ' It gives up after 51 sleeps of 100 ms, about 5.1 seconds, and then sets an
                     ' error Result.
                     If DLLTarget = "M2SYS" Or DLLTarget = "TOPAZ" Then
-                        If DLLObjectAlive Then
+                        If NewDLLInstance Then
                             ReTryCount = 0
                             STA = New Thread(AddressOf DLLThread)
                             STA.SetApartmentState(ApartmentState.STA)
                             STA.Start()
                             Result = "OK"
-                            s = 0
+                            Sleeps = 0
                             Do While IsNothing(DLLObject)
-                                If s > 50 Then
+                                If Sleeps > 50 Then
                                     Result = "Error - Thread Unable to Instantiate."
                                     Exit Do
                                 End If
                                 Thread.Sleep(100)
-                                s += 1
+                                Sleeps += 1
                             Loop
                         End If
                     Else
@@ -313,14 +313,14 @@ Public Class CmdsClass
                             ' This walks up to the .HTTP ancestor and locks its instance table.
                             ' Dispose locks that same table, so adding and removing rows cannot
                             ' overlap.
-                            TPMTPOCallLocker = MainClassObj.ParentObj
-                            Do Until TPMTPOCallLocker.GetType.ToString Like "*.HTTP" Or IsNothing(TPMTPOCallLocker)
-                                TPMTPOCallLocker = TPMTPOCallLocker.ParentObj
+                            InstanceTableLock = MainClassObj.ParentObj
+                            Do Until InstanceTableLock.GetType.ToString Like "*.HTTP" Or IsNothing(InstanceTableLock)
+                                InstanceTableLock = InstanceTableLock.ParentObj
                             Loop
-                            If Not IsNothing(TPMTPOCallLocker) AndAlso Not IsNothing(TPMTPOCallLocker.DLLInstanceTable) Then
-                                TPMTPOCallLocker = TPMTPOCallLocker.DLLInstanceTable
+                            If Not IsNothing(InstanceTableLock) AndAlso Not IsNothing(InstanceTableLock.DLLInstanceTable) Then
+                                InstanceTableLock = InstanceTableLock.DLLInstanceTable
                             End If
-                            SyncLock TPMTPOCallLocker
+                            SyncLock InstanceTableLock
                                 NewDR = DLLInstanceTable.NewRow
                                 If MainClassObj.KeepThreadAlive Or (DLLThreadName <> "" And Not IsNothing(DLLThreadName)) Then
                                     If DLLThreadName = "" Then
@@ -456,7 +456,7 @@ Public Class CmdsClass
                 If Err.Number <> 0 Then
                     vbvicCmdDR = Nothing
                     DLLObject = Nothing
-                    DLLObjectAlive = False
+                    NewDLLInstance = False
                     If Err.Number = 5 Then
                         Err.Clear()
                         Exit For
@@ -582,7 +582,7 @@ Public Class CmdsClass
             End If
             ' Clearing the reference makes the next command look up or wait for its own instance.
             DLLObject = Nothing
-            DLLObjectAlive = False
+            NewDLLInstance = False
         Next
         If RerunCmd Then
             RerunCmd = False
@@ -670,7 +670,7 @@ CleanExit:
         ' closing. Rows with KeepDLLAlive survive unless KillAllDLL is set.
         On Error Resume Next
         Dim DR As DataRow
-        Dim DLLObj As Object, DLLThread As Object
+        Dim DLLObj As Object, ThreadHandle As Object
         Dim KillThisDLL As Boolean
 
         Dim DLLHTTP As Object
@@ -703,13 +703,13 @@ CleanExit:
 
                             If KillThisDLL Or MainClassObj.UIThread.FormClosingB Then
                                 DLLObj = DR.Item("ObjectHandle")
-                                DLLThread = DR.Item("ThreadHandle")
+                                ThreadHandle = DR.Item("ThreadHandle")
                                 DLLObj.dispose()
 
                                 ' Only thread handles are aborted. A handle holding the main class
                                 ' is skipped.
-                                If Not IsNothing(DLLThread) And Not IsDBNull(DLLThread) And DLLThread.GetType.ToString = "System.Threading.Thread" Then
-                                    DLLThread.abort()
+                                If Not IsNothing(ThreadHandle) And Not IsDBNull(ThreadHandle) And ThreadHandle.GetType.ToString = "System.Threading.Thread" Then
+                                    ThreadHandle.abort()
                                 End If
                                 MainClassObj.LogItMsg(3, "XXXX Dispose of DLL " & DLLObj.GetType.ToString & " (" & DLLObj.GetHashCode & ")")
                                 DR.Delete()
