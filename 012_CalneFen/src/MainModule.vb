@@ -19,7 +19,7 @@ Public Module MainModule
 
   Public Delegate Sub DebugDel(ByVal OnOff As String)
 
-  dim tt as new tooltip
+  Dim ConnectionToolTip As New ToolTip
   
   Public Delegate Sub LogItMsgDel(i As Integer, t As String)
   Public Delegate Sub ConnectionImageDel(i As Integer)
@@ -80,15 +80,15 @@ Public Module MainModule
     ' Masking starts 13 characters past the first PASSWORD (the word plus five more) and runs to
     ' the next %2509 or to the end of the text.
     If t.ToUpper.IndexOf("PASSWORD") >= 0 Then
-      Dim mt As String = t.Substring(t.ToUpper.IndexOf("PASSWORD") + 13)
-      Dim it As Int16 = t.ToUpper.IndexOf("%2509", t.ToUpper.IndexOf("PASSWORD") + 13)
-      Dim Str As String = mt
+      Dim AfterPassword As String = t.Substring(t.ToUpper.IndexOf("PASSWORD") + 13)
+      Dim EndMarker As Int16 = t.ToUpper.IndexOf("%2509", t.ToUpper.IndexOf("PASSWORD") + 13)
+      Dim Secret As String = AfterPassword
       ' Example: PASSWORD at index 10 puts the value at 23, and a marker at 31 gives an
       ' 8-character value.
-      If it >= 0 Then Str = mt.Substring(0, it - t.ToUpper.IndexOf("PASSWORD") - 13)
+      If EndMarker >= 0 Then Secret = AfterPassword.Substring(0, EndMarker - t.ToUpper.IndexOf("PASSWORD") - 13)
 
       ' Every occurrence of that value in the message is masked, not just the one after PASSWORD.
-      t = t.Replace(Str, "************")
+      t = t.Replace(Secret, "************")
     End If
 
     Dim winEvent = New System.Diagnostics.EventLog()
@@ -165,17 +165,17 @@ Public Module MainModule
       If OnOff.ToUpper = "YES" Or OnOff.ToUpper = "NO" Then
         If OnOff.ToUpper = "YES" Then DebugOn = True
         If OnOff.ToUpper = "NO" Then DebugOn = False
-        LogItMSGCallBack(-3, "Development Debugging on: " & DebugOn)
+        LogItMsgCallBack(-3, "Development Debugging on: " & DebugOn)
       End If
       If OnOff = "" Or OnOff = "0" Or OnOff = "1" Or OnOff = "2" Or OnOff = "3" Or OnOff = "4" Then
         If OnOff = "" Then OnOff = "0"
         LogsLevel = CInt(OnOff)
-        LogItMSGCallBack(-3, "Debugging Level: " & OnOff)
+        LogItMsgCallBack(-3, "Debugging Level: " & OnOff)
       End If
       If OnOff.ToUpper = "PARAMSON" Or OnOff.ToUpper = "PARAMSOFF" Then
         If OnOff.ToUpper = "PARAMSON" Then DebugLogParamsOn = True
         If OnOff.ToUpper = "PARAMSOFF" Then DebugLogParamsOn = False
-        LogItMSGCallBack(-3, "Debugging Logs: " & OnOff.ToUpper)
+        LogItMsgCallBack(-3, "Debugging Logs: " & OnOff.ToUpper)
       End If
       If OnOff.ToUpper = "TRACEON" Or OnOff.ToUpper = "TRACEOFF" Then
         If OnOff.ToUpper = "TRACEON" Then StackTrace = True
@@ -217,14 +217,14 @@ Public Module MainModule
 
       Else
         MainFrm.ConnectionImage.Image = MainFrm.ImageList1.Images.Item(iIndex)
-        Dim OldIcon As System.Drawing.Icon = SystemTray.NotifyIcon1.Icon
+        Dim OldIcon As System.Drawing.Icon = SystemTray.TrayIcon.Icon
 
         If iIndex = 0 Then
-          SystemTray.NotifyIcon1.Icon = System.Drawing.Icon.ExtractAssociatedIcon(My.Application.Info.DirectoryPath & "\misc\faviconVICBLUE.ico")
+          SystemTray.TrayIcon.Icon = System.Drawing.Icon.ExtractAssociatedIcon(My.Application.Info.DirectoryPath & "\misc\faviconVICBLUE.ico")
         End If
 
         If iIndex = 1 Then
-          SystemTray.NotifyIcon1.Icon = System.Drawing.Icon.ExtractAssociatedIcon(My.Application.Info.DirectoryPath & "\misc\faviconVICGreen.ico")
+          SystemTray.TrayIcon.Icon = System.Drawing.Icon.ExtractAssociatedIcon(My.Application.Info.DirectoryPath & "\misc\faviconVICGreen.ico")
           Try
             ' The count is kept in Tag as text. The first green after start begins at 1, and after
             ' a red reset counting continues from 0.
@@ -233,21 +233,21 @@ Public Module MainModule
             Else
               MainFrm.ConnectionImage.Tag = Int(MainFrm.ConnectionImage.Tag) + 1
             End If
-            tt.SetToolTip(MainFrm.ConnectionImage, "Appserver Requests Since Start or Last Connection Error:  " & MainFrm.ConnectionImage.Tag)
+            ConnectionToolTip.SetToolTip(MainFrm.ConnectionImage, "Appserver Requests Since Start or Last Connection Error:  " & MainFrm.ConnectionImage.Tag)
           Catch ex As Exception
           End Try
         End If
         If iIndex = 2 Then
-          SystemTray.NotifyIcon1.Icon = System.Drawing.Icon.ExtractAssociatedIcon(My.Application.Info.DirectoryPath & "\misc\faviconVICRed.ico")
+          SystemTray.TrayIcon.Icon = System.Drawing.Icon.ExtractAssociatedIcon(My.Application.Info.DirectoryPath & "\misc\faviconVICRed.ico")
 
           Try
             MainFrm.ConnectionImage.Tag = "0"
-            tt.SetToolTip(MainFrm.ConnectionImage, Cstr(MainFrm.ConnectionImage.Tag))
+            ConnectionToolTip.SetToolTip(MainFrm.ConnectionImage, CStr(MainFrm.ConnectionImage.Tag))
           Catch ex As Exception
           End Try
 
         End If
-        If Not IsNothing(OldIcon) AndAlso Not OldIcon Is SystemTray.NotifyIcon1.Icon Then OldIcon.Dispose()
+        If Not IsNothing(OldIcon) AndAlso Not OldIcon Is SystemTray.TrayIcon.Icon Then OldIcon.Dispose()
       End If
     Catch ex As Exception
       LogItMsgCallBack(1, ex.Message & vbCrLf & ex.Source & vbCrLf & ex.StackTrace)
@@ -277,7 +277,7 @@ Public Module MainModule
 
   Function QuoteIt(ByVal Str As String) As String
     Try
-      Str = Chr(34) & Str & Chr(34)
+      Str = ControlChars.Quote & Str & ControlChars.Quote
     Catch ex As Exception
       Str = ""
     End Try
@@ -291,23 +291,23 @@ Public Module MainModule
   Public Function GetLongFilename(ByVal sShortName As String) As String
     Dim sLongname As String = ""
     'Add a backslash so you can get the last file entity also
-    sShortname &= "\"
+    sShortName &= "\"
     'Start after the "C:\" area of the filename
     ' If InStr starts searching in position 1, it always matches as position 1. 
-    Dim nStart As Int32 = InStr(4, sShortname, "\") 'nStart will be 0 when all entities are done
+    Dim nStart As Int32 = InStr(4, sShortName, "\") 'nStart will be 0 when all entities are done
     While nStart
       Dim sTemp As String
       ' Dir gives only the last name of the prefix, so each pass appends one component.
-      sTemp = Dir(Mid(sShortname, 1, nStart - 1), vbDirectory + vbHidden + vbSystem)
+      sTemp = Dir(Mid(sShortName, 1, nStart - 1), vbDirectory + vbHidden + vbSystem)
       If sTemp = "" Then
         'Too many iterations of "\" or enumerating a folder that is hidden. No reliable fix on it.
         Return ""
       End If
       sLongname &= "\" & sTemp
-      nStart = InStr(nStart + 1, sShortname, "\")
+      nStart = InStr(nStart + 1, sShortName, "\")
     End While
     ' The drive letter and colon are kept from the input as given.
-    Return Mid(sShortname, 1, 2) & sLongname
+    Return Mid(sShortName, 1, 2) & sLongname
   End Function
 
 

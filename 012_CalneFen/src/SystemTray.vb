@@ -4,7 +4,7 @@
 ''' </summary>
 Public Class SystemTray
     Inherits Form
-    Friend WithEvents NotifyIcon1 As New NotifyIcon
+    Friend WithEvents TrayIcon As New NotifyIcon
     Friend WithEvents MenuShowVic As New ToolStripMenuItem("&Display VIC")
     Friend WithEvents MenuTopMost As New ToolStripMenuItem("Always On &Top")
 
@@ -13,11 +13,11 @@ Public Class SystemTray
         Me.Opacity = 0
         Me.FormBorderStyle = FormBorderStyle.None
         Me.Text = "JALDANIX VIC"
-        NotifyIcon1.ContextMenuStrip = New ContextMenuStrip
-        NotifyIcon1.ContextMenuStrip.Items.AddRange({MenuShowVic, MenuTopMost})
-        NotifyIcon1.Text = Me.Text
-        NotifyIcon1.Icon = New Icon(My.Application.Info.DirectoryPath & "\misc\faviconVICBLUE.ico")
-        NotifyIcon1.Visible = True
+        TrayIcon.ContextMenuStrip = New ContextMenuStrip
+        TrayIcon.ContextMenuStrip.Items.AddRange({MenuShowVic, MenuTopMost})
+        TrayIcon.Text = Me.Text
+        TrayIcon.Icon = New Icon(My.Application.Info.DirectoryPath & "\misc\faviconVICBLUE.ico")
+        TrayIcon.Visible = True
     End Sub
 
     ' Mono draws a form of opacity 0 where no compositor runs, so it is never made visible.
