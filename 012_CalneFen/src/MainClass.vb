@@ -98,21 +98,21 @@ Partial Public Class MainClass
     Public Shared PrtDLLObjLock As Object = New Object
     Private Shared XMLObjLock As Object = New Object 'Used to lock File from Hammering by many threads
     Public Sub New(iParentObj As Object, InitStartup As Boolean, iThreadName As String)
-        New1(iParentObj, InitStartup, iThreadName, "Main")
+        Initialize(iParentObj, InitStartup, iThreadName, "Main")
     End Sub
     Public Sub New(iParentObj As Object, InitStartup As Boolean, iThreadName As String, Menu2Run As String, ivbvicCmdsDataSet As DataSet)
         vbvicCmdsDataSet = ivbvicCmdsDataSet.Copy
-        New1(iParentObj, InitStartup, iThreadName, Menu2Run)
+        Initialize(iParentObj, InitStartup, iThreadName, Menu2Run)
         iParentObj.vbvicCmdsDataSet = vbvicCmdsDataSet.copy()
     End Sub
-    Public Sub New1(iParentObj As Object, InitStartup As Boolean, iThreadName As String, Menu2Run As String)
+    Public Sub Initialize(iParentObj As Object, InitStartup As Boolean, iThreadName As String, Menu2Run As String)
 
-        Dim RegistryKey1 As RegistryKey = Nothing
-        Dim RegistryKey2 As RegistryKey = Nothing
-        Dim RegistryKey3 As RegistryKey = Nothing
-        Dim RegistryKey4 As RegistryKey = Nothing
-        Dim RegistryKey5 As RegistryKey = Nothing
-        Dim RegistryKey6 As RegistryKey = Nothing
+        Dim SystemKey As RegistryKey = Nothing
+        Dim ControlSetKey As RegistryKey = Nothing
+        Dim ServicesKey As RegistryKey = Nothing
+        Dim VicServiceKey As RegistryKey = Nothing
+        Dim VicServiceKeyWritable As RegistryKey = Nothing
+        Dim ServicesKeyWritable As RegistryKey = Nothing
         Dim RegSoft As RegistryKey = Nothing
         Dim RegSoftJALDANIX As RegistryKey = Nothing
         Dim RegSoftVSIMExeVIC As RegistryKey = Nothing
@@ -120,7 +120,7 @@ Partial Public Class MainClass
         Dim CmdsLineArgs() As String
         Dim ArgsLen As Int16
         Dim ThisArg As Int16
-        Dim ExeVICPath As String = ""
+        Dim SessionFilePath As String = ""
         Dim SessionTable As DataTable = Nothing
         Dim SessionTableOld As DataTable = Nothing
         Dim ThisUser As String = ""
@@ -132,18 +132,18 @@ Partial Public Class MainClass
         '=====Get Oustanding Cmds from last time application closed. = Only for VIC EXE Startup.
         '======================
         Try
-            ExeVICPath = ReplaceEnviromentVars("%temp%\calnefen.xml")
-            If InitStartup And IO.File.Exists(ExeVICPath) Then
+            SessionFilePath = ReplaceEnviromentVars("%temp%\calnefen.xml")
+            If InitStartup And IO.File.Exists(SessionFilePath) Then
                 SessionTable = ParentObj.GetSessionTable
                 SessionTableOld = ParentObj.GetSessionTableOld
                 SyncLock XMLObjLock 'Wait for calnefen.xml to be released by other threads thata may be reading it at the same time.
                     Try
-                        SessionTable.ReadXml(ExeVICPath)
+                        SessionTable.ReadXml(SessionFilePath)
                     Catch ex As Exception
 
                     End Try
                     If SessionTable.Rows.Count = 0 Then
-                        SessionTableOld.ReadXml(ExeVICPath)
+                        SessionTableOld.ReadXml(SessionFilePath)
                         For Each SessionRow As DataRow In SessionTableOld.Rows
                             Dim TempSessionRow As DataRow
                             TempSessionRow = SessionTable.NewRow()
@@ -156,17 +156,17 @@ Partial Public Class MainClass
                         Next
                         SessionTableOld.Dispose()
                     End If
-                    IO.File.Delete(ExeVICPath)
+                    IO.File.Delete(SessionFilePath)
                 End SyncLock
                 LogItMsg(3, "Auto VIC Update, Rows imported from XML File:" & SessionTable.Rows.Count)
             Else
-                If IO.File.Exists(ExeVICPath) = True Then
-                    IO.File.Delete(ExeVICPath)
+                If IO.File.Exists(SessionFilePath) = True Then
+                    IO.File.Delete(SessionFilePath)
                 End If
             End If
             ThisUser = My.User.Name.Replace(My.Computer.Name & "\", ".\")
         Catch ex As Exception
-            IO.File.Delete(ExeVICPath)
+            IO.File.Delete(SessionFilePath)
             LogItMsg(1, "0-0112", ex)
         End Try
 
@@ -197,27 +197,27 @@ Partial Public Class MainClass
             If vbvicCmdsDataSet.Tables.Count = 0 Then vbvicCmdsDataSet = GetvbvicCmdsDataSet
             If InitStartup Then
                 Try
-                    RegistryKey1 = Registry.LocalMachine.OpenSubKey("System")
-                    If Not IsNothing(RegistryKey1) Then RegistryKey2 = RegistryKey1.OpenSubKey("CurrentControlSet")
-                    If Not IsNothing(RegistryKey2) Then RegistryKey3 = RegistryKey2.OpenSubKey("Services")
+                    SystemKey = Registry.LocalMachine.OpenSubKey("System")
+                    If Not IsNothing(SystemKey) Then ControlSetKey = SystemKey.OpenSubKey("CurrentControlSet")
+                    If Not IsNothing(ControlSetKey) Then ServicesKey = ControlSetKey.OpenSubKey("Services")
                     Try
-                        If Not IsNothing(RegistryKey2) Then RegistryKey6 = RegistryKey2.OpenSubKey("Services", True)
+                        If Not IsNothing(ControlSetKey) Then ServicesKeyWritable = ControlSetKey.OpenSubKey("Services", True)
                     Catch
                     End Try
-                    If IsNothing(RegistryKey6) Then
-                        If Not IsNothing(RegistryKey3) Then RegistryKey4 = RegistryKey3.OpenSubKey("JALDANIX VIC Service", False)
-                        If IsNothing(RegistryKey5) Then RegistryKey5 = RegistryKey3.OpenSubKey("JALDANIX VIC Service", True)
+                    If IsNothing(ServicesKeyWritable) Then
+                        If Not IsNothing(ServicesKey) Then VicServiceKey = ServicesKey.OpenSubKey("JALDANIX VIC Service", False)
+                        If IsNothing(VicServiceKeyWritable) Then VicServiceKeyWritable = ServicesKey.OpenSubKey("JALDANIX VIC Service", True)
                     Else
-                        RegistryKey5 = RegistryKey6.CreateSubKey("JALDANIX VIC Service", Microsoft.Win32.RegistryKeyPermissionCheck.ReadWriteSubTree)
-                        RegistryKey4 = RegistryKey5
+                        VicServiceKeyWritable = ServicesKeyWritable.CreateSubKey("JALDANIX VIC Service", Microsoft.Win32.RegistryKeyPermissionCheck.ReadWriteSubTree)
+                        VicServiceKey = VicServiceKeyWritable
                     End If
                 Catch ex As Exception
-                    If Not IsNothing(RegistryKey2) And IsNothing(RegistryKey3) Then RegistryKey3 = RegistryKey2.OpenSubKey("Services", False)
-                    If Not IsNothing(RegistryKey3) And IsNothing(RegistryKey4) Then RegistryKey4 = RegistryKey3.OpenSubKey("JALDANIX VIC Service", False)
+                    If Not IsNothing(ControlSetKey) And IsNothing(ServicesKey) Then ServicesKey = ControlSetKey.OpenSubKey("Services", False)
+                    If Not IsNothing(ServicesKey) And IsNothing(VicServiceKey) Then VicServiceKey = ServicesKey.OpenSubKey("JALDANIX VIC Service", False)
                 End Try
-                If Not IsNothing(RegistryKey4) Then
+                If Not IsNothing(VicServiceKey) Then
                     If My.User.IsInRole(ApplicationServices.BuiltInRole.Administrator) = True Then
-                        LogItMsg(3, "User is Elevated Admin:" & ThisUser & " Service User:" & RegistryKey4.GetValue("ObjectName"))
+                        LogItMsg(3, "User is Elevated Admin:" & ThisUser & " Service User:" & VicServiceKey.GetValue("ObjectName"))
                     End If
                 Else 'Request to run Exe version of Vic
                     If My.User.IsInRole(ApplicationServices.BuiltInRole.Administrator) = True Then
@@ -246,22 +246,22 @@ Partial Public Class MainClass
                         CommandLineArgsExePath = RegSoftVSIMExeVIC.GetValue("CommandLineArgsExe")
                     End If
                 End If
-                If InitStartup And Not IsNothing(RegistryKey5) Then
+                If InitStartup And Not IsNothing(VicServiceKeyWritable) Then
                     'C59893
                     'Gracefully updating Registry with current Load information for now ONLY IF ONE EXISTS
-                    If UCase(RegistryKey4.GetValue("ObjectName")) = ThisUser.ToUpper Then
-                        RegistryKey5.SetValue("ImagePath", My.Application.Info.DirectoryPath & "\" & "WelneMex.exe")
-                        Dim ss As New System.Security.AccessControl.RegistrySecurity
-                        Dim s As System.Security.AccessControl.RegistryAccessRule
-                        s = New System.Security.AccessControl.RegistryAccessRule(My.User.Name, System.Security.AccessControl.RegistryRights.FullControl,
+                    If UCase(VicServiceKey.GetValue("ObjectName")) = ThisUser.ToUpper Then
+                        VicServiceKeyWritable.SetValue("ImagePath", My.Application.Info.DirectoryPath & "\" & "WelneMex.exe")
+                        Dim KeySecurity As New System.Security.AccessControl.RegistrySecurity
+                        Dim AccessRule As System.Security.AccessControl.RegistryAccessRule
+                        AccessRule = New System.Security.AccessControl.RegistryAccessRule(My.User.Name, System.Security.AccessControl.RegistryRights.FullControl,
                                                                                 System.Security.AccessControl.InheritanceFlags.ContainerInherit, System.Security.AccessControl.PropagationFlags.None,
                                                                                 System.Security.AccessControl.AccessControlType.Allow)
-                        ss.AddAccessRule(s)
-                        RegistryKey5.SetAccessControl(ss)
-                        RegistryKey5.SetValue("ImagePath", My.Application.Info.DirectoryPath & "\" & "WelneMex.exe")
+                        KeySecurity.AddAccessRule(AccessRule)
+                        VicServiceKeyWritable.SetAccessControl(KeySecurity)
+                        VicServiceKeyWritable.SetValue("ImagePath", My.Application.Info.DirectoryPath & "\" & "WelneMex.exe")
                     End If
                     If My.Application.IsNetworkDeployed Then
-                        SetUpdateURI(RegistryKey5)
+                        SetUpdateURI(VicServiceKeyWritable)
                     End If
                     Dim ServiceRunning As Boolean = False
                     Dim processlist() As Process = System.Diagnostics.Process.GetProcesses
@@ -271,16 +271,16 @@ Partial Public Class MainClass
                         End If
                     Next
                     If ServiceRunning Then
-                        RegistryKey5.SetValue("VersionService", FileVersionInfo.GetVersionInfo(My.Application.Info.DirectoryPath & "\" & "WelneMex.exe").ProductVersion)
+                        VicServiceKeyWritable.SetValue("VersionService", FileVersionInfo.GetVersionInfo(My.Application.Info.DirectoryPath & "\" & "WelneMex.exe").ProductVersion)
                     End If
-                    RegistryKey5.Flush()
+                    VicServiceKeyWritable.Flush()
                 Else
                     If InitStartup Then
                         Try
                             If My.User.IsInRole(ApplicationServices.BuiltInRole.Administrator) = True Then
-                                LogItMsg(3, "User is Elevated Admin:" & ThisUser & " Service User:" & RegistryKey4.GetValue("ObjectName") & " Registry object opened:" & Not IsNothing(RegistryKey5))
+                                LogItMsg(3, "User is Elevated Admin:" & ThisUser & " Service User:" & VicServiceKey.GetValue("ObjectName") & " Registry object opened:" & Not IsNothing(VicServiceKeyWritable))
                             Else
-                                LogItMsg(3, "User is *NOT* Elevated Admin:" & ThisUser & " Service User:" & RegistryKey4.GetValue("ObjectName") & " Registry object opened:" & Not IsNothing(RegistryKey5))
+                                LogItMsg(3, "User is *NOT* Elevated Admin:" & ThisUser & " Service User:" & VicServiceKey.GetValue("ObjectName") & " Registry object opened:" & Not IsNothing(VicServiceKeyWritable))
                             End If
                         Catch ex As Exception
                             LogItMsg(3, "User is *NOT* Elevated Admin:" & ThisUser & " Unable to Read Registry")
@@ -288,12 +288,12 @@ Partial Public Class MainClass
                     End If
                 End If
                 Try
-                    If Not IsNothing(RegistryKey1) Then RegistryKey1.Close()
-                    If Not IsNothing(RegistryKey2) Then RegistryKey2.Close()
-                    If Not IsNothing(RegistryKey3) Then RegistryKey3.Close()
-                    If Not IsNothing(RegistryKey6) Then RegistryKey6.Close()
-                    If Not IsNothing(RegistryKey4) Then RegistryKey4.Close()
-                    If Not IsNothing(RegistryKey5) Then RegistryKey5.Close()
+                    If Not IsNothing(SystemKey) Then SystemKey.Close()
+                    If Not IsNothing(ControlSetKey) Then ControlSetKey.Close()
+                    If Not IsNothing(ServicesKey) Then ServicesKey.Close()
+                    If Not IsNothing(ServicesKeyWritable) Then ServicesKeyWritable.Close()
+                    If Not IsNothing(VicServiceKey) Then VicServiceKey.Close()
+                    If Not IsNothing(VicServiceKeyWritable) Then VicServiceKeyWritable.Close()
                 Catch ex As Exception
 
                 End Try
@@ -344,9 +344,9 @@ Partial Public Class MainClass
         End Try
     End Sub
 
-    ' Kept apart so that New1 runs where ClickOnce (System.Deployment) is missing.
-    Private Sub SetUpdateURI(RegistryKey5 As RegistryKey)
-        RegistryKey5.SetValue("UpdateURI", Deployment.Application.ApplicationDeployment.CurrentDeployment.UpdateLocation.AbsoluteUri.Split("?")(0))
+    ' Kept apart so that Initialize runs where ClickOnce (System.Deployment) is missing.
+    Private Sub SetUpdateURI(VicServiceKeyWritable As RegistryKey)
+        VicServiceKeyWritable.SetValue("UpdateURI", Deployment.Application.ApplicationDeployment.CurrentDeployment.UpdateLocation.AbsoluteUri.Split("?")(0))
     End Sub
 
     'This fucntion calls the XML file thats created upon exit so a new CALNEFEN can read it to load all session variables from Apps to VIC.
@@ -453,11 +453,11 @@ Partial Public Class MainClass
     ''' <remarks></remarks>
     Public Sub ProcessDataArrivedNewProcess(DataThatArrived As String)
         Try
-            Dim tempmaincalass As New MainClass(Me, False, "")
-            LogItMsg(3, "Spawning New MainClass to Handle DataArrived Processing: " & DataThatArrived & " (" & tempmaincalass.GetHashCode & ")")
-            tempmaincalass.ProcessDataArrived(DataThatArrived, Nothing)
-            tempmaincalass.KeepThreadAlive = False
-            tempmaincalass.Dispose()
+            Dim DataArrivedMainClass As New MainClass(Me, False, "")
+            LogItMsg(3, "Spawning New MainClass to Handle DataArrived Processing: " & DataThatArrived & " (" & DataArrivedMainClass.GetHashCode & ")")
+            DataArrivedMainClass.ProcessDataArrived(DataThatArrived, Nothing)
+            DataArrivedMainClass.KeepThreadAlive = False
+            DataArrivedMainClass.Dispose()
         Catch ex As Exception
             LogItMsg(1, "0-0004", ex)
         End Try
@@ -475,18 +475,18 @@ Partial Public Class MainClass
         Dim DataArrivedRows() As DataRow = Nothing
         Dim CmdResult As String = ""
         Dim DeviceName As String
-        Dim EventsThatRaiseLongPollingEvents As DataTable
-        Dim DataRows() As DataRow
-        Dim Result As String
+        Dim DataArrivedRoutines As DataTable
+        Dim RoutineRows() As DataRow
+        Dim SubscribedDevice As String
         Try
             DeviceName = DataThatArrived.Split(vbBack)(0).Replace("localhost:", My.Computer.Name & ":")
-            EventsThatRaiseLongPollingEvents = ParentObj.UIThread.HttpListener.GetDataArrivedRoutinesTable
-            DataRows = EventsThatRaiseLongPollingEvents.Select("Device = '" & DeviceName & "'")
-            If IsNothing(DataRows) Then
-                DataRows = EventsThatRaiseLongPollingEvents.Select("Device = ''") 'Determine if any Device connects raise an Event no longer listening for
+            DataArrivedRoutines = ParentObj.UIThread.HttpListener.GetDataArrivedRoutinesTable
+            RoutineRows = DataArrivedRoutines.Select("Device = '" & DeviceName & "'")
+            If IsNothing(RoutineRows) Then
+                RoutineRows = DataArrivedRoutines.Select("Device = ''") 'Determine if any Device connects raise an Event no longer listening for
             Else
-                If DataRows.Length = 0 Then
-                    DataRows = EventsThatRaiseLongPollingEvents.Select("Device = ''") 'Determine if any Device connects raise an Event no longer listening for
+                If RoutineRows.Length = 0 Then
+                    RoutineRows = DataArrivedRoutines.Select("Device = ''") 'Determine if any Device connects raise an Event no longer listening for
                 End If
             End If
             processedlongpolling = False
@@ -501,11 +501,11 @@ Partial Public Class MainClass
                     CreateParam(LastCmd, "True", 0, 0)
                 Next
             End If
-            If Not IsNothing(DataRows) Then
+            If Not IsNothing(RoutineRows) Then
                 LogItMsg(3, "ProcessingData, Data Arrived: " & DataThatArrived & " for the Device:" & DeviceName)
-                If DataRows.Length > 0 Then
-                    If DataRows(0).Item("DataArrivedRoutine") <> Nothing Then
-                        LastCmd = CreateCmd("Main", True, "Routine", DataRows(0).Item("DataArrivedRoutine"))
+                If RoutineRows.Length > 0 Then
+                    If RoutineRows(0).Item("DataArrivedRoutine") <> Nothing Then
+                        LastCmd = CreateCmd("Main", True, "Routine", RoutineRows(0).Item("DataArrivedRoutine"))
                         CreateParam(LastCmd, "Location" & ChrW(7) & DataThatArrived.Split(vbBack)(0), 0, 0)
                         CreateParam(LastCmd, "DataArrived" & ChrW(7) & DataThatArrived.Split(vbBack)(1), 0, 0)
                         CreateParam(LastCmd, "DataArrivedType" & ChrW(7) & DataThatArrived.Split(vbBack)(2), 0, 0)
@@ -518,8 +518,8 @@ Partial Public Class MainClass
                         For Each DevicesOn As DataRow In EventSubscriptions.Rows 'If Client Pinging Is On, add to log recording
                             For i = 0 To DevicesOn.Item("EventSubscriptions").split(vbTab).length - 1
                                 If DevicesOn.Item("EventSubscriptions").split(vbTab)(i).ToUpper = "DATAARRIVED" Then
-                                    Result = DevicesOn.Item("eventsubscriptionsdevices").split(vbTab)(i).ToLower.Replace("localhost:", My.Computer.Name & ":")
-                                    If Result = "" Or (Result <> "" And Result.ToUpper = DeviceName.ToUpper) Then
+                                    SubscribedDevice = DevicesOn.Item("eventsubscriptionsdevices").split(vbTab)(i).ToLower.Replace("localhost:", My.Computer.Name & ":")
+                                    If SubscribedDevice = "" Or (SubscribedDevice <> "" And SubscribedDevice.ToUpper = DeviceName.ToUpper) Then
                                         SessionID = DevicesOn.Item("eventsubscriptionsSession")
                                         SubSessionID = DevicesOn.Item("eventsubscriptionsSubSession")
                                     End If
@@ -528,10 +528,10 @@ Partial Public Class MainClass
                         Next
                     End SyncLock
                 End If
-                If DataRows.Length > 0 Then LogItMsg(3, "Processing Commands for Data Arrived:" & DataRows(0).Item("DataArrivedRoutine") & " @ " & DeviceName) Else LogItMsg(3, "Processing Commands for Data Arrived: @ " & DeviceName)
+                If RoutineRows.Length > 0 Then LogItMsg(3, "Processing Commands for Data Arrived:" & RoutineRows(0).Item("DataArrivedRoutine") & " @ " & DeviceName) Else LogItMsg(3, "Processing Commands for Data Arrived: @ " & DeviceName)
                 Cmd.ProcessCmds("Main", vbvicCmdsDataSet, Me.ToString) 'Process Cmds so App Servers can start up or CMDs can be run.
                 Routine = ""
-                If DataRows.Length > 0 Then DataArrivedRows = vbvicCmdTable.Select("Target = 'Routine' and Cmd = '" & DataRows(0).Item("DataArrivedRoutine") & "'", "cOrder")
+                If RoutineRows.Length > 0 Then DataArrivedRows = vbvicCmdTable.Select("Target = 'Routine' and Cmd = '" & RoutineRows(0).Item("DataArrivedRoutine") & "'", "cOrder")
                 If Not IsNothing(DataArrivedRows) Then
                     If DataArrivedRows.Length > 0 Then DataArrivedRow = DataArrivedRows(0)
                     If IsNothing(DataArrivedRow) Then
@@ -554,7 +554,7 @@ Partial Public Class MainClass
     End Sub
 
     Public Sub ProcessLongPolling(DataThatArrived As String, iDeviceName As String, CMDResult As String)
-        Dim Result As String
+        Dim SubscribedDevice As String
         Dim ThreadObj As MainClass = Nothing
         Dim i As Int16
         Dim LenCmdResult As Int16
@@ -591,8 +591,8 @@ Partial Public Class MainClass
                         TimeNow = Now
                         For i = 0 To DevicesOn("EventSubscriptions").split(vbTab).length - 1
                             If DevicesOn("EventSubscriptions").split(vbTab)(i).ToUpper = "DATAARRIVED" Then
-                                Result = DevicesOn("eventsubscriptionsdevices").split(vbTab)(i).Replace("localhost:", My.Computer.Name & ":")
-                                If Result = "" Or (Result <> "" And Result.ToUpper = iDeviceName.ToUpper) Then
+                                SubscribedDevice = DevicesOn("eventsubscriptionsdevices").split(vbTab)(i).Replace("localhost:", My.Computer.Name & ":")
+                                If SubscribedDevice = "" Or (SubscribedDevice <> "" And SubscribedDevice.ToUpper = iDeviceName.ToUpper) Then
                                     ThreadObj = CType(DevicesOn.Item("ThreadObj"), MainClass)
                                     LogItMsg(3, "**** Sending Response to longpolling connection:" & DataThatArrived & " on Thread:" & ThreadObj.GetHashCode)
                                     ResponseSent = ThreadObj.CreateFinalResponse("<ajaxcallback>({" & DataThatArrived & "});", True, True)
@@ -708,8 +708,8 @@ Partial Public Class MainClass
 
         Dim This_Key As String
         Dim This_Value As String
-        Dim cmdstr As String = Nothing
-        Dim SessID As String = Nothing
+        Dim KeyResult As String = Nothing
+        Dim RequestKind As String = Nothing
         Dim NameVal As System.Collections.Specialized.NameValueCollection = New Collections.Specialized.NameValueCollection
         Dim VarCntr As Int16
         Try
@@ -752,8 +752,8 @@ Partial Public Class MainClass
                 For Each This_Key In NameVal
                     If Not IsNothing(This_Key) Then
                         This_Value = NameVal.Get(This_Key)
-                        cmdstr = URLtoCMDorSetting(This_Key, This_Value)
-                        If SessID = Nothing Then SessID = cmdstr
+                        KeyResult = URLtoCMDorSetting(This_Key, This_Value)
+                        If RequestKind = Nothing Then RequestKind = KeyResult
                     End If
                 Next
             End If
@@ -768,7 +768,7 @@ Partial Public Class MainClass
                 Routine = ""
             End If
 
-            If SessID = "Cmds" Then 'Called by VICWebForm on EveryPage_Load
+            If RequestKind = "Cmds" Then 'Called by VICWebForm on EveryPage_Load
                 If ThreadName <> "PING" Then DefaultJSONResponse = "true"
                 Cmd.ProcessCmds("Main", vbvicCmdsDataSet, Me.ToString)
             Else
@@ -786,7 +786,7 @@ Partial Public Class MainClass
                             Routine = ""
                         End If
                     End If
-                    If SessID = "SetData" Then Cmd.ProcessCmds("Main", vbvicCmdsDataSet, Me.ToString)
+                    If RequestKind = "SetData" Then Cmd.ProcessCmds("Main", vbvicCmdsDataSet, Me.ToString)
                     SpawnAppServ()
                     If vbvicCmdsDataSet.Tables(0).Rows.Count >= 1 Then
                         If IsDBNull(vbvicCmdsDataSet.Tables(0).Rows(0).Item("CMDResultMsg")) Then
@@ -852,7 +852,7 @@ Partial Public Class MainClass
 
     Public Function CreateCmd(iCmdGroup As String, UnloadTarget As Boolean, iTarget As String, iCmd As String) As Integer
         Dim ExistingCmdRows() As DataRow 'gets All Cmds with the group name fed to it.
-        Dim ThisGrp As DataRow
+        Dim NewCmdRow As DataRow
         Dim CmdRow As DataRow
         Dim tCmdCnt As Int32 = 0
 
@@ -903,16 +903,16 @@ Partial Public Class MainClass
                 End If
             End If
             If Not IsNothing(vbvicCmdsDataSet) Then
-                ThisGrp = vbvicCmdsDataSet.Tables(0).NewRow
-                ThisGrp("Identifier") = tCmdCnt
-                ThisGrp("SessionID") = SessionID
-                ThisGrp("SubSessionID") = SubSessionID
-                ThisGrp("cOrder") = tCmdCnt
-                ThisGrp("CmdGroup") = iCmdGroup
-                ThisGrp("CmdProcessed") = False
-                ThisGrp("Target") = iTarget
-                ThisGrp("Cmd") = iCmd
-                vbvicCmdsDataSet.Tables(0).Rows.Add(ThisGrp)
+                NewCmdRow = vbvicCmdsDataSet.Tables(0).NewRow
+                NewCmdRow("Identifier") = tCmdCnt
+                NewCmdRow("SessionID") = SessionID
+                NewCmdRow("SubSessionID") = SubSessionID
+                NewCmdRow("cOrder") = tCmdCnt
+                NewCmdRow("CmdGroup") = iCmdGroup
+                NewCmdRow("CmdProcessed") = False
+                NewCmdRow("Target") = iTarget
+                NewCmdRow("Cmd") = iCmd
+                vbvicCmdsDataSet.Tables(0).Rows.Add(NewCmdRow)
                 vbvicCmdsDataSet.AcceptChanges()
             End If
         Catch ex As Exception
@@ -964,31 +964,31 @@ Partial Public Class MainClass
     End Function
 
     Public Function CreateCmdJump(iIdentifier As Integer, sOperator As String, Cond As String, JumpTo As String) As Boolean
-        Dim NewParam As DataRow
-        Dim ExistingParamsRows() As DataRow
-        Dim ExistingParamsRow As DataRow
-        Dim tParamCnt As Integer
+        Dim NewJumpRow As DataRow
+        Dim ExistingJumpRows() As DataRow
+        Dim LastJumpRow As DataRow
+        Dim tJumpCnt As Integer
         Try
-            ExistingParamsRows = vbvicCmdsDataSet.Tables(2).Select("Identifier = " & iIdentifier & " and SessionID = '" & SessionID & "' and SubSessionID = '" & SubSessionID & "'", "jOrder")
-            If Not IsNothing(ExistingParamsRows) Then
-                If ExistingParamsRows.Length > 0 Then
-                    ExistingParamsRow = ExistingParamsRows(ExistingParamsRows.Length - 1)
-                    tParamCnt = ExistingParamsRow.Item("jOrder")
-                    tParamCnt = tParamCnt + 1
+            ExistingJumpRows = vbvicCmdsDataSet.Tables(2).Select("Identifier = " & iIdentifier & " and SessionID = '" & SessionID & "' and SubSessionID = '" & SubSessionID & "'", "jOrder")
+            If Not IsNothing(ExistingJumpRows) Then
+                If ExistingJumpRows.Length > 0 Then
+                    LastJumpRow = ExistingJumpRows(ExistingJumpRows.Length - 1)
+                    tJumpCnt = LastJumpRow.Item("jOrder")
+                    tJumpCnt = tJumpCnt + 1
                 Else
-                    tParamCnt = 1
+                    tJumpCnt = 1
                 End If
             End If
             If Not IsNothing(vbvicCmdsDataSet) Then
-                NewParam = vbvicCmdsDataSet.Tables(2).NewRow
-                NewParam("Identifier") = iIdentifier
-                NewParam("SessionID") = SessionID
-                NewParam("SubSessionID") = SubSessionID
-                NewParam("jOrder") = tParamCnt
-                NewParam("JumpCondOperator") = sOperator
-                NewParam("JumpCondition") = Cond
-                NewParam("JumpToCmdGroup") = JumpTo
-                vbvicCmdsDataSet.Tables(2).Rows.Add(NewParam)
+                NewJumpRow = vbvicCmdsDataSet.Tables(2).NewRow
+                NewJumpRow("Identifier") = iIdentifier
+                NewJumpRow("SessionID") = SessionID
+                NewJumpRow("SubSessionID") = SubSessionID
+                NewJumpRow("jOrder") = tJumpCnt
+                NewJumpRow("JumpCondOperator") = sOperator
+                NewJumpRow("JumpCondition") = Cond
+                NewJumpRow("JumpToCmdGroup") = JumpTo
+                vbvicCmdsDataSet.Tables(2).Rows.Add(NewJumpRow)
                 vbvicCmdsDataSet.AcceptChanges()
             End If
         Catch ex As Exception
@@ -1278,14 +1278,14 @@ Partial Public Class MainClass
         Try
             'Event Reponse HTM
             If RaiseEventOnBrowser = True Then
-                Dim Stage2Row As DataRow
+                Dim CmdRow As DataRow
                 ResponseTxt = ""
-                For Each Stage2Row In vbvicCmdTable.Rows
-                    If Not IsDBNull(Stage2Row("CmdResultMsg")) AndAlso Stage2Row("CmdResultMsg") <> "" Then
+                For Each CmdRow In vbvicCmdTable.Rows
+                    If Not IsDBNull(CmdRow("CmdResultMsg")) AndAlso CmdRow("CmdResultMsg") <> "" Then
                         If ResponseTxt = "" Then
-                            ResponseTxt = Stage2Row("Cmd") & "=" & Stage2Row("CmdResultMsg")
+                            ResponseTxt = CmdRow("Cmd") & "=" & CmdRow("CmdResultMsg")
                         Else
-                            ResponseTxt = ResponseTxt & "," & Stage2Row("Cmd") & "=" & Stage2Row("CmdResultMsg")
+                            ResponseTxt = ResponseTxt & "," & CmdRow("Cmd") & "=" & CmdRow("CmdResultMsg")
                         End If
                     End If
                 Next
@@ -1402,7 +1402,7 @@ Partial Public Class MainClass
         Dim ReturnStr As String = ""
         Try
 
-            UIThread.TabControl1.SelectedIndex = 1
+            UIThread.ShownTabs.SelectedIndex = 1
             If IsNothing(image) Then 'Cleaing out Picture Box
                 PicBox.Image = Nothing
                 Return "OK"
@@ -1446,7 +1446,6 @@ Partial Public Class MainClass
     '===========
     Public Function GetAppID() As String
         Dim retstr As String = ""
-        Dim tStr As String
         Try
             Dim attr = DirectCast(
             My.Application.GetType().Assembly.GetCustomAttributes(
@@ -1454,8 +1453,7 @@ Partial Public Class MainClass
                 False)(0),
             System.Runtime.InteropServices.GuidAttribute
             )
-            tStr = New Guid(attr.Value).ToString
-            retstr = "{" & tStr & "}"
+            retstr = "{" & New Guid(attr.Value).ToString & "}"
         Catch ex As Exception
             LogItMsg(1, "0-0046", ex)
             retstr = ex.Message

@@ -29,22 +29,22 @@ Partial Class _VicMainFrm
         Dim resources As System.ComponentModel.ComponentResourceManager = New System.ComponentModel.ComponentResourceManager(GetType(_VicMainFrm))
         Me.ImageList1 = New System.Windows.Forms.ImageList(Me.components)
         Me.HiddenTabs = New System.Windows.Forms.TabControl()
-        Me.TabPage2 = New System.Windows.Forms.TabPage()
+        Me.CameraTab = New System.Windows.Forms.TabPage()
         Me.CapturedImage = New System.Windows.Forms.PictureBox()
         Me.CameraImage = New System.Windows.Forms.PictureBox()
-        Me.TabPage1 = New System.Windows.Forms.TabPage()
+        Me.LogTab = New System.Windows.Forms.TabPage()
         Me.FilterTxt = New System.Windows.Forms.TextBox()
         Me.LogMsgSelected = New System.Windows.Forms.TextBox()
         Me.LogMsg = New System.Windows.Forms.TextBox()
         Me.ConnectionImage = New System.Windows.Forms.PictureBox()
         Me.ClearLog = New System.Windows.Forms.Button()
-        Me.TabControl1 = New System.Windows.Forms.TabControl()
-        Me.TabPage2.SuspendLayout()
+        Me.ShownTabs = New System.Windows.Forms.TabControl()
+        Me.CameraTab.SuspendLayout()
         CType(Me.CapturedImage, System.ComponentModel.ISupportInitialize).BeginInit()
         CType(Me.CameraImage, System.ComponentModel.ISupportInitialize).BeginInit()
-        Me.TabPage1.SuspendLayout()
+        Me.LogTab.SuspendLayout()
         CType(Me.ConnectionImage, System.ComponentModel.ISupportInitialize).BeginInit()
-        Me.TabControl1.SuspendLayout()
+        Me.ShownTabs.SuspendLayout()
         Me.SuspendLayout()
         '
         'ImageList1
@@ -66,17 +66,17 @@ Partial Class _VicMainFrm
         Me.HiddenTabs.TabIndex = 7
         Me.HiddenTabs.Visible = False
         '
-        'TabPage2
+        'CameraTab
         '
-        Me.TabPage2.Controls.Add(Me.CapturedImage)
-        Me.TabPage2.Controls.Add(Me.CameraImage)
-        Me.TabPage2.Location = New System.Drawing.Point(4, 22)
-        Me.TabPage2.Name = "TabPage2"
-        Me.TabPage2.Padding = New System.Windows.Forms.Padding(3)
-        Me.TabPage2.Size = New System.Drawing.Size(1070, 516)
-        Me.TabPage2.TabIndex = 1
-        Me.TabPage2.Text = "Camera"
-        Me.TabPage2.UseVisualStyleBackColor = True
+        Me.CameraTab.Controls.Add(Me.CapturedImage)
+        Me.CameraTab.Controls.Add(Me.CameraImage)
+        Me.CameraTab.Location = New System.Drawing.Point(4, 22)
+        Me.CameraTab.Name = "CameraTab"
+        Me.CameraTab.Padding = New System.Windows.Forms.Padding(3)
+        Me.CameraTab.Size = New System.Drawing.Size(1070, 516)
+        Me.CameraTab.TabIndex = 1
+        Me.CameraTab.Text = "Camera"
+        Me.CameraTab.UseVisualStyleBackColor = True
         '
         'CapturedImage
         '
@@ -94,20 +94,20 @@ Partial Class _VicMainFrm
         Me.CameraImage.TabIndex = 5
         Me.CameraImage.TabStop = False
         '
-        'TabPage1
+        'LogTab
         '
-        Me.TabPage1.Controls.Add(Me.FilterTxt)
-        Me.TabPage1.Controls.Add(Me.LogMsgSelected)
-        Me.TabPage1.Controls.Add(Me.LogMsg)
-        Me.TabPage1.Controls.Add(Me.ConnectionImage)
-        Me.TabPage1.Controls.Add(Me.ClearLog)
-        Me.TabPage1.Location = New System.Drawing.Point(4, 22)
-        Me.TabPage1.Name = "TabPage1"
-        Me.TabPage1.Padding = New System.Windows.Forms.Padding(3)
-        Me.TabPage1.Size = New System.Drawing.Size(1070, 516)
-        Me.TabPage1.TabIndex = 0
-        Me.TabPage1.Text = "Log"
-        Me.TabPage1.UseVisualStyleBackColor = True
+        Me.LogTab.Controls.Add(Me.FilterTxt)
+        Me.LogTab.Controls.Add(Me.LogMsgSelected)
+        Me.LogTab.Controls.Add(Me.LogMsg)
+        Me.LogTab.Controls.Add(Me.ConnectionImage)
+        Me.LogTab.Controls.Add(Me.ClearLog)
+        Me.LogTab.Location = New System.Drawing.Point(4, 22)
+        Me.LogTab.Name = "LogTab"
+        Me.LogTab.Padding = New System.Windows.Forms.Padding(3)
+        Me.LogTab.Size = New System.Drawing.Size(1070, 516)
+        Me.LogTab.TabIndex = 0
+        Me.LogTab.Text = "Log"
+        Me.LogTab.UseVisualStyleBackColor = True
         '
         'FilterTxt
         '
@@ -155,15 +155,15 @@ Partial Class _VicMainFrm
         Me.ClearLog.Text = "Clear Log"
         Me.ClearLog.UseVisualStyleBackColor = True
         '
-        'TabControl1
+        'ShownTabs
         '
-        Me.TabControl1.Controls.Add(Me.TabPage1)
-        Me.TabControl1.Controls.Add(Me.TabPage2)
-        Me.TabControl1.Location = New System.Drawing.Point(12, 12)
-        Me.TabControl1.Name = "TabControl1"
-        Me.TabControl1.SelectedIndex = 0
-        Me.TabControl1.Size = New System.Drawing.Size(1078, 542)
-        Me.TabControl1.TabIndex = 1
+        Me.ShownTabs.Controls.Add(Me.LogTab)
+        Me.ShownTabs.Controls.Add(Me.CameraTab)
+        Me.ShownTabs.Location = New System.Drawing.Point(12, 12)
+        Me.ShownTabs.Name = "ShownTabs"
+        Me.ShownTabs.SelectedIndex = 0
+        Me.ShownTabs.Size = New System.Drawing.Size(1078, 542)
+        Me.ShownTabs.TabIndex = 1
         '
         '_VicMainFrm
         '
@@ -171,31 +171,31 @@ Partial Class _VicMainFrm
         Me.AutoScaleMode = System.Windows.Forms.AutoScaleMode.Font
         Me.ClientSize = New System.Drawing.Size(1089, 555)
         Me.Controls.Add(Me.HiddenTabs)
-        Me.Controls.Add(Me.TabControl1)
+        Me.Controls.Add(Me.ShownTabs)
         Me.Icon = CType(resources.GetObject("$this.Icon"), System.Drawing.Icon)
         Me.Name = "_VicMainFrm"
         Me.Text = "JALDANIX VIC"
-        Me.TabPage2.ResumeLayout(False)
+        Me.CameraTab.ResumeLayout(False)
         CType(Me.CapturedImage, System.ComponentModel.ISupportInitialize).EndInit()
         CType(Me.CameraImage, System.ComponentModel.ISupportInitialize).EndInit()
-        Me.TabPage1.ResumeLayout(False)
-        Me.TabPage1.PerformLayout()
+        Me.LogTab.ResumeLayout(False)
+        Me.LogTab.PerformLayout()
         CType(Me.ConnectionImage, System.ComponentModel.ISupportInitialize).EndInit()
-        Me.TabControl1.ResumeLayout(False)
+        Me.ShownTabs.ResumeLayout(False)
         Me.ResumeLayout(False)
 
     End Sub
 
     Friend WithEvents ImageList1 As ImageList
     Friend WithEvents HiddenTabs As TabControl
-    Public WithEvents TabPage2 As TabPage
+    Public WithEvents CameraTab As TabPage
     Public WithEvents CapturedImage As PictureBox
     Public WithEvents CameraImage As PictureBox
-    Friend WithEvents TabPage1 As TabPage
+    Friend WithEvents LogTab As TabPage
     Friend WithEvents FilterTxt As TextBox
     Public WithEvents LogMsgSelected As TextBox
     Public WithEvents LogMsg As TextBox
     Friend WithEvents ConnectionImage As PictureBox
     Friend WithEvents ClearLog As Button
-    Public WithEvents TabControl1 As TabControl
+    Public WithEvents ShownTabs As TabControl
 End Class

@@ -15,7 +15,7 @@ Public Class _VicMainFrm
     Public HTTPListener As HTTP
     Public UIThread As Object
     Public WithEvents LongPollingThread As MainClass
-    Private LogitMsg As New LogItMsgDel(AddressOf LogItMsgCallBack)
+    Private LogItMsg As New LogItMsgDel(AddressOf LogItMsgCallBack)
     Public VICSessionID As String
     Public VICSubSessionID As String
     Public ClickOnceParameters As String() = Nothing
@@ -93,7 +93,7 @@ Public Class _VicMainFrm
         Loaded = True
         MyBase.OnLoad(e)
     End Sub
-    Private Sub Form1_Load(sender As Object, e As EventArgs) Handles MyBase.Load
+    Private Sub _VicMainFrm_Load(sender As Object, e As EventArgs) Handles MyBase.Load
         Try
             My.User.InitializeWithWindowsUser()
             SystemTray.Show()
@@ -160,9 +160,9 @@ Public Class _VicMainFrm
             ' Only "YES" and "NO" are acted on, in any case. Other values leave the tabs as they
             ' are.
             If OnOff.ToUpper = "YES" Then
-                For tbCounter = 0 To (TabControl1.TabPages.Count - 1)
-                    If TabControl1.TabPages(tbCounter).Text = "Log" Then
-                        TabControl1.TabPages(tbCounter).Parent = HiddenTabs
+                For tbCounter = 0 To (ShownTabs.TabPages.Count - 1)
+                    If ShownTabs.TabPages(tbCounter).Text = "Log" Then
+                        ShownTabs.TabPages(tbCounter).Parent = HiddenTabs
                         Exit For
                     End If
                 Next
@@ -170,16 +170,16 @@ Public Class _VicMainFrm
             If OnOff.ToUpper = "NO" Then
                 For tbCounter = 0 To (HiddenTabs.TabPages.Count - 1)
                     If HiddenTabs.TabPages(tbCounter).Text = "Log" Then
-                        HiddenTabs.TabPages(tbCounter).Parent = TabControl1
+                        HiddenTabs.TabPages(tbCounter).Parent = ShownTabs
                         Exit For
                     End If
                 Next
 
                 ' Reparenting appends a page at the end. Moving Camera out and back after Log
                 ' leaves the order Log, Camera, whatever order the pages were in before.
-                For tbCounter = 0 To (TabControl1.TabPages.Count - 1)
-                    If TabControl1.TabPages(tbCounter).Text = "Camera" Then
-                        TabControl1.TabPages(tbCounter).Parent = HiddenTabs
+                For tbCounter = 0 To (ShownTabs.TabPages.Count - 1)
+                    If ShownTabs.TabPages(tbCounter).Text = "Camera" Then
+                        ShownTabs.TabPages(tbCounter).Parent = HiddenTabs
                         Exit For
                     End If
                 Next
@@ -187,14 +187,14 @@ Public Class _VicMainFrm
                 'should be the log only 
                 For tbCounter = 0 To (HiddenTabs.TabPages.Count - 1)
                     If HiddenTabs.TabPages(tbCounter).Text = "Log" Then
-                        HiddenTabs.TabPages(tbCounter).Parent = TabControl1
+                        HiddenTabs.TabPages(tbCounter).Parent = ShownTabs
                         Exit For
                     End If
                 Next
 
                 For tbCounter = 0 To (HiddenTabs.TabPages.Count - 1)
                     If HiddenTabs.TabPages(tbCounter).Text = "Camera" Then
-                        HiddenTabs.TabPages(tbCounter).Parent = TabControl1
+                        HiddenTabs.TabPages(tbCounter).Parent = ShownTabs
                         Exit For
                     End If
                 Next
@@ -208,17 +208,17 @@ Public Class _VicMainFrm
     End Sub
     Public Sub MakeTopOnly(ByVal TopOnly As Boolean)
         Try
-            ' Index 1 is the Camera page only while Log and Camera are both in TabControl1, in
+            ' Index 1 is the Camera page only while Log and Camera are both in ShownTabs, in
             ' that order.
-            TabControl1.SelectedIndex = 1
+            ShownTabs.SelectedIndex = 1
             ' With the designer layout this gives 6 + 617 + 10 = 633 wide and 6 + 413 + 10 = 429
             ' high.
-            TabControl1.Width = CameraImage.Left + CameraImage.Width + 10
-            TabControl1.Height = CameraImage.Top + CameraImage.Height + 10
-            LogMsg.Width = TabControl1.Width - (LogMsg.Left * 4)
-            LogMsg.Height = TabControl1.Height
-            Me.Width = TabControl1.Left + TabControl1.Width
-            Me.Height = TabControl1.Top + TabControl1.Height
+            ShownTabs.Width = CameraImage.Left + CameraImage.Width + 10
+            ShownTabs.Height = CameraImage.Top + CameraImage.Height + 10
+            LogMsg.Width = ShownTabs.Width - (LogMsg.Left * 4)
+            LogMsg.Height = ShownTabs.Height
+            Me.Width = ShownTabs.Left + ShownTabs.Width
+            Me.Height = ShownTabs.Top + ShownTabs.Height
             If TopOnly Then
                 Me.TopMost = True
                 SystemTray.MenuTopMost.Checked = True
@@ -283,11 +283,11 @@ Public Class _VicMainFrm
         Try
             ' With Left 12 and Top 12 this is form width minus 36 and height minus 60. LogMsg then
             ' gets 24 less width and 72 less height.
-            TabControl1.Width = Me.Width - (TabControl1.Left * 3)
-            TabControl1.Height = Me.Height - (TabControl1.Top * 5)
-            ConnectionImage.Left = TabControl1.Left
-            LogMsg.Width = TabControl1.Width - (LogMsg.Left * 4)
-            LogMsg.Height = TabControl1.Height - (TabControl1.Top * 6)
+            ShownTabs.Width = Me.Width - (ShownTabs.Left * 3)
+            ShownTabs.Height = Me.Height - (ShownTabs.Top * 5)
+            ConnectionImage.Left = ShownTabs.Left
+            LogMsg.Width = ShownTabs.Width - (LogMsg.Left * 4)
+            LogMsg.Height = ShownTabs.Height - (ShownTabs.Top * 6)
             LogMsgSelected.Left = LogMsg.Left
             LogMsgSelected.Top = LogMsg.Top
             LogMsgSelected.Width = LogMsg.Width
