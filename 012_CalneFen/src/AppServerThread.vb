@@ -17,7 +17,7 @@ Public Class AppServerThread
     ''' <summary>
     ''' Lets only one thread at a time check and replace the connection object during a reconnect.
     ''' </summary>
-    Private SyncLocOpenApiObj As Object = New Object
+    Private OpenApiObjLock As Object = New Object
 #End Region
 
 
@@ -44,9 +44,9 @@ Public Class AppServerThread
         Dim WEBSessionRows() As DataRow = Nothing
         Dim WEBSessionRow As DataRow
         Dim TimerStopped As Boolean = False
-        Dim SpawnThread As Boolean = False
+        Dim Reconnected As Boolean = False
         Dim StartTime As DateTime
-        Dim Seconds As TimeSpan
+        Dim Elapsed As TimeSpan
 
         Dim ConnectionHashCode As String = Nothing
         Dim OpenAPIobjStrct As OpenAPIStrct = Nothing
@@ -100,51 +100,51 @@ Public Class AppServerThread
                 ConnectionHashCode = CStr(OpenAPIobjStrct.OpenAPIObj.GetHashCode)
             End If
 
-10:         While ServiceAdapterObj.RunServiceAdapter(OpenAPIobjStrct.OpenAPIObj, MainClassObj.Routine) <> True
-20:             SyncLock SyncLocOpenApiObj
-30:                 Try
-40:                     If Not IsNothing(OpenAPIobjStrct.OpenAPIObj) Then
-50:                         If Not CType(OpenAPIobjStrct.OpenAPIObj, ProObject).isSessionAvailable Then
-60:                             Throw New Exception("JALDANIX Exception Error message(1): OpenApiObj is NOT 'nothing', isSessionAvailable=False")
-70:                         End If
-80:                     Else
-90:                         Throw New Exception("JALDANIX Exception Error message(1): OpenApiObj is 'nothing'")
-100:                    End If
+            While ServiceAdapterObj.RunServiceAdapter(OpenAPIobjStrct.OpenAPIObj, MainClassObj.Routine) <> True
+                SyncLock OpenApiObjLock
+                    Try
+                        If Not IsNothing(OpenAPIobjStrct.OpenAPIObj) Then
+                            If Not CType(OpenAPIobjStrct.OpenAPIObj, ProObject).isSessionAvailable Then
+                                Throw New Exception("JALDANIX Exception Error message(1): OpenApiObj is NOT 'nothing', isSessionAvailable=False")
+                            End If
+                        Else
+                            Throw New Exception("JALDANIX Exception Error message(1): OpenApiObj is 'nothing'")
+                        End If
 
 
-110:                Catch ex As Exception
-120:                    MainClassObj.LogItMsg((1), "0-0086", ex)
+                    Catch ex As Exception
+                        MainClassObj.LogItMsg(1, "0-0086", ex)
 
-130:                    If Not IsNothing(OpenAPIobjStrct.OpenAPIObj) Then CType(OpenAPIobjStrct.OpenAPIObj, ProObject).Dispose()
-140:                    OpenAPIobjStrct.OpenAPIObj = Nothing
-150:                    WEBSessionRows = WEBSessionTable.Select("SessionID = '" + Replace(MainClassObj.SessionID, "'", "''") + "' or ConnectStr = '" + Replace(OpenAPIobjStrct.ConnectionStr, "'", "''") + "'")
-160:                    For Each rowOfWebDataTable As DataRow In WEBSessionRows
-170:                        rowOfWebDataTable.Item("ConnectionObj") = Nothing
-180:                        rowOfWebDataTable.AcceptChanges()
-190:                    Next
+                        If Not IsNothing(OpenAPIobjStrct.OpenAPIObj) Then CType(OpenAPIobjStrct.OpenAPIObj, ProObject).Dispose()
+                        OpenAPIobjStrct.OpenAPIObj = Nothing
+                        WEBSessionRows = WEBSessionTable.Select("SessionID = '" + Replace(MainClassObj.SessionID, "'", "''") + "' or ConnectStr = '" + Replace(OpenAPIobjStrct.ConnectionStr, "'", "''") + "'")
+                        For Each rowOfWebDataTable As DataRow In WEBSessionRows
+                            rowOfWebDataTable.Item("ConnectionObj") = Nothing
+                            rowOfWebDataTable.AcceptChanges()
+                        Next
 
-200:                    OpenAPIobjStrct = ParentObj.Connection.GetOpenAPIobj(MainClassObj, False)
-210:                    'thoerically It's Ok. OpenAPIobjStrct wouldn't be "nothing", because connect was successfull earlier, so just checking 
-220:                    If Not IsNothing(OpenAPIobjStrct.OpenAPIObj) Then
-230:                        SpawnThread = True
-240:                    End If
-250:                End Try
-260:            End SyncLock
-270:            MainClassObj.LogItMsg(-2, "(0-0080) Attempting reconnection to the appserver and rerunning Request, Connection String:" + OpenAPIobjStrct.ConnectionStr)
-280:            Threading.Thread.Sleep(500)
-290:            Seconds = Now() - StartTime
-300:            If Seconds.TotalMilliseconds > 120000 Then
-310:                MainClassObj.LogItMsg(-3, "(0-0082) ********* Cannot Connect To The Appserver after 120 Seconds of Attempts - Giving up on Routine " + MainClassObj.Routine + " *********")
-320:                TimerStopped = True
-330:            End If
-340:            If TimerStopped Then
-350:                MainClassObj.DefaultJSONResponse = Nothing
-360:                MainClassObj.FinalResponsCmdCreated = True
-370:                Exit While
-380:            End If
-390:        End While
-400:        ServiceAdapterObj.Dispose()
-410:        If (OpenAPIobjStrct.NewObj Or SpawnThread) And MainClassObj.SessionID <> "" Then
+                        OpenAPIobjStrct = ParentObj.Connection.GetOpenAPIobj(MainClassObj, False)
+                        'thoerically It's Ok. OpenAPIobjStrct wouldn't be "nothing", because connect was successfull earlier, so just checking 
+                        If Not IsNothing(OpenAPIobjStrct.OpenAPIObj) Then
+                            Reconnected = True
+                        End If
+                    End Try
+                End SyncLock
+                MainClassObj.LogItMsg(-2, "(0-0080) Attempting reconnection to the appserver and rerunning Request, Connection String:" + OpenAPIobjStrct.ConnectionStr)
+                Threading.Thread.Sleep(500)
+                Elapsed = Now() - StartTime
+                If Elapsed.TotalMilliseconds > 120000 Then
+                    MainClassObj.LogItMsg(-3, "(0-0082) ********* Cannot Connect To The Appserver after 120 Seconds of Attempts - Giving up on Routine " + MainClassObj.Routine + " *********")
+                    TimerStopped = True
+                End If
+                If TimerStopped Then
+                    MainClassObj.DefaultJSONResponse = Nothing
+                    MainClassObj.FinalResponsCmdCreated = True
+                    Exit While
+                End If
+            End While
+            ServiceAdapterObj.Dispose()
+            If (OpenAPIobjStrct.NewObj Or Reconnected) And MainClassObj.SessionID <> "" Then
 
             ' Serializes updates to the session table shared by all request threads; it is reached
             ' only when a new connection object was handed out or a reconnect happened, and the
@@ -154,7 +154,7 @@ Public Class AppServerThread
 
                 ' An unchanged hash code and no reconnect mean this session alone gets the object;
                 ' otherwise every row sharing the connect string is pointed at the replacement.
-                If CDbl(ConnectionHashCode) = CType(OpenAPIobjStrct.OpenAPIObj, ProObject).GetHashCode And SpawnThread = False Then
+                If CDbl(ConnectionHashCode) = CType(OpenAPIobjStrct.OpenAPIObj, ProObject).GetHashCode And Reconnected = False Then
 
                     ' Single quotes are doubled so the session ID cannot break the Select filter
                     ' expression.
