@@ -35,63 +35,63 @@ Public Class ServiceAdapter
     ''' </summary>
     Public Function RunServiceAdapter(ByRef OpenAPIObj As Progress.Open4GL.Proxy.OpenAppObject, ByRef AppServerProgram As String) As Boolean
 
-        Dim CancelFlagMethodName As New MainModule.ConnectionImageDel(AddressOf MainModule.ConnectionImage)
+        Dim ConnectionImageObj As New MainModule.ConnectionImageDel(AddressOf MainModule.ConnectionImage)
         Dim CmdArrayObj As Progress.Open4GL.Proxy.ParamArray = Nothing
         Dim RC As Boolean = True
-        Dim tstr As String = Nothing
+        Dim ReturnedSession As String = Nothing
         Try
-            tstr = Nothing
+            ReturnedSession = Nothing
 
             ' The placeholder is cleared so the identifiers held on the UI thread are picked up
             ' below.
-            If CType(MainClassObj, Object).SessionID = "InitializingSession" Then
-                CType(MainClassObj, Object).SessionID = ""
+            If MainClassObj.SessionID = "InitializingSession" Then
+                MainClassObj.SessionID = ""
 
             End If
 
             If AppServerProgram = Nothing Then
                 AppServerProgram = ""
             End If
-            If CType(MainClassObj, Object).SessionID = Nothing Or CType(MainClassObj, Object).SessionID = "" Then
-                CType(MainClassObj, Object).SessionID = CType(MainClassObj, Object).parentobj.UIThread.VICSessionID
-                CType(MainClassObj, Object).SubSessionID = CType(MainClassObj, Object).parentobj.UIThread.VICSubSessionID
+            If MainClassObj.SessionID = Nothing Or MainClassObj.SessionID = "" Then
+                MainClassObj.SessionID = MainClassObj.parentobj.UIThread.VICSessionID
+                MainClassObj.SubSessionID = MainClassObj.parentobj.UIThread.VICSubSessionID
 
             End If
 
             ' Indexes must match the parameter order of the called procedure: session,
             ' sub-session, tenant, program, command dataset.
             CmdArrayObj = New Progress.Open4GL.Proxy.ParamArray(5)
-            CmdArrayObj.AddCharacter(0, CType(MainClassObj, Object).SessionID, Progress.Open4GL.Proxy.ParamArrayMode.INPUT_OUTPUT)
+            CmdArrayObj.AddCharacter(0, MainClassObj.SessionID, Progress.Open4GL.Proxy.ParamArrayMode.INPUT_OUTPUT)
             ' With no program named, the sub-session is sent empty, and further down it is never
             ' taken back.
             If AppServerProgram = "" Then
                 CmdArrayObj.AddCharacter(1, "", Progress.Open4GL.Proxy.ParamArrayMode.INPUT_OUTPUT)
             Else
-                CmdArrayObj.AddCharacter(1, CType(MainClassObj, Object).SubSessionID, Progress.Open4GL.Proxy.ParamArrayMode.INPUT_OUTPUT)
+                CmdArrayObj.AddCharacter(1, MainClassObj.SubSessionID, Progress.Open4GL.Proxy.ParamArrayMode.INPUT_OUTPUT)
             End If
 
-            CmdArrayObj.AddCharacter(2, CType(MainClassObj, Object).TenantID, Progress.Open4GL.Proxy.ParamArrayMode.INPUT)
+            CmdArrayObj.AddCharacter(2, MainClassObj.TenantID, Progress.Open4GL.Proxy.ParamArrayMode.INPUT)
             CmdArrayObj.AddCharacter(3, AppServerProgram, Progress.Open4GL.Proxy.ParamArrayMode.INPUT)
-            CmdArrayObj.AddDataset(4, CType(MainClassObj, Object).vbvicCmdsDataSet, Progress.Open4GL.Proxy.ParamArrayMode.INPUT_OUTPUT, CType(MainClassObj, Object).CmdsMetaData)
-            CType(MainClassObj, Object).LastRoutineRun = CType(MainClassObj, Object).Routine
+            CmdArrayObj.AddDataset(4, MainClassObj.vbvicCmdsDataSet, Progress.Open4GL.Proxy.ParamArrayMode.INPUT_OUTPUT, MainClassObj.CmdsMetaData)
+            MainClassObj.LastRoutineRun = MainClassObj.Routine
 
-            CancelFlagMethodName.Invoke(ConnectionStatus.PRESTART)
+            ConnectionImageObj.Invoke(ConnectionStatus.PRESTART)
 
         Catch ex As System.Exception
 
-            CType(MainClassObj, Object).LogItMsg(ErrorStatus.SERIOUS, "0-0083", ex)
+            MainClassObj.LogItMsg(ErrorStatus.SERIOUS, "0-0083", ex)
 
         End Try
 
         ' If the array could not be created, the run is skipped and the failure is only logged.
         Try
             If IsNothing(CmdArrayObj) Then
-                CType(MainClassObj, Object).LogitMsg(ErrorStatus.SERIOUS, "CANNOT RUN " & AppServerProgram & " The run parameters could not be created.")
+                MainClassObj.LogitMsg(ErrorStatus.SERIOUS, "CANNOT RUN " & AppServerProgram & " The run parameters could not be created.")
             End If
 
             If Not IsNothing(CmdArrayObj) Then
 
-                CType(MainClassObj, Object).LogitMsg(ErrorStatus.FORCED_DEBUG, "Prior to the run of:  " & AppServerProgram & "; OpenAPIObj Hash: " & OpenAPIObj.GetHashCode & "; OpenAPIObj.RequestId: " & OpenAPIObj.RequestId & "; ConnectionID:" & OpenAPIObj.ConnectionId)
+                MainClassObj.LogitMsg(ErrorStatus.FORCED_DEBUG, "Prior to the run of:  " & AppServerProgram & "; OpenAPIObj Hash: " & OpenAPIObj.GetHashCode & "; OpenAPIObj.RequestId: " & OpenAPIObj.RequestId & "; ConnectionID:" & OpenAPIObj.ConnectionId)
 
                 ' The procedure name is fixed; the requested program travels as parameter 3.
                 OpenAPIObj.RunProc("presentation/vicInterface-02.p", CmdArrayObj)
@@ -99,7 +99,7 @@ Public Class ServiceAdapter
             End If
         Catch ex As System.Exception
 
-            CType(MainClassObj, Object).LogItMsg(ErrorStatus.SERIOUS, "0-0061", ex)
+            MainClassObj.LogItMsg(ErrorStatus.SERIOUS, "0-0061", ex)
 
             ' RC starts True, so an exception matching none of these patterns still counts as a
             ' usable connection and the outputs are read.
@@ -188,23 +188,23 @@ Public Class ServiceAdapter
         End Try
         If RC Then
             Try
-                CType(MainClassObj, Object).vbvicCmdsDataSet = CmdArrayObj.GetOutputParameter(4)
-                CancelFlagMethodName.Invoke(ConnectionStatus.RUNNING)
+                MainClassObj.vbvicCmdsDataSet = CmdArrayObj.GetOutputParameter(4)
+                ConnectionImageObj.Invoke(ConnectionStatus.RUNNING)
             Catch ex As System.Exception
-                CType(MainClassObj, Object).LogItMsg(ErrorStatus.SERIOUS, "0-0084", ex)
+                MainClassObj.LogItMsg(ErrorStatus.SERIOUS, "0-0084", ex)
 
                 RC = False
 
             End Try
 
             Try
-                tstr = CmdArrayObj.GetOutputParameter(0)
+                ReturnedSession = CmdArrayObj.GetOutputParameter(0)
 
-                If Not IsNothing(tstr) Then
+                If Not IsNothing(ReturnedSession) Then
                     ' The returned session value must hold exactly one tab, e.g. "A1<TAB>B2"
                     ' yields "A1"; any other shape marks the call failed.
-                    If tstr.Split(vbTab).Count = 2 Then
-                        tstr = tstr.Split(vbTab)(0)
+                    If ReturnedSession.Split(vbTab).Count = 2 Then
+                        ReturnedSession = ReturnedSession.Split(vbTab)(0)
 
                     Else
                         RC = False
@@ -213,28 +213,28 @@ Public Class ServiceAdapter
                 End If
                 ' The UI thread gets the id whenever it changed; the local id is only filled when
                 ' it was empty.
-                If CType(MainClassObj, Object).SessionID <> tstr And Not IsNothing(tstr) Then
-                    CType(MainClassObj, Object).ParentObj.UIThread.VICSessionID = tstr
-                    If CType(MainClassObj, Object).SessionID = "" Then
-                        CType(MainClassObj, Object).SessionID = tstr
+                If MainClassObj.SessionID <> ReturnedSession And Not IsNothing(ReturnedSession) Then
+                    MainClassObj.ParentObj.UIThread.VICSessionID = ReturnedSession
+                    If MainClassObj.SessionID = "" Then
+                        MainClassObj.SessionID = ReturnedSession
 
                     End If
-                    CType(MainClassObj, Object).LogitMsg(ErrorStatus.FORCED_DEBUG, "Vic SessionID Set To:" & CType(MainClassObj, Object).ParentObj.UIThread.VICSessionID)
+                    MainClassObj.LogitMsg(ErrorStatus.FORCED_DEBUG, "Vic SessionID Set To:" & MainClassObj.ParentObj.UIThread.VICSessionID)
 
                     ' Sub-session output is only examined when the session id changed.
-                    If CType(MainClassObj, Object).SubSessionID <> CmdArrayObj.GetOutputParameter(1) And AppServerProgram <> "" Then
-                        CType(MainClassObj, Object).ParentObj.UIThread.VICSubSessionID = CmdArrayObj.GetOutputParameter(1)
-                        If CType(MainClassObj, Object).subSessionID = "" Then
-                            CType(MainClassObj, Object).subSessionID = CmdArrayObj.GetOutputParameter(1)
+                    If MainClassObj.SubSessionID <> CmdArrayObj.GetOutputParameter(1) And AppServerProgram <> "" Then
+                        MainClassObj.ParentObj.UIThread.VICSubSessionID = CmdArrayObj.GetOutputParameter(1)
+                        If MainClassObj.subSessionID = "" Then
+                            MainClassObj.subSessionID = CmdArrayObj.GetOutputParameter(1)
 
                         End If
-                        CType(MainClassObj, Object).LogitMsg(ErrorStatus.FORCED_DEBUG, "Vic SubSessionID set Changed from:" & CType(MainClassObj, Object).SubSessionID & " to:" & CType(MainClassObj, Object).ParentObj.UIThread.VICSubSessionID)
+                        MainClassObj.LogitMsg(ErrorStatus.FORCED_DEBUG, "Vic SubSessionID set Changed from:" & MainClassObj.SubSessionID & " to:" & MainClassObj.ParentObj.UIThread.VICSubSessionID)
 
                     End If
                 End If
 
             Catch ex As System.Exception
-                CType(MainClassObj, Object).LogItMsg(ErrorStatus.SERIOUS, "0-0085", ex)
+                MainClassObj.LogItMsg(ErrorStatus.SERIOUS, "0-0085", ex)
 
                 RC = False
 
