@@ -22,9 +22,9 @@ Implements IDisposable
 
             Dim MatchFound As Boolean = False
 
-            Dim tmpSplt() As String = certificate.Subject.Split(",")
+            Dim SubjectParts() As String = certificate.Subject.Split(",")
 
-            For Each DNRecord As String In tmpSplt
+            For Each DNRecord As String In SubjectParts
                 If DNRecord.Split("=").Length >= 2 AndAlso DNRecord.Split("=")(0).Trim.ToUpper = "CN" Then
                     If sender.Address.Host.ToUpper Like DNRecord.Split("=")(1).ToUpper Then
                         MatchFound = True
@@ -142,22 +142,22 @@ Public Class CreateConnection
 
         Dim ServerConnection As Connection = Nothing
         Dim RunSSLChk As New SSLValidator
-        Dim tmpsessiontable As DataTable = Nothing
+        Dim SessionTable As DataTable = Nothing
         Dim Rows() As DataRow = Nothing
-        Dim rows1() As DataRow = Nothing
+        Dim ConnectStrRows() As DataRow = Nothing
         Dim Holdmyobject As Object = Nothing
 
         Try
             If IsNothing(ParentObj.UIThread.HttpListener) = True Then
-                tmpsessiontable = ParentObj.ParentObj.GetSessionTable
+                SessionTable = ParentObj.ParentObj.GetSessionTable
             Else
-                tmpsessiontable = ParentObj.UIThread.HttpListener.GetSessionTable
+                SessionTable = ParentObj.UIThread.HttpListener.GetSessionTable
             End If
 
-            If IsNothing(ParentObj.SessionID()) Or IsNothing(tmpsessiontable) Then Return Nothing
-            SyncLock tmpsessiontable
+            If IsNothing(ParentObj.SessionID()) Or IsNothing(SessionTable) Then Return Nothing
+            SyncLock SessionTable
                 Using ts As New TransactionScope
-                    Rows = tmpsessiontable.Select("SessionID = '" & CStr(ParentObj.SessionID()).Replace("'", "''") & "'")
+                    Rows = SessionTable.Select("SessionID = '" & CStr(ParentObj.SessionID()).Replace("'", "''") & "'")
                     If IsNothing(Rows) = False And Rows.Count > 0 Then
                         Tmp.ConnectionStr = Rows(0)("ConnectStr")
                     Else
@@ -165,25 +165,25 @@ Public Class CreateConnection
                     End If
 
                     'OK search for a connectionobj for this connectionstring
-                    rows1 = tmpsessiontable.Select("ConnectStr = '" & Tmp.ConnectionStr.Replace("'", "''") & "'")
-                    For Each row As DataRow In rows1
+                    ConnectStrRows = SessionTable.Select("ConnectStr = '" & Tmp.ConnectionStr.Replace("'", "''") & "'")
+                    For Each row As DataRow In ConnectStrRows
                         If IsDBNull(row("ConnectionObj")) = False And IsNothing(row("ConnectionObj")) = False Then
                             Tmp.OpenAPIObj = row("ConnectionObj")
                         End If
                     Next
                     If IsNothing(Tmp.OpenAPIObj) = False Then
-                        For Each row As DataRow In rows1
+                        For Each row As DataRow In ConnectStrRows
                             If IsDBNull(row("ConnectionObj")) = True Or IsNothing(row("ConnectionObj")) = True Then
                                 row("ConnectionObj") = Tmp.OpenAPIObj
                             End If
                         Next
                     End If
 
-                    For Each tt As DataRow In tmpsessiontable.Rows
-                        If tt("ConnectStr") = Tmp.ConnectionStr And IsDBNull(tt("ConnectionObj")) = False Then
-                            Tmp.OpenAPIObj = tt("ConnectionObj")
-                            If IsDBNull(tt("ConnectionUsed")) = False Then
-                                If tt("ConnectionUsed") Then
+                    For Each SessionRow As DataRow In SessionTable.Rows
+                        If SessionRow("ConnectStr") = Tmp.ConnectionStr And IsDBNull(SessionRow("ConnectionObj")) = False Then
+                            Tmp.OpenAPIObj = SessionRow("ConnectionObj")
+                            If IsDBNull(SessionRow("ConnectionUsed")) = False Then
+                                If SessionRow("ConnectionUsed") Then
                                     'Added this IF in 2.0.50 - 
                                     'On this situation connectionobj is NOT 'nothing' but isSessionAvailable=false, bug condition,
                                     'set it to nothing so a new connection/session is created for further activities. 
@@ -211,7 +211,7 @@ Public Class CreateConnection
             ParentObj.LogItMsg(1, "0-0097", ex)
         End Try
 
-        'Step 2: Create a new openapi connection object
+        'Create a new openapi connection object
         If IsNothing(Tmp.OpenAPIObj) = True Then
             Try
                 If ParentObj.ParentObj.GetType.ToString Like "*.HTTP" Then
@@ -274,10 +274,10 @@ Public Class CreateConnection
                         RunSSLChk.RemoveOverrideValidation()
                         RunSSLChk.Dispose()
                     End If
-                    SyncLock tmpsessiontable
-                        For Each ss As DataRow In tmpsessiontable.Rows
-                            If ss("ConnectStr") = Tmp.ConnectionStr And IsDBNull(ss("ConnectionObj")) = False Then
-                                ss("ConnectionUsed") = True
+                    SyncLock SessionTable
+                        For Each SessionRow As DataRow In SessionTable.Rows
+                            If SessionRow("ConnectStr") = Tmp.ConnectionStr And IsDBNull(SessionRow("ConnectionObj")) = False Then
+                                SessionRow("ConnectionUsed") = True
                             End If
                         Next
                     End SyncLock
@@ -303,7 +303,7 @@ Public Class CreateConnection
                 End Try
             End Try
         End If
-        'Step 3: Returns the available object.
+        'Returns the available object.
         Return Tmp
     End Function
 
