@@ -16,12 +16,12 @@ Public Class VICCmdTables
     Private vbvicCmdJumpTableKey As UniqueConstraint
 
 
-    Public vicCmdTableMetadData As Progress.Open4GL.Proxy.TempTableMetaData
-    Public vicCmdJumpTableMetadData As Progress.Open4GL.Proxy.TempTableMetaData
-    Public ParamsTableMetadData As Progress.Open4GL.Proxy.TempTableMetaData
+    Public vicCmdTableMetaData As Progress.Open4GL.Proxy.TempTableMetaData
+    Public vicCmdJumpTableMetaData As Progress.Open4GL.Proxy.TempTableMetaData
+    Public ParamsTableMetaData As Progress.Open4GL.Proxy.TempTableMetaData
     Public CmdsMetaData As Progress.Open4GL.Proxy.ProDataSetMetaData
 
-    Public BlobTableMetadData As Progress.Open4GL.Proxy.TempTableMetaData
+    Public BlobTableMetaData As Progress.Open4GL.Proxy.TempTableMetaData
 
     ''' <summary>
     ''' A second call fails when it adds tables with names already in the DataSet. The error is
@@ -80,46 +80,46 @@ Public Class VICCmdTables
 
             'DEFINE METADATA
 
-            vicCmdTableMetadData = New Progress.Open4GL.Proxy.TempTableMetaData("vicCmd", Nothing, 10, False)
-            vicCmdTableMetadData.SetFieldMetaData(1, "Identifier", 0, 4, 0, 0)
-            vicCmdTableMetadData.SetFieldMetaData(2, "SessionID", 0, 1, 1, 0)
-            vicCmdTableMetadData.SetFieldMetaData(3, "SubSessionID", 0, 1, 1, 0)
-            vicCmdTableMetadData.SetFieldMetaData(4, "cOrder", 0, 4, 2, 0)
-            vicCmdTableMetadData.SetFieldMetaData(5, "CmdGroup", 0, 1, 3, 0)
-            vicCmdTableMetadData.SetFieldMetaData(6, "CmdProcessed", 0, 3, 3, 0)
-            vicCmdTableMetadData.SetFieldMetaData(7, "Target", 0, 1, 4, 0)
-            vicCmdTableMetadData.SetFieldMetaData(8, "Cmd", 0, 1, 5, 0)
+            vicCmdTableMetaData = New Progress.Open4GL.Proxy.TempTableMetaData("vicCmd", Nothing, 10, False)
+            vicCmdTableMetaData.SetFieldMetaData(1, "Identifier", 0, 4, 0, 0)
+            vicCmdTableMetaData.SetFieldMetaData(2, "SessionID", 0, 1, 1, 0)
+            vicCmdTableMetaData.SetFieldMetaData(3, "SubSessionID", 0, 1, 1, 0)
+            vicCmdTableMetaData.SetFieldMetaData(4, "cOrder", 0, 4, 2, 0)
+            vicCmdTableMetaData.SetFieldMetaData(5, "CmdGroup", 0, 1, 3, 0)
+            vicCmdTableMetaData.SetFieldMetaData(6, "CmdProcessed", 0, 3, 3, 0)
+            vicCmdTableMetaData.SetFieldMetaData(7, "Target", 0, 1, 4, 0)
+            vicCmdTableMetaData.SetFieldMetaData(8, "Cmd", 0, 1, 5, 0)
             ' CmdResultMsg uses the same type code as VarClob, not the code the other string
             ' columns use.
-            vicCmdTableMetadData.SetFieldMetaData(9, "CmdResultMsg", 0, 19, 6, 0)
-            vicCmdTableMetadData.SetFieldMetaData(10, "UnloadTaget", 0, 3, 7, 0)
+            vicCmdTableMetaData.SetFieldMetaData(9, "CmdResultMsg", 0, 19, 6, 0)
+            vicCmdTableMetaData.SetFieldMetaData(10, "UnloadTaget", 0, 3, 7, 0)
 
-            ParamsTableMetadData = New Progress.Open4GL.Proxy.TempTableMetaData("Params", Nothing, 10, False)
-            ParamsTableMetadData.SetFieldMetaData(1, "Identifier", 0, 4, 0, 0)
-            ParamsTableMetadData.SetFieldMetaData(2, "SessionID", 0, 1, 1, 0)
-            ParamsTableMetadData.SetFieldMetaData(3, "SubSessionID", 0, 1, 1, 0)
-            ParamsTableMetadData.SetFieldMetaData(4, "pOrder", 0, 4, 2, 0)
-            ParamsTableMetadData.SetFieldMetaData(5, "VarChar", 0, 1, 3, 0)
-            ParamsTableMetadData.SetFieldMetaData(6, "VarInt", 0, 4, 4, 0)
-            ParamsTableMetadData.SetFieldMetaData(7, "VarDateTime", 0, 34, 5, 0)
-            ParamsTableMetadData.SetFieldMetaData(8, "VarDec", 0, 5, 6, 0)
-            ParamsTableMetadData.SetFieldMetaData(9, "VarBlob", 0, 18, 7, 0)
-            ParamsTableMetadData.SetFieldMetaData(10, "VarClob", 0, 19, 8, 0)
+            ParamsTableMetaData = New Progress.Open4GL.Proxy.TempTableMetaData("Params", Nothing, 10, False)
+            ParamsTableMetaData.SetFieldMetaData(1, "Identifier", 0, 4, 0, 0)
+            ParamsTableMetaData.SetFieldMetaData(2, "SessionID", 0, 1, 1, 0)
+            ParamsTableMetaData.SetFieldMetaData(3, "SubSessionID", 0, 1, 1, 0)
+            ParamsTableMetaData.SetFieldMetaData(4, "pOrder", 0, 4, 2, 0)
+            ParamsTableMetaData.SetFieldMetaData(5, "VarChar", 0, 1, 3, 0)
+            ParamsTableMetaData.SetFieldMetaData(6, "VarInt", 0, 4, 4, 0)
+            ParamsTableMetaData.SetFieldMetaData(7, "VarDateTime", 0, 34, 5, 0)
+            ParamsTableMetaData.SetFieldMetaData(8, "VarDec", 0, 5, 6, 0)
+            ParamsTableMetaData.SetFieldMetaData(9, "VarBlob", 0, 18, 7, 0)
+            ParamsTableMetaData.SetFieldMetaData(10, "VarClob", 0, 19, 8, 0)
 
-            vicCmdJumpTableMetadData = New Progress.Open4GL.Proxy.TempTableMetaData("vicCmdJump", Nothing, 7, False)
-            vicCmdJumpTableMetadData.SetFieldMetaData(1, "Identifier", 0, 4, 0, 0)
-            vicCmdJumpTableMetadData.SetFieldMetaData(2, "SessionID", 0, 1, 1, 0)
-            vicCmdJumpTableMetadData.SetFieldMetaData(3, "SubSessionID", 0, 1, 1, 0)
-            vicCmdJumpTableMetadData.SetFieldMetaData(4, "jOrder", 0, 4, 2, 0)
-            vicCmdJumpTableMetadData.SetFieldMetaData(5, "JumpCondition", 0, 1, 2, 0)
-            vicCmdJumpTableMetadData.SetFieldMetaData(6, "JumpCondOperator", 0, 1, 2, 0)
-            vicCmdJumpTableMetadData.SetFieldMetaData(7, "JumpToCmdGroup", 0, 1, 3, 0)
+            vicCmdJumpTableMetaData = New Progress.Open4GL.Proxy.TempTableMetaData("vicCmdJump", Nothing, 7, False)
+            vicCmdJumpTableMetaData.SetFieldMetaData(1, "Identifier", 0, 4, 0, 0)
+            vicCmdJumpTableMetaData.SetFieldMetaData(2, "SessionID", 0, 1, 1, 0)
+            vicCmdJumpTableMetaData.SetFieldMetaData(3, "SubSessionID", 0, 1, 1, 0)
+            vicCmdJumpTableMetaData.SetFieldMetaData(4, "jOrder", 0, 4, 2, 0)
+            vicCmdJumpTableMetaData.SetFieldMetaData(5, "JumpCondition", 0, 1, 2, 0)
+            vicCmdJumpTableMetaData.SetFieldMetaData(6, "JumpCondOperator", 0, 1, 2, 0)
+            vicCmdJumpTableMetaData.SetFieldMetaData(7, "JumpToCmdGroup", 0, 1, 3, 0)
 
             ' The table order here mirrors the DataSet order.
             CmdsMetaData = New Progress.Open4GL.Proxy.ProDataSetMetaData("CMDs", Nothing)
-            CmdsMetaData.AddDataTable(vicCmdTableMetadData)
-            CmdsMetaData.AddDataTable(ParamsTableMetadData)
-            CmdsMetaData.AddDataTable(vicCmdJumpTableMetadData)
+            CmdsMetaData.AddDataTable(vicCmdTableMetaData)
+            CmdsMetaData.AddDataTable(ParamsTableMetaData)
+            CmdsMetaData.AddDataTable(vicCmdJumpTableMetaData)
 
         Catch ex As Exception
             LogitMsg.Invoke(1, "(0-0060)" & vbCrLf & ex.Message & vbCrLf & ex.Source & vbCrLf & ex.StackTrace)
