@@ -9,8 +9,7 @@ namespace Jaldanix.Vic.UpdateService
         /// </summary>
         static void Main()
         {
-            var UpdateService = new UpdateService();
-            ServiceBase[] ServicesToRun = new ServiceBase[] { UpdateService };
+            ServiceBase[] ServicesToRun = new ServiceBase[] { new UpdateService() };
             // Blocks until the service stops; it only works when launched by the service control
             // manager.
             ServiceBase.Run(ServicesToRun);
