@@ -82,8 +82,7 @@ namespace Jaldanix.Vic.UpdateService.Scheduler
 
         private void Setup(IJobExecutionContext context)
         {
-            object loggerObject = context.JobDetail.JobDataMap["logger"];
-            logger = (ILogger)loggerObject;
+            logger = (ILogger)context.JobDetail.JobDataMap["logger"];
 
             configurationManager = (IUpdaterConfigurationManager)context.JobDetail.JobDataMap["configurationManager"];
         }

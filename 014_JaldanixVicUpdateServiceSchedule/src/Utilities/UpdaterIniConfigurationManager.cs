@@ -36,10 +36,10 @@ namespace Jaldanix.Vic.UpdateService.Scheduler.Utilities
             {
                 // Hosts are tried in file order and probing stops at the first host that yields a
                 // verified configuration URL.
-                Uri discoverUrl = this.GetAnyKnownHostUris().Select(u => FindUpdaterConfigurationFile(u)).FirstOrDefault(u => u != null);
-                if (discoverUrl != null)
+                Uri discoveredUrl = this.GetAnyKnownHostUris().Select(u => FindUpdaterConfigurationFile(u)).FirstOrDefault(u => u != null);
+                if (discoveredUrl != null)
                 {
-                    UpdateInstallerUrl(discoverUrl, GetUpdaterFilePath());
+                    UpdateInstallerUrl(discoveredUrl, GetUpdaterFilePath());
                 }
             }
             catch (Exception ex)
@@ -123,10 +123,10 @@ namespace Jaldanix.Vic.UpdateService.Scheduler.Utilities
         {
             try
             {
-                HttpWebRequest httpWebRequest2 = (HttpWebRequest)WebRequest.Create(uri);
-                httpWebRequest2.AutomaticDecompression = DecompressionMethods.GZip;
+                HttpWebRequest httpWebRequest = (HttpWebRequest)WebRequest.Create(uri);
+                httpWebRequest.AutomaticDecompression = DecompressionMethods.GZip;
 
-                using (HttpWebResponse httpWebResponse = (HttpWebResponse)httpWebRequest2.GetResponse())
+                using (HttpWebResponse httpWebResponse = (HttpWebResponse)httpWebRequest.GetResponse())
                 using (Stream stream = httpWebResponse.GetResponseStream())
                 using (StreamReader streamReader = new StreamReader(stream))
                 {
@@ -185,14 +185,14 @@ namespace Jaldanix.Vic.UpdateService.Scheduler.Utilities
             {
                 string folderPath = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData),
                     ConfigurationManager.AppSettings[VIC_COMMON_APPDATA_PATH]);
-                string[] knownHostsfiles = Directory.GetFiles(
+                string[] knownHostsFiles = Directory.GetFiles(
                     folderPath,
                     $"{ConfigurationManager.AppSettings[VIC_KNOWN_HOSTS_PREFIX]}*",
                     SearchOption.TopDirectoryOnly);
 
-                if (knownHostsfiles.Count() > 0)
+                if (knownHostsFiles.Count() > 0)
                 {
-                    Array.ForEach(knownHostsfiles, x =>
+                    Array.ForEach(knownHostsFiles, x =>
                     {
                         var hostUrl = System.IO.File.ReadAllText(x).Trim();
                         results.Add(new Uri(hostUrl));

@@ -32,7 +32,7 @@ namespace Jaldanix.Vic.UpdateService.Scheduler.Utilities
                 using (EventLog eventLog = new EventLog(WIN_EVENT_SOURCE))
                 {
                     eventLog.Source = WIN_EVENT_SOURCE;
-                    eventLog.WriteEntry(message, eventLogEntryType, 101, (short)1);
+                    eventLog.WriteEntry(message, eventLogEntryType, 101, 1);
                 }
             }
             catch (Exception) { }
